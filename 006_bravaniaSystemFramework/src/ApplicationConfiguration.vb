@@ -1,0 +1,42 @@
+Imports System.Collections.Specialized
+Imports System.Configuration
+
+' Reads the application's settings: the section handlers of web.config hand their
+' NameValueCollection to ReadSetting, which falls back to the default when a key is absent or
+' its value does not parse.
+Public Class ApplicationConfiguration
+
+    Private Shared fieldAppRoot As String
+
+    Public Shared ReadOnly Property AppRoot() As String
+        Get
+            Return fieldAppRoot
+        End Get
+    End Property
+
+    ' Called once when the site starts: keeps its physical path and loads the bravaniaConfiguration
+    ' section, whose handler sets the connection string and page settings.
+    Public Shared Sub OnApplicationStart(ByVal appPhysicalPath As String)
+        fieldAppRoot = appPhysicalPath
+        ConfigurationManager.GetSection("bravaniaConfiguration")
+    End Sub
+
+    Public Shared Function ReadSetting(ByVal settings As NameValueCollection, ByVal key As String, ByVal defaultValue As String) As String
+        Dim value As String = settings(key)
+        If value Is Nothing Then Return defaultValue
+        Return value
+    End Function
+
+    Public Shared Function ReadSetting(ByVal settings As NameValueCollection, ByVal key As String, ByVal defaultValue As Integer) As Integer
+        Dim value As Integer
+        If Integer.TryParse(settings(key), value) Then Return value
+        Return defaultValue
+    End Function
+
+    Public Shared Function ReadSetting(ByVal settings As NameValueCollection, ByVal key As String, ByVal defaultValue As Boolean) As Boolean
+        Dim value As Boolean
+        If Boolean.TryParse(settings(key), value) Then Return value
+        Return defaultValue
+    End Function
+
+End Class

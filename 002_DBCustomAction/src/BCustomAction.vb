@@ -107,6 +107,8 @@ Imports System.Reflection
 
     Public Overrides Sub Install(ByVal stateSaver As System.Collections.IDictionary)
         MyBase.Install(stateSaver)
+        ' Mono's installutil hands in no context; the setup's parameters are then empty.
+        If Context Is Nothing Then Context = New InstallContext()
 
         AddDBTable(Context.Parameters("dbname"))
 

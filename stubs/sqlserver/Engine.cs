@@ -542,6 +542,11 @@ public sealed class Session : IDisposable
             Server.CreateDatabase(t[2].Text);
             return;
         }
+        if (kind == "DROP" && t[1].Is("DATABASE"))
+        {
+            Server.DropDatabase(t[2].Text);
+            return;
+        }
         if (kind == "SELECT")
         {
             int i = 1;
@@ -751,6 +756,7 @@ public sealed class Session : IDisposable
             else if (x.Is("GETDATE") && t[i + 1].IsSym("(")) { o = "strftime('%Y-%m-%d %H:%M:%f','now','localtime')"; i += 2; }
             else if (x.Is("SCOPE_IDENTITY") && t[i + 1].IsSym("(")) { o = "last_insert_rowid()"; i += 2; }
             else if (x.Is("ISNULL")) o = "ifnull";
+            else if (x.Is("NEWID") && t[i + 1].IsSym("(")) { o = "random()"; i += 2; }
             else if (x.Is("LEN")) o = "length";
             else if (x.Is("CLUSTERED") || x.Is("NONCLUSTERED")) continue;
             else o = x.Text;

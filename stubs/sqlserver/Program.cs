@@ -64,6 +64,8 @@ sealed class Connection
             var body = new byte[len - 8];
             net.ReadExactly(body);
             ms.Write(body);
+            // A pooled connection handed to a new user asks for a reset: back to the log-in's database.
+            if ((header[1] & 0x18) != 0 && session != null) { session.Dispose(); session = new Session(server, session.Login, loginDb); }
             if ((header[1] & 0x01) != 0) break;
         }
         return (type, ms.ToArray());
@@ -171,6 +173,7 @@ sealed class Connection
     void Finish(W w, string user, string db)
     {
         session = new Session(server, user, db);
+        loginDb = db;
         w.EnvChange(1, db, "master");
         w.B(0xE3); w.U16(3 + 5); w.B(7); w.B(5); w.Bytes(Collation); w.B(0);
         w.EnvChange(4, packetSize.ToString(), "4096");

@@ -28,12 +28,24 @@ public sealed class Server
 
     public static SqliteConnection OpenFile(string path)
     {
-        var c = new SqliteConnection(new SqliteConnectionStringBuilder { DataSource = path, DefaultTimeout = 30 }.ToString());
+        var c = new SqliteConnection(new SqliteConnectionStringBuilder { DataSource = path, DefaultTimeout = 30, Pooling = false }.ToString());
         c.Open();
         Run(c, "PRAGMA busy_timeout = 30000");
+        c.CreateFunction("datediff", (string part, string from, string to) => from == null || to == null ? (long?)null : DateDiff(part, DateTime.Parse(from), DateTime.Parse(to)));
         Run(c, "CREATE TABLE IF NOT EXISTS __procs (name TEXT PRIMARY KEY COLLATE NOCASE, def TEXT)");
         return c;
     }
+
+    /// <summary>DATEDIFF: the number of part boundaries crossed between two dates.</summary>
+    static long DateDiff(string part, DateTime a, DateTime b) => part switch
+    {
+        "year" or "yy" or "yyyy" => b.Year - a.Year,
+        "month" or "mm" or "m" => (b.Year - a.Year) * 12 + b.Month - a.Month,
+        "day" or "dd" or "d" => (long)(b.Date - a.Date).TotalDays,
+        "hour" or "hh" => (long)Math.Floor((b - a).TotalHours),
+        "minute" or "mi" or "n" => (long)(new DateTime(b.Ticks - b.Ticks % TimeSpan.TicksPerMinute) - new DateTime(a.Ticks - a.Ticks % TimeSpan.TicksPerMinute)).TotalMinutes,
+        _ => (long)(b - a).TotalSeconds,
+    };
 
     static void Run(SqliteConnection c, string sql, params (string, object)[] ps)
     {
@@ -74,6 +86,16 @@ public sealed class Server
         if (File.Exists(path)) throw new SqlError(1801, $"Database '{name}' already exists. Choose a different database name.");
         using var c = OpenFile(path);
         Run(c, "PRAGMA journal_mode = WAL");
+    }
+
+    public void DropDatabase(string name)
+    {
+        string path = DatabasePath(name);
+        if (!File.Exists(path)) throw new SqlError(3701, $"Cannot drop the database '{name}', because it does not exist or you do not have permission.");
+        SqliteConnection.ClearAllPools();
+        File.Delete(path);
+        using var m = Master();
+        Run(m, "DELETE FROM __dbs WHERE name = @n", ("@n", name));
     }
 
     /// <summary>Checks a SQL log-in; integrated log-ins are accepted by the caller.</summary>

@@ -29,6 +29,14 @@ Public Module Db
         installed = True
     End Sub
 
+    ' Installs the database and points bravaniaConfiguration at it, as web.config does for the site.
+    Public Sub UseBravania()
+        EnsureInstalled()
+        Dim doc As New Xml.XmlDocument()
+        doc.LoadXml("<bravaniaConfiguration><add key=""bravania.DataAccess.ConnectionString"" value=""" & Security.SecurityElement.Escape(Bravania) & """ /></bravaniaConfiguration>")
+        Call New bravania.Common.bravaniaConfiguration().Create(Nothing, Nothing, doc.DocumentElement)
+    End Sub
+
     Public Function Scalar(ByVal connection As String, ByVal sql As String) As Object
         Using cn As New SqlConnection(connection)
             cn.Open()

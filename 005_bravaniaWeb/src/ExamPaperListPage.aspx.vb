@@ -28,7 +28,7 @@ Public Class ExamPaperListPage
         Me.SqlDataAdapter1 = New System.Data.SqlClient.SqlDataAdapter
         Me.SqlSelectCommand1 = New System.Data.SqlClient.SqlCommand
         Me.SqlCommand2 = New System.Data.SqlClient.SqlCommand
-        Me.DsPaper1 = New bravania.Common.Data.dsPaper
+        Me.DsPaper1 = New dsPaper
         CType(Me.DsPaper1, System.ComponentModel.ISupportInitialize).BeginInit()
         '
         'SqlDataAdapter1

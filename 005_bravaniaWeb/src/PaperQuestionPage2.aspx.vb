@@ -24,9 +24,9 @@ Public Class PaperQuestionPage2
         Response.CacheControl = "no-cache"
         Response.AddHeader("Pragma", "No-Cache")
         Threading.Thread.CurrentThread.CurrentCulture = _
-        Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+        System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
         Threading.Thread.CurrentThread.CurrentUICulture = _
-             New Globalization.CultureInfo(Request.UserLanguages(0))
+             New System.Globalization.CultureInfo(Request.UserLanguages(0))
         LocalResources = New System.Resources.ResourceManager("strings", _
                              GetType(PaperQuestionPage2).Assembly)
         SqlConnection1.ConnectionString = Application("cntstr")

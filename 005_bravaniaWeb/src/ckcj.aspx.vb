@@ -50,7 +50,7 @@ Public Class ScoreList
             Dim i As Integer
             Dim reg As Boolean
 
-            Dim sec As New Security()
+            Dim sec As New bravania.Web.vb.Security()
             For i = 0 To 8
                 x = 3.1514 + Rnd()
             Next

@@ -283,7 +283,7 @@ L0:
                     a = (a - r) Mod 95
                     If a < 0 Then a = a + 95
                     a = a + 32
-                    to_text = to_text & Chr$(a)
+                    to_text = to_text & Chr(a)
                 End If
             Next i
 

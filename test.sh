@@ -1,19 +1,14 @@
 #!/usr/bin/env bash
-# Builds everything, starts the SQL Server stand-in on a fresh data folder (.data/test) with the
-# database loaded, and runs the tests under Mono; the last line reads "N passed, N failed".
+# Builds everything, starts the SQL Server stand-in and the site with run.sh on a fresh data folder
+# (.data/test), and runs the tests under Mono; the last line reads "N passed, N failed".
 set -uo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all NTLM_USER_FILE="$PWD/stubs/ntlm_user_file"
-dotnet build bravania.slnx -nologo -v q || exit 1
-sql="dotnet stubs/sqlserver/bin/Debug/net10.0/sqlserver.dll"
+dotnet build bravania.slnx -nologo -v q -clp:ErrorsOnly || exit 1
 rm -rf .data/test
-# The database file as the setup lays it at c:\sql\bravania18_data.mdf; the tests install it.
-$sql .data/test --script 'c:\sql\bravania18_data.mdf' 002_DBCustomAction/src/bravania18.sql || exit 1
-$sql .data/test --stop-after 3000 > .data/sqlserver.log 2>&1 &
-server=$!
-trap 'kill $server 2>/dev/null' EXIT
-for i in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
-kill -0 $server 2>/dev/null || { cat .data/sqlserver.log; exit 1; }
+export DATA=.data/test
+trap 'bash run.sh stop' EXIT
+bash run.sh start || exit 1
 out=$(xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/bravania.Tests.dll 2>&1)
 rc=$?
 echo "$out"

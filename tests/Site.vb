@@ -1,0 +1,104 @@
+Imports System.IO
+Imports System.Net
+Imports System.Text
+Imports System.Text.RegularExpressions
+Imports System.Web
+
+' A browser for the site that run.sh starts: cookies, GB2312 pages, and forms posted back with their
+' view state and event validation fields.
+Public Class Site
+
+    Public Const Address As String = "http://127.0.0.1:8080"
+    Private Shared ReadOnly Gb2312 As Encoding = Encoding.GetEncoding("gb2312")
+    Private Shared signIns As Integer
+
+    Public ReadOnly Cookies As New CookieContainer()
+    Public Page As String
+    Public Url As String
+
+    ' The site counts sign-ins since it started and refuses the eleventh while unregistered.
+    Public Shared Sub Restart()
+        Dim start As New ProcessStartInfo("bash", Path.Combine(Db.Root, "run.sh") & " restart-site")
+        start.UseShellExecute = False
+        Process.Start(start).WaitForExit()
+        signIns = 0
+    End Sub
+
+    Public Shared Sub UseUpSignIns()
+        signIns = 10
+    End Sub
+
+    ' Signs in through the log-on page, restarting the site first when its ten sign-ins are used up.
+    Public Shared Function SignedIn(ByVal user As String, ByVal password As String) As Site
+        If signIns >= 10 Then Restart()
+        Dim browser As New Site()
+        browser.SignIn(user, password)
+        If browser.Url.EndsWith("/Default.aspx") Then signIns += 1
+        Return browser
+    End Function
+
+    Public Sub SignIn(ByVal user As String, ByVal password As String)
+        GetPage("/secure/logon.aspx")
+        Post("/secure/logon.aspx", "UserNameInput", user, "PasswordInput", password, "SubmitButton", "提交")
+    End Sub
+
+    Public Function GetPage(ByVal path As String) As String
+        Return Send(WebRequest.Create(Address & path))
+    End Function
+
+    ' Posts the form of the page last read, with its hidden fields and the given name/value pairs.
+    Public Function Post(ByVal path As String, ByVal ParamArray fields() As String) As String
+        Dim body As New StringBuilder()
+        Dim hidden As Match
+        For Each hidden In Regex.Matches(Page, "<input type=""hidden"" name=""(__[A-Z]+)"" id=""__[A-Z]+"" value=""([^""]*)""")
+            body.Append(hidden.Groups(1).Value).Append("=").Append(HttpUtility.UrlEncode(HttpUtility.HtmlDecode(hidden.Groups(2).Value))).Append("&")
+        Next
+        Dim i As Integer
+        For i = 0 To fields.Length - 1 Step 2
+            body.Append(fields(i)).Append("=").Append(HttpUtility.UrlEncode(fields(i + 1), Gb2312)).Append("&")
+        Next
+        Dim request As HttpWebRequest = CType(WebRequest.Create(Address & path), HttpWebRequest)
+        request.Method = "POST"
+        request.ContentType = "application/x-www-form-urlencoded"
+        Dim bytes() As Byte = Encoding.ASCII.GetBytes(body.ToString())
+        request.CookieContainer = Cookies
+        request.Headers.Add("Accept-Language", "zh-CN")
+        Using stream As Stream = request.GetRequestStream()
+            stream.Write(bytes, 0, bytes.Length)
+        End Using
+        Return Send(request)
+    End Function
+
+    ' Follows redirects itself, so that every cookie on the way is read as the UTF-8 the site sends
+    ' (the framework reads Set-Cookie as Latin-1).
+    Private Function Send(ByVal request As HttpWebRequest) As String
+        Dim hops As Integer
+        For hops = 0 To 10
+            request.CookieContainer = Cookies
+            request.AllowAutoRedirect = False
+            If request.Headers("Accept-Language") Is Nothing Then request.Headers.Add("Accept-Language", "zh-CN")
+            request.Timeout = 120000
+            Dim response As HttpWebResponse
+            Try
+                response = CType(request.GetResponse(), HttpWebResponse)
+            Catch e As WebException When e.Response IsNot Nothing
+                response = CType(e.Response, HttpWebResponse)
+            End Try
+            Dim cookie As Cookie
+            For Each cookie In response.Cookies
+                cookie.Value = Encoding.UTF8.GetString(Encoding.GetEncoding(28591).GetBytes(cookie.Value))
+                Cookies.Add(response.ResponseUri, cookie)
+            Next
+            Dim location As String = response.Headers("Location")
+            Url = response.ResponseUri.AbsolutePath
+            Using reader As New StreamReader(response.GetResponseStream(), Gb2312)
+                Page = reader.ReadToEnd()
+            End Using
+            response.Close()
+            If location Is Nothing Then Return Page
+            request = CType(WebRequest.Create(New Uri(response.ResponseUri, location)), HttpWebRequest)
+        Next
+        Return Page
+    End Function
+
+End Class

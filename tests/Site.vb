@@ -49,11 +49,15 @@ Public Class Site
     ' Posts the form of the page last read, with its hidden fields and the given name/value pairs.
     Public Function Post(ByVal path As String, ByVal ParamArray fields() As String) As String
         Dim body As New StringBuilder()
+        Dim given As New ArrayList()
+        Dim i As Integer
+        For i = 0 To fields.Length - 1 Step 2
+            given.Add(fields(i))
+        Next
         Dim hidden As Match
         For Each hidden In Regex.Matches(Page, "<input type=""hidden"" name=""(__[A-Z]+)"" id=""__[A-Z]+"" value=""([^""]*)""")
-            body.Append(hidden.Groups(1).Value).Append("=").Append(HttpUtility.UrlEncode(HttpUtility.HtmlDecode(hidden.Groups(2).Value))).Append("&")
+            If Not given.Contains(hidden.Groups(1).Value) Then body.Append(hidden.Groups(1).Value).Append("=").Append(HttpUtility.UrlEncode(HttpUtility.HtmlDecode(hidden.Groups(2).Value))).Append("&")
         Next
-        Dim i As Integer
         For i = 0 To fields.Length - 1 Step 2
             body.Append(fields(i)).Append("=").Append(HttpUtility.UrlEncode(fields(i + 1), Gb2312)).Append("&")
         Next

@@ -133,7 +133,7 @@ namespace Microsoft.Web.UI.WebControls
                 if (!string.IsNullOrEmpty(n.Target)) writer.Write(" target=\"" + HttpUtility.HtmlAttributeEncode(n.Target) + "\"");
                 string style = n.DefaultStyle.CssText;
                 if (!string.IsNullOrEmpty(style)) writer.Write(" style=\"" + HttpUtility.HtmlAttributeEncode(style) + "\"");
-                writer.Write(" data-index=\"" + index + "\" onclick=\"document.getElementById('" + field + "').value='" + index + "'\">");
+                writer.Write(" data-id=\"" + HttpUtility.HtmlAttributeEncode(n.ID) + "\" data-index=\"" + index + "\" onclick=\"document.getElementById('" + field + "').value='" + index + "'\">");
                 writer.Write(HttpUtility.HtmlEncode(n.Text));
                 writer.Write("</a>");
                 RenderNodes(writer, n.Nodes, index + ".", field);

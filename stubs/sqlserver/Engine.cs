@@ -384,7 +384,7 @@ public sealed class Session : IDisposable
         try
         {
             var stmts = Parser.ParseBatch(text);
-            var scope = vars ?? new Dictionary<string, Var>();
+            var scope = vars ?? new Dictionary<string, Var>(StringComparer.OrdinalIgnoreCase);
             try { foreach (var s in stmts) Run(s, scope, outs); }
             catch (ReturnSignal) { }
         }
@@ -402,7 +402,7 @@ public sealed class Session : IDisposable
             bare = bare.Trim('[', ']');
             if (Server.SystemProc(this, bare, args, outs)) return 0;
             var proc = Server.FindProc(conn, Database, bare) ?? throw new SqlError(2812, $"Could not find stored procedure '{bare}'.");
-            var scope = new Dictionary<string, Var>();
+            var scope = new Dictionary<string, Var>(StringComparer.OrdinalIgnoreCase);
             foreach (var p in proc.Params)
             {
                 var v = new Var { Name = p.Name, Type = p.Type, Output = p.Output };
@@ -426,7 +426,7 @@ public sealed class Session : IDisposable
     /// <summary>sp_executesql: the statement with its declared parameters.</summary>
     public List<Output> RunParameterised(string stmt, string decl, Dictionary<string, object> args, Dictionary<string, object> outValues)
     {
-        var scope = new Dictionary<string, Var>();
+        var scope = new Dictionary<string, Var>(StringComparer.OrdinalIgnoreCase);
         if (!string.IsNullOrEmpty(decl))
         {
             var t = Lexer.Lex(decl); int i = 0;

@@ -73,6 +73,39 @@ Public Class Site
         Return Send(request)
     End Function
 
+    ' Posts the form of the page last read as multipart/form-data, with one file.
+    Public Function Upload(ByVal path As String, ByVal fileField As String, ByVal fileName As String, ByVal content() As Byte, ByVal ParamArray fields() As String) As String
+        Dim boundary As String = "----bravania" & DateTime.Now.Ticks
+        Dim body As New MemoryStream()
+        Dim part = Sub(name As String, value As String)
+                       Dim text As String = "--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & name & """" & vbCrLf & vbCrLf & value & vbCrLf
+                       Dim bytes() As Byte = Gb2312.GetBytes(text)
+                       body.Write(bytes, 0, bytes.Length)
+                   End Sub
+        Dim hidden As Match
+        For Each hidden In Regex.Matches(Page, "<input type=""hidden"" name=""(__[A-Z]+)"" id=""__[A-Z]+"" value=""([^""]*)""")
+            part(hidden.Groups(1).Value, HttpUtility.HtmlDecode(hidden.Groups(2).Value))
+        Next
+        Dim i As Integer
+        For i = 0 To fields.Length - 1 Step 2
+            part(fields(i), fields(i + 1))
+        Next
+        Dim head() As Byte = Gb2312.GetBytes("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & fileField & """; filename=""" & fileName & """" & vbCrLf & "Content-Type: application/octet-stream" & vbCrLf & vbCrLf)
+        body.Write(head, 0, head.Length)
+        body.Write(content, 0, content.Length)
+        Dim tail() As Byte = Encoding.ASCII.GetBytes(vbCrLf & "--" & boundary & "--" & vbCrLf)
+        body.Write(tail, 0, tail.Length)
+        Dim request As HttpWebRequest = CType(WebRequest.Create(Address & path), HttpWebRequest)
+        request.Method = "POST"
+        request.ContentType = "multipart/form-data; boundary=" & boundary
+        request.CookieContainer = Cookies
+        request.Headers.Add("Accept-Language", "zh-CN")
+        Using stream As Stream = request.GetRequestStream()
+            body.WriteTo(stream)
+        End Using
+        Return Send(request)
+    End Function
+
     ' Follows redirects itself, so that every cookie on the way is read as the UTF-8 the site sends
     ' (the framework reads Set-Cookie as Latin-1).
     Private Function Send(ByVal request As HttpWebRequest) As String

@@ -1,4 +1,5 @@
--- The bravania18 database: tables, the site owner and top unit, and the stored procedures that the
+-- The bravania18 database: tables, the site owner, the top unit and the root course (id 1, under
+-- which the course trees hang), and the stored procedures that the
 -- site calls. The setup lays it at c:\sql\bravania18_data.mdf, where BCustomAction attaches it.
 -- The site owner signs in as system with the password system and changes it on the site.
 
@@ -85,6 +86,7 @@ GO
 INSERT dw (dwmc, bdwdm) VALUES (N'单位', 0)
 INSERT [user] (id, password, dwid, name, tkgl, ksgl, kcgl, cjks, zjgl) VALUES ('system', '54B53072540EEEB8F8E9343E71F28176', 1, 'system', 1, 1, 1, 1, 1)
 UPDATE dw SET adm = 'system' WHERE id = 1
+INSERT kcxx (dwmc, bdwdm) VALUES (N'科目信息', 0)
 GO
 
 -- Users, units and courses

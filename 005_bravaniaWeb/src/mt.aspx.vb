@@ -57,7 +57,7 @@ Public Class MediaUploadPage
 
             Dim file As New bravania.Web.vb.writefile
             Dim sysPath As String
-            sysPath = Server.MapPath("\")
+            sysPath = Server.MapPath("/")
             Dim myPath As String
 
             myPath = sysPath & "examroot\medium\" & strpath
@@ -68,6 +68,7 @@ Public Class MediaUploadPage
                 i = 0
                 For Each file1 As String In files
 
+                    file1 = file1.Replace("/", "\")
                     Dim pos As Short = InStr(file1, "\")
 
                     Do While pos <> 0
@@ -99,7 +100,7 @@ Public Class MediaUploadPage
 
             Dim file As New bravania.Web.vb.writefile
             Dim sysPath As String
-            sysPath = Server.MapPath("\")
+            sysPath = Server.MapPath("/")
             Dim myPath As String
 
             myPath = sysPath & "examroot\medium\" & strpath
@@ -110,6 +111,7 @@ Public Class MediaUploadPage
                 i = 0
                 For Each file1 As String In files
 
+                    file1 = file1.Replace("/", "\")
                     Dim pos As Short = InStr(file1, "\")
 
                     Do While pos <> 0
@@ -141,7 +143,7 @@ Public Class MediaUploadPage
 
             Dim file As New bravania.Web.vb.writefile
             Dim sysPath As String
-            sysPath = Server.MapPath("\")
+            sysPath = Server.MapPath("/")
             Dim myPath As String
 
             myPath = sysPath & "examroot\medium\" & strpath
@@ -152,6 +154,7 @@ Public Class MediaUploadPage
                 i = 0
                 For Each file1 As String In files
 
+                    file1 = file1.Replace("/", "\")
                     Dim pos As Short = InStr(file1, "\")
 
                     Do While pos <> 0
@@ -198,7 +201,7 @@ Public Class MediaUploadPage
             Dim strpath As String = Request.QueryString("id")
             Dim myPath As String
 
-            myPath = Server.MapPath("\")
+            myPath = Server.MapPath("/")
             If fileExt = ".gif" Or fileExt = ".bmp" Or fileExt = ".jpeg" Or fileExt = ".jpg" Then
                 LastExtCNTime = Resources.GetString("img")
             ElseIf fileExt = ".swf" Then
@@ -285,7 +288,7 @@ Public Class MediaUploadPage
 
             Dim file As New bravania.Web.vb.writefile
             Dim sysPath As String
-            sysPath = Server.MapPath("\")
+            sysPath = Server.MapPath("/")
             Dim myPath As String
 
             myPath = sysPath & "examroot\medium\" & strpath
@@ -296,6 +299,7 @@ Public Class MediaUploadPage
                 i = 0
                 For Each file1 As String In files
 
+                    file1 = file1.Replace("/", "\")
                     Dim pos As Short = InStr(file1, "\")
 
                     Do While pos <> 0

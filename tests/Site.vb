@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.IO
 Imports System.Net
 Imports System.Text
@@ -5,14 +6,15 @@ Imports System.Text.RegularExpressions
 Imports System.Web
 
 ' A browser for the site that run.sh starts: cookies, GB2312 pages, and forms posted back with their
-' view state and event validation fields.
+' view state and event validation fields. It keeps cookies as a browser does, including values with
+' spaces, commas and UTF-8 text, which the framework's cookie container refuses or garbles.
 Public Class Site
 
     Public Const Address As String = "http://127.0.0.1:8080"
     Private Shared ReadOnly Gb2312 As Encoding = Encoding.GetEncoding("gb2312")
     Private Shared signIns As Integer
 
-    Public ReadOnly Cookies As New CookieContainer()
+    Public ReadOnly Cookies As New Dictionary(Of String, String)()
     Public Page As String
     Public Url As String
 
@@ -65,8 +67,8 @@ Public Class Site
         request.Method = "POST"
         request.ContentType = "application/x-www-form-urlencoded"
         Dim bytes() As Byte = Encoding.ASCII.GetBytes(body.ToString())
-        request.CookieContainer = Cookies
         request.Headers.Add("Accept-Language", "zh-CN")
+        AddCookies(request)
         Using stream As Stream = request.GetRequestStream()
             stream.Write(bytes, 0, bytes.Length)
         End Using
@@ -98,22 +100,57 @@ Public Class Site
         Dim request As HttpWebRequest = CType(WebRequest.Create(Address & path), HttpWebRequest)
         request.Method = "POST"
         request.ContentType = "multipart/form-data; boundary=" & boundary
-        request.CookieContainer = Cookies
         request.Headers.Add("Accept-Language", "zh-CN")
+        AddCookies(request)
         Using stream As Stream = request.GetRequestStream()
             body.WriteTo(stream)
         End Using
         Return Send(request)
     End Function
 
-    ' Follows redirects itself, so that every cookie on the way is read as the UTF-8 the site sends
-    ' (the framework reads Set-Cookie as Latin-1).
+    Private Sub AddCookies(ByVal request As HttpWebRequest)
+        Dim pairs As New List(Of String)
+        Dim cookie As KeyValuePair(Of String, String)
+        For Each cookie In Cookies
+            pairs.Add(cookie.Key & "=" & cookie.Value)
+        Next
+        ' A browser sends UTF-8 cookie text as it is; the public setter refuses characters past ASCII.
+        If pairs.Count > 0 Then GetType(WebHeaderCollection).GetMethod("ChangeInternal", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, New Type() {GetType(String), GetType(String)}, Nothing).Invoke(request.Headers, New Object() {"Cookie", String.Join("; ", pairs)})
+    End Sub
+
+    ' Keeps the cookies of a response: the Set-Cookie lines come joined by ", " and read as Latin-1.
+    Private Sub KeepCookies(ByVal response As HttpWebResponse)
+        Dim joined As String = response.Headers.Get("Set-Cookie")
+        If joined Is Nothing Then Return
+        joined = Encoding.UTF8.GetString(Encoding.GetEncoding(28591).GetBytes(joined))
+        Dim lines As New List(Of String)
+        Dim piece As String
+        For Each piece In joined.Split(New String() {", "}, StringSplitOptions.None)
+            If lines.Count > 0 AndAlso (Not lines(lines.Count - 1).Contains("; path=") OrElse Not Regex.IsMatch(piece, "^[^ ;,=]+=")) Then
+                lines(lines.Count - 1) &= ", " & piece
+            Else
+                lines.Add(piece)
+            End If
+        Next
+        Dim line As String
+        For Each line In lines
+            Dim nameValue As String = line.Split(New String() {"; "}, StringSplitOptions.None)(0)
+            Dim name As String = nameValue.Substring(0, nameValue.IndexOf("="c))
+            If line.Contains("expires=") AndAlso line.Contains(" 1999 ") Then
+                Cookies.Remove(name)
+            Else
+                Cookies(name) = nameValue.Substring(name.Length + 1)
+            End If
+        Next
+    End Sub
+
+    ' Follows redirects itself, keeping the cookies of every response on the way.
     Private Function Send(ByVal request As HttpWebRequest) As String
         Dim hops As Integer
         For hops = 0 To 10
-            request.CookieContainer = Cookies
             request.AllowAutoRedirect = False
             If request.Headers("Accept-Language") Is Nothing Then request.Headers.Add("Accept-Language", "zh-CN")
+            If request.Headers("Cookie") Is Nothing Then AddCookies(request)
             request.Timeout = 120000
             Dim response As HttpWebResponse
             Try
@@ -121,11 +158,7 @@ Public Class Site
             Catch e As WebException When e.Response IsNot Nothing
                 response = CType(e.Response, HttpWebResponse)
             End Try
-            Dim cookie As Cookie
-            For Each cookie In response.Cookies
-                cookie.Value = Encoding.UTF8.GetString(Encoding.GetEncoding(28591).GetBytes(cookie.Value))
-                Cookies.Add(response.ResponseUri, cookie)
-            Next
+            KeepCookies(response)
             Dim location As String = response.Headers("Location")
             Url = response.ResponseUri.AbsolutePath
             Using reader As New StreamReader(response.GetResponseStream(), Gb2312)

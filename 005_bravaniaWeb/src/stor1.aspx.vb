@@ -354,9 +354,7 @@ Public Class stor1
                     Command.Parameters.Add("@f", SqlDbType.NVarChar, 450)
                     Command.Parameters("@f").Value = kandf
 
-                    ' The key parameter here is declared differently from the insert branch, so
-                    ' the stored key length depends on which branch writes it.
-                    Command.Parameters.Add("@key", SqlDbType.Char, 1)
+                    Command.Parameters.Add("@key", SqlDbType.VarChar, 6)
                     Command.Parameters("@key").Value = cnt
                     Command.Parameters.Add("@mink", SqlDbType.SmallInt)
                     Command.Parameters("@mink").Value = zqcs

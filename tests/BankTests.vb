@@ -1,0 +1,134 @@
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+' The question bank: its course tree, the editors of types 0, 1, 2 and 5, search, and bank questions
+' added to a paper, through the site as run.sh starts it.
+Public Class BankTests
+
+    Private Shared course As Long
+
+    Private Shared Function Administrator() As Site
+        Db.UseBravania()
+        Dim pw As String = Global.bravania.Common.Security.EncryptPassword("pw", "md5")
+        Db.Execute(Db.Bravania, "DELETE FROM [user] WHERE id IN ('tkman', 'tkother')")
+        Db.Execute(Db.Bravania, "INSERT [user] (id, password, dwid, name, tkgl, zjgl) VALUES ('tkman', '" & pw & "', 1, 't', 1, 1)")
+        Db.Execute(Db.Bravania, "INSERT [user] (id, password, dwid, name, tkgl) VALUES ('tkother', '" & pw & "', 1, 'o', 1)")
+        Db.Execute(Db.Bravania, "DELETE FROM kcxx WHERE dwmc = N'题库课'")
+        Db.Execute(Db.Bravania, "INSERT kcxx (dwmc, bdwdm, adm) VALUES (N'题库课', 1, 'tkman')")
+        course = CLng(Db.Scalar(Db.Bravania, "SELECT id FROM kcxx WHERE dwmc = N'题库课'"))
+        Return Site.SignedIn("tkman", "pw")
+    End Function
+
+    Private Shared Function Serial(ByVal page As String) As String
+        Return Regex.Match(page, "name=serial class=testno readonly value=(\d+)").Groups(1).Value
+    End Function
+
+    Private Shared Function Count(ByVal table As String, ByVal where As String) As Integer
+        Return CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM " & table & " WHERE kemu = " & course & " AND " & where))
+    End Function
+
+    <Fact>
+    Public Sub TheBankTreeShowsTheAdministratorsCoursesGreen()
+        Dim browser As Site = Administrator()
+        Assert.Matches("javascript:dplay\(1\)"" style=""color:green"" data-id=""" & course & """[^>]*>题库课<", browser.GetPage("/secure/tkgl.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub ASingleChoiceQuestionIsAddedEditedAndDeleted()
+        Dim browser As Site = Administrator()
+        Dim page As String = "/secure/stor0.aspx?kd=" & course
+        browser.GetPage(page)
+        Dim id As String = Serial(browser.Post(page, "Tbmode", "insert", "tbnr", "一加一", "tbnra", "2", "tbnrb", "3", "tbnrc", "", "tbnrd", "", "tbnre", "", "tbnrf", "", "key", "a", "tbmink", "1", "MaxKeyBox", "3", "SubmitButton", "保存"))
+        Assert.Equal(1, Count("t0", "id = " & id & " AND timu = N'一加一' AND da = 'a'"))
+        browser.Post(page, "Tbmode", "edit", "serial", id, "tbnr", "一加二", "tbnra", "2", "tbnrb", "3", "key", "b", "tbmink", "1", "MaxKeyBox", "3", "SubmitButton", "保存")
+        Assert.Equal(1, Count("t0", "id = " & id & " AND timu = N'一加二' AND da = 'b'"))
+        Assert.Contains("操作成功", browser.Post(page, "serial", id, "Btndel", "删除"))
+        Assert.Equal(0, Count("t0", "id = " & id))
+    End Sub
+
+    <Fact>
+    Public Sub AMultipleChoiceQuestionKeepsAllItsKeyLettersWhenEdited()
+        Dim browser As Site = Administrator()
+        Dim page As String = "/secure/stor1.aspx?kd=" & course
+        browser.GetPage(page)
+        Dim id As String = Serial(browser.Post(page, "Tbmode", "insert", "tbnr", "质数", "tbnra", "2", "tbnrb", "4", "tbnrc", "5", "key", "a,c", "tbmink", "1", "MaxKeyBox", "2", "SubmitButton", "保存"))
+        Assert.Equal(1, Count("t1", "id = " & id & " AND da = 'ac'"))
+        browser.Post(page, "Tbmode", "edit", "serial", id, "tbnr", "质数", "tbnra", "2", "tbnrb", "3", "tbnrc", "5", "key", "a,b,c", "tbmink", "1", "MaxKeyBox", "2", "SubmitButton", "保存")
+        Assert.Equal(1, Count("t1", "id = " & id & " AND da = 'abc'"))
+        browser.Post(page, "serial", id, "Btndel", "删除")
+        Assert.Equal(0, Count("t1", "id = " & id))
+    End Sub
+
+    <Fact>
+    Public Sub AFillInQuestionIsSavedWithItsBlanksAndRulesAndNeedsABlank()
+        Dim browser As Site = Administrator()
+        Dim page As String = "/secure/stor2.aspx?kd=" & course
+        browser.GetPage(page)
+        Dim id As String = Serial(browser.Post(page, "Tbmode", "insert", "tbnr", "首都是(北京)，简称(京)", "RuleTypeList1", "1", "NumberBox1", "1", "KeywordBox1", "北平", "RuleTypeList2", "0", "RuleTypeList3", "0", "tbmink", "1", "MaxScoreBox", "2", "SaveButton", "保存"))
+        Assert.Equal(2, CInt(Db.Scalar(Db.Bravania, "SELECT kuohao FROM t2 WHERE id = " & id)))
+        Assert.StartsWith("1&1@", CStr(Db.Scalar(Db.Bravania, "SELECT gz FROM t2 WHERE id = " & id)))
+        browser.Post(page, "Tbmode", "edit", "serial", id, "tbnr", "首都是(北京)", "RuleTypeList1", "0", "RuleTypeList2", "0", "RuleTypeList3", "0", "tbmink", "1", "MaxScoreBox", "2", "SaveButton", "保存")
+        Assert.Equal(1, CInt(Db.Scalar(Db.Bravania, "SELECT kuohao FROM t2 WHERE id = " & id)))
+        Assert.Contains("请输入考号", browser.Post(page, "Tbmode", "insert", "tbnr", "没有空", "RuleTypeList1", "0", "RuleTypeList2", "0", "RuleTypeList3", "0", "tbmink", "1", "MaxScoreBox", "2", "SaveButton", "保存"))
+        Assert.Equal(0, Count("t2", "timu = N'没有空'"))
+        browser.Post(page, "serial", id, "Btndel", "删除")
+        Assert.Equal(0, Count("t2", "id = " & id))
+    End Sub
+
+    <Fact>
+    Public Sub AnOptionsOnlyQuestionIsAddedEditedAndDeleted()
+        Dim browser As Site = Administrator()
+        Dim page As String = "/secure/stor5.aspx?kd=" & course
+        browser.GetPage(page)
+        Dim id As String = Serial(browser.Post(page, "Tbmode", "insert", "tbnra", "ba", "tbnrb", "pa", "tbnrc", "ma", "tbnrd", "fa", "key", "c", "tbmink", "1", "MaxKeyBox", "1", "SubmitButton", "保存"))
+        Assert.Equal(1, Count("t5", "id = " & id & " AND da = 'c'"))
+        browser.Post(page, "Tbmode", "edit", "serial", id, "tbnra", "ba", "tbnrb", "pa", "tbnrc", "ma", "tbnrd", "da", "key", "d", "tbmink", "1", "MaxKeyBox", "1", "SubmitButton", "保存")
+        Assert.Equal(1, Count("t5", "id = " & id & " AND d = 'da' AND da = 'd'"))
+        browser.Post(page, "serial", id, "Btndel", "删除")
+        Assert.Equal(0, Count("t5", "id = " & id))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyTheCoursesAdministratorSavesOrDeletes()
+        Administrator()
+        Db.Execute(Db.Bravania, "INSERT t0 (kemu, timu, a, b, da, mink, maxk) VALUES (" & course & ", N'他人', '1', '2', 'a', 1, 1)")
+        Dim id As String = Db.Scalar(Db.Bravania, "SELECT id FROM t0 WHERE timu = N'他人'").ToString()
+        Dim other As Site = Site.SignedIn("tkother", "pw")
+        Dim page As String = "/secure/stor0.aspx?kd=" & course
+        other.GetPage(page)
+        Assert.Contains("无权访问", other.Post(page, "Tbmode", "insert", "tbnr", "不该有", "tbnra", "1", "tbnrb", "2", "key", "a", "tbmink", "1", "MaxKeyBox", "1", "SubmitButton", "保存"))
+        Assert.Contains("无权访问", other.Post(page, "serial", id, "Btndel", "删除"))
+        Assert.Equal(0, Count("t0", "timu = N'不该有'"))
+        Assert.Equal(1, Count("t0", "id = " & id))
+    End Sub
+
+    <Fact>
+    Public Sub TheBankIsSearchedPagedAndTheChosenQuestionsAreAddedToThePaper()
+        Dim browser As Site = Administrator()
+        Dim i As Integer
+        For i = 1 To 16
+            Db.Execute(Db.Bravania, "INSERT t0 (kemu, timu, a, b, c, d, e, f, da, mink, maxk) VALUES (" & course & ", N'搜索题" & i & "', '1', '2', '', '', '', '', 'a', 1, 2)")
+        Next
+        Db.Execute(Db.Bravania, "INSERT exam_paper (biaoti, zz, kcid, mink, maxk, sjjg) VALUES (N'搜索卷', 'tkman', " & course & ", 1, 2, '<paper><main><theme class=""0"" explation=""单选""/></main></paper>')")
+        Dim paper As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM exam_paper").ToString()
+        browser.GetPage("/secure/stor0.aspx?kd=" & course)
+        browser.GetPage("/secure/autogena.aspx?kd=" & course)
+        Dim found As String = browser.Post("/secure/autogena.aspx?kd=" & course, "kcid", course.ToString(), "Tbgjc", "搜索题", "Ddlnd", "-1", "Btnseek", "查找")
+        Assert.Equal("/secure/result.aspx", browser.Url)
+        Assert.Contains("单选题", found)
+        Assert.Contains("搜索题1A.1B.2", found)
+        Assert.DoesNotContain("搜索题16A", found)
+        Assert.Contains("搜索题16A", browser.Post("/secure/result.aspx?s=", "__EVENTTARGET", "NextPageButton"))
+        Dim chosen As String = Regex.Match(browser.Page, "name=""Cblseek\$0"" value=""(\d+)""").Groups(1).Value
+        browser.Cookies("paperid") = paper
+        browser.Cookies("adr") = "0"
+        browser.Post("/secure/result.aspx?s=", "Cblseek$0", chosen, "ScoreTextBox", "0", "Button1", "加入试卷")
+        Assert.Equal("/error.aspx", browser.Url)
+        browser.GetPage("/secure/result.aspx?s=")
+        chosen = Regex.Match(browser.Page, "name=""Cblseek\$0"" value=""(\d+)""").Groups(1).Value
+        browser.Post("/secure/result.aspx?s=", "Cblseek$0", chosen, "ScoreTextBox", "3", "Button1", "加入试卷")
+        Dim added As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt0 WHERE sjid = " & paper & " AND timu = N'搜索题1'").ToString()
+        Assert.Contains("<test id=""" & added & """ point=""3"" />", CStr(Db.Scalar(Db.Bravania, "SELECT sjjg FROM exam_paper WHERE id = " & paper)))
+    End Sub
+
+End Class

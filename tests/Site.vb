@@ -17,6 +17,7 @@ Public Class Site
     Public ReadOnly Cookies As New Dictionary(Of String, String)()
     Public Page As String
     Public Url As String
+    Public PathAndQuery As String
 
     ' The site counts sign-ins since it started and refuses the eleventh while unregistered.
     Public Shared Sub Restart()
@@ -118,18 +119,20 @@ Public Class Site
         If pairs.Count > 0 Then GetType(WebHeaderCollection).GetMethod("ChangeInternal", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, New Type() {GetType(String), GetType(String)}, Nothing).Invoke(request.Headers, New Object() {"Cookie", String.Join("; ", pairs)})
     End Sub
 
-    ' Keeps the cookies of a response: the Set-Cookie lines come joined by ", " and read as Latin-1.
+    ' Keeps the cookies of a response: the Set-Cookie lines come joined by commas and read as Latin-1.
     Private Sub KeepCookies(ByVal response As HttpWebResponse)
         Dim joined As String = response.Headers.Get("Set-Cookie")
         If joined Is Nothing Then Return
         joined = Encoding.UTF8.GetString(Encoding.GetEncoding(28591).GetBytes(joined))
         Dim lines As New List(Of String)
         Dim piece As String
-        For Each piece In joined.Split(New String() {", "}, StringSplitOptions.None)
-            If lines.Count > 0 AndAlso (Not lines(lines.Count - 1).Contains("; path=") OrElse Not Regex.IsMatch(piece, "^[^ ;,=]+=")) Then
-                lines(lines.Count - 1) &= ", " & piece
-            Else
+        For Each piece In Regex.Split(joined, "(?=,)")
+            If lines.Count = 0 Then
                 lines.Add(piece)
+            ElseIf Not lines(lines.Count - 1).Contains("; path=") OrElse Not Regex.IsMatch(piece, "^, ?[^ ;,=]+=") Then
+                lines(lines.Count - 1) &= piece
+            Else
+                lines.Add(piece.TrimStart(","c, " "c))
             End If
         Next
         Dim line As String
@@ -161,6 +164,7 @@ Public Class Site
             KeepCookies(response)
             Dim location As String = response.Headers("Location")
             Url = response.ResponseUri.AbsolutePath
+            PathAndQuery = response.ResponseUri.PathAndQuery
             Using reader As New StreamReader(response.GetResponseStream(), Gb2312)
                 Page = reader.ReadToEnd()
             End Using

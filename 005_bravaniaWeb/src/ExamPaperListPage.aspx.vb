@@ -182,7 +182,7 @@ Public Class ExamPaperListPage
             Exit Sub
         End If
 
-        If Not writefile.exampaperxml("c:\exam_paper", ksid, uid, ksid2, SqlContenet) Then
+        If Not writefile.exampaperxml(CStr(Application("paper_path")), ksid, uid, ksid2, SqlContenet) Then
             Dim ers As New examrule
             ers.delexam(Application("paper_path").ToString, Me.SqlContenet, uid, ksid2, Server.MapPath("."))
             Response.Cookies("error").Value = LocRM.GetString("ioerror")

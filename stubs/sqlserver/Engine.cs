@@ -278,7 +278,7 @@ public static class Parser
                             if (x.Is("CASE")) cases++;
                             else if (x.Is("END") && cases > 0) cases--;
                             else if (x.Is("VALUES")) seenSelect = true;
-                            else if (x.Kind == K.Word && Starts.Contains(x.U))
+                            else if (cases == 0 && x.Kind == K.Word && Starts.Contains(x.U))
                             {
                                 var prev = t[i - 1];
                                 if (x.U == "SELECT" && (prev.Is("UNION") || prev.Is("ALL") || prev.Is("EXCEPT") || prev.Is("INTERSECT"))) { }
@@ -325,7 +325,7 @@ public static class Parser
                 if (x.IsSym(";") || (stop != null && x.IsSym(stop))) break;
                 if (x.Is("CASE")) cases++;
                 else if (x.Is("END") && cases > 0) cases--;
-                else if (x.Kind == K.Word && Starts.Contains(x.U) && i > start) break;
+                else if (cases == 0 && x.Kind == K.Word && Starts.Contains(x.U) && i > start) break;
             }
             i++;
         }
@@ -650,6 +650,7 @@ public sealed class Session : IDisposable
 
     SqliteCommand Command(string sql, Dictionary<string, object> ps)
     {
+        Server.Log(sql);
         var cmd = conn.CreateCommand();
         cmd.CommandText = sql;
         if (ps != null) foreach (var p in ps) cmd.Parameters.AddWithValue(p.Key, p.Value ?? DBNull.Value);

@@ -17,6 +17,11 @@ public sealed class Server
     readonly ConcurrentDictionary<string, HashSet<string>> stringColumns = new(StringComparer.OrdinalIgnoreCase);
     public static readonly HashSet<string> SystemProcNames = new(StringComparer.OrdinalIgnoreCase) { "sp_attach_db", "sp_addlogin", "sp_changedbowner", "sp_password" };
 
+    static readonly bool trace = Environment.GetEnvironmentVariable("SQLSERVER_TRACE") == "1";
+
+    /// <summary>With SQLSERVER_TRACE=1, every statement handed to SQLite is written to standard error.</summary>
+    public static void Log(string sql) { if (trace) Console.Error.WriteLine(sql); }
+
     public Server(string dataDir)
     {
         DataDir = Path.GetFullPath(dataDir);

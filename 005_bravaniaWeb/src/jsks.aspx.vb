@@ -154,7 +154,7 @@ Public Class ExamPaperPage
 						Dim Cookie As New System.Web.HttpCookie("error")
 						Cookie.Value = _localResources.GetString("ioerror")
 						Response.Cookies.Add(Cookie)
-						Response.Redirect("error.aspx")
+						Response.Redirect("../error.aspx")
 					End If
 				End If
 			End If

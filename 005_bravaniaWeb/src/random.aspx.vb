@@ -54,13 +54,13 @@ Inherits PageBase
         Dim them_mode As String = Request.Form("mode")
         If them_mode = Nothing Then
             Response.Cookies("error").Value = LocalStrings.GetString("sjbwz")
-            Response.Redirect("error.aspx")
+            Response.Redirect("../error.aspx")
             Exit Sub
         End If
         Dim the_mode() As String = Split(them_mode, ",")
         If the_mode Is Nothing Then
             Response.Cookies("error").Value = LocalStrings.GetString("sjbwz")
-            Response.Redirect("error.aspx")
+            Response.Redirect("../error.aspx")
             Exit Sub
         End If
 

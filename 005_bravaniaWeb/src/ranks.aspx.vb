@@ -90,7 +90,7 @@ Inherits PageBase
             End If
 
         Else
-            Response.Redirect("Default.aspx")
+            Response.Redirect("../Default.aspx")
         End If
 
     End Sub
@@ -112,7 +112,7 @@ Inherits PageBase
             If dblKsdh = "" Or (InStr(dblKsdh, "/") <> 0) Or (InStr(dblKsdh, "\") <> 0) Or (InStr(dblKsdh, ".") <> 0) Then
                 dblErr.Value = LocalStrings.GetString("ksdh")
                 Response.Cookies.Add(dblErr)
-                Response.Redirect("error.aspx", True)
+                Response.Redirect("../error.aspx", True)
             Else
 
                 Dim kssj As Date
@@ -123,13 +123,13 @@ Inherits PageBase
                 Catch ex As System.InvalidCastException
                     dblErr.Value = LocalStrings.GetString("srrq")
                     Response.Cookies.Add(dblErr)
-                    Response.Redirect("error.aspx", True)
+                    Response.Redirect("../error.aspx", True)
                     Exit Sub
                 End Try
                 If kssj < Now Then
                     dblErr.Value = LocalStrings.GetString("kksj")
                     Response.Cookies.Add(dblErr)
-                    Response.Redirect("error.aspx", True)
+                    Response.Redirect("../error.aspx", True)
                 Else
 
 
@@ -139,7 +139,7 @@ Inherits PageBase
                     If dblKskssj = 0 Then
                         dblErr.Value = LocalStrings.GetString("kssj")
                         Response.Cookies.Add(dblErr)
-                        Response.Redirect("error.aspx", True)
+                        Response.Redirect("../error.aspx", True)
                         Exit Sub
                     End If
 
@@ -160,7 +160,7 @@ Inherits PageBase
                     ' If this fails, nothing is written to disk.
                     If Not paper_wt.Newexam(paper_local, paper_id, dblKsdh, paper_user, CLng(Customer.Tables("Users").Rows(0).Item("dwid").ToString), kssj, dblKskssj, dblUser, SqlContenet, strKh1, strKh2, strSjly) Then
                         Response.Cookies("error").Value = LocalStrings.GetString("kscz")
-                        Response.Redirect("error.aspx")
+                        Response.Redirect("../error.aspx")
 
                     Else
                         Lblyx.Text = CStr(paper_id)
@@ -194,7 +194,7 @@ Inherits PageBase
                             Dim ex As New vb.examrule
                             ex.delexam(Application("paper_path").ToString(), SqlContenet, paper_user, dblKsdh, Server.MapPath("."))
                             Response.Cookies("error").Value = LocalStrings.GetString("ioerror")
-                            Response.Redirect("error.aspx")
+                            Response.Redirect("../error.aspx")
                             Response.Write("<script language='javascript'>alert('Fail')</script>")
                             Exit Sub
                         End Try

@@ -225,6 +225,7 @@ aaa:
         cmd.Parameters("@userid").Value = student
 
         cmd.Parameters.Add("@points", SqlDbType.Decimal, 5)
+        cmd.Parameters("@points").Precision = 5
         cmd.Parameters("@points").Scale = 2
         cmd.Parameters("@points").Direction = ParameterDirection.Input
         cmd.Parameters("@points").Value = totalpoint
@@ -2111,7 +2112,7 @@ In_stem:
             For i = 0 To stucount
                 student = CStr(students(i))
                 Try
-                    keydoc.Load("c:\exam_paper\" & keypath & "\" & student & ".xml")
+                    keydoc.Load(paperPath & keypath & "\" & student & ".xml")
                 Catch ex As IOException
                     Exit For
                 End Try

@@ -1,0 +1,136 @@
+Imports System.Text.RegularExpressions
+Imports System.Xml
+Imports System.Xml.Xsl
+Imports Xunit
+
+' Sitting an exam, handing it in, and random exams, through the site as run.sh starts it.
+Public Class SittingTests
+
+    ' The answers as exam.js sends them: each character c as 65535 - c.
+    Private Shared Function Encoded(ByVal text As String) As String
+        Dim codes As New List(Of String)
+        For Each c As Char In text
+            codes.Add(CStr(65535 - AscW(c)))
+        Next
+        Return String.Join(",", codes)
+    End Function
+
+    ' The points of the key file's questions answered as given.
+    Private Shared Function ScoreOf(ByVal keyFile As String, ByVal answers As Dictionary(Of String, String)) As Single
+        Dim key As New XmlDocument()
+        key.Load(keyFile)
+        Dim total As Single = 0
+        For Each question As XmlElement In key.SelectNodes("//TestQuestion")
+            Dim serial As String = question("QuestionSerial").InnerText
+            If answers.ContainsKey(serial) AndAlso answers(serial) = question("Key").InnerXml Then total += CSng(question("Key").GetAttribute("Point"))
+        Next
+        Return total
+    End Function
+
+    Private Shared Function Candidate() As Site
+        Dim browser As Site = Site.SignedIn("stu1", "pw")
+        Return browser
+    End Function
+
+    <Fact>
+    Public Sub ACandidateSitsAnExamSavesADraftAndHandsIn()
+        Dim manager As Site = ExamTests.Manager()
+        Dim paper As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM exam_paper").ToString()
+        Db.Execute(Db.Bravania, "INSERT tt3 (sjid, timu, da) VALUES (" & paper & ", N'水是湿的', 1)")
+        Dim right As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt0 WHERE sjid = " & paper).ToString()
+        Dim wrong As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt3").ToString()
+        Db.Execute(Db.Bravania, "UPDATE exam_paper SET sjjg = '<paper><main><theme class=""0"" explation=""单选""><test id=""" & right & """ point=""5"" /></theme><theme class=""3"" explation=""判断""><test id=""" & wrong & """ point=""2"" /></theme></main></paper>' WHERE id = " & paper)
+        ExamTests.Schedule(manager, "S1")
+        Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = 'S1'")
+
+        Dim browser As Site = Candidate()
+        Dim list As String = browser.GetPage("/secure/cjks.aspx")
+        Dim start As String = Regex.Match(list, "__doPostBack\(&#39;(DataGrid1\$ctl\d+\$ctl\d+)&#39;,&#39;&#39;\)"">开始考试</a></td><td>S1<").Groups(1).Value
+        Dim xml As String = browser.Post("/secure/cjks.aspx", "__EVENTTARGET", start)
+        Assert.Equal("/secure/jxks.aspx", browser.Url)
+        Assert.Contains("exam.start('cdef')", xml)
+        Assert.Contains("<EndTime>", browser.GetPage("/secure/countdown.aspx"))
+        Dim keypath As String = Regex.Match(xml, "name=""_keyp"" value=""([^""]*)""").Groups(1).Value
+
+        browser.Post("/secure/submit.aspx?op=sv", "_keyp", keypath, "a" & right, "b")
+        Assert.Equal("/secure/jxks.aspx", browser.Url)
+        Assert.True(IO.File.Exists(ExamTests.Folder & keypath.Replace("\", "/") & "/stu1.xml"))
+
+        Dim answers As New Dictionary(Of String, String) From {{"a" & right, "a"}, {"d" & wrong, Encoded("False")}}
+        browser.Post("/secure/submit.aspx?op=sm", "_keyp", keypath, "a" & right, answers("a" & right), "d" & wrong, answers("d" & wrong))
+        Dim score As Single = ScoreOf(ExamTests.Folder & "S1.kml", answers)
+        Assert.Equal(score, CSng(Db.Scalar(Db.Bravania, "SELECT cj FROM chengji WHERE examid = 'S1' AND ksid = 'stu1'")))
+        Assert.Equal("您的客观题成绩是" & score & "分", browser.Cookies("error"))
+    End Sub
+
+    <Fact>
+    Public Sub TheExamStylesheetTurnsThePaperIntoTheAnswerForm()
+        Dim paper As New XmlDocument()
+        paper.LoadXml("<paper><title>T</title><keypath>stukey\1</keypath><main><theme class=""0"" explation=""单选""><test id=""7"" point=""5""><describe><content>一加一</content><contenta>2</contenta><contentb>3</contentb><contentc></contentc></describe></test></theme>" &
+                      "<theme class=""1"" explation=""多选""><test id=""8"" point=""2""><describe><content>偶数</content><contenta>2</contenta><contentb>4</contentb></describe></test></theme>" &
+                      "<theme class=""2"" explation=""填空""><test id=""9"" point=""1""><describe><content>(&lt;input name='c9_1' class='sjtk' type='text' /&gt;)是首都</content></describe></test></theme></main></paper>")
+        Dim transform As New XslCompiledTransform()
+        transform.Load(IO.Path.Combine(Db.Root, "005_bravaniaWeb", "src", "examroot", "css", "4.xsl"))
+        Dim html As New IO.StringWriter()
+        transform.Transform(paper, Nothing, html)
+        Dim form As String = html.ToString()
+        Assert.Contains("name=""_keyp"" value=""stukey\1""", form)
+        Assert.Contains("name=""a7"" value=""a""", form)
+        Assert.DoesNotContain("value=""c""", form)
+        Assert.Contains("name=""b8"" class=""letters""", form)
+        Assert.Contains("name='c9_1'", form)
+        Assert.Contains("exam.start('cdef')", form)
+    End Sub
+
+    <Fact>
+    Public Sub ARandomExamIsPlannedAndEachCandidateSitsTheirOwnPaper()
+        Dim manager As Site = ExamTests.Manager()
+        Db.Execute(Db.Bravania, "INSERT t0 (kemu, timu, a, b, da, mink, maxk) VALUES (31, N'随机题', '1', '2', 'b', 1, 2)")
+        Db.Execute(Db.Bravania, "DELETE FROM exam WHERE dh = 'R1'")
+        Db.Execute(Db.Bravania, "DELETE FROM chengji WHERE examid = 'R1'")
+        manager.GetPage("/secure/ranks.aspx")
+        manager.Post("/secure/ranks.aspx", "examid", "R1", "ranxml", "<random subject='31'><item mode='0' mink='1' maxk='2' total='1' difficulty='-1' source='3' /></random>",
+                     "StartTimeBox", DateTime.Now.AddDays(1).ToString("yyyy-MM-dd HH:mm"), "TextBoxkssj", "30", "btnsave", "安排考试")
+        Assert.True(IO.File.Exists(ExamTests.Folder & ".R1/R1.ran"))
+        Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = 'R1'")
+
+        Dim browser As Site = Candidate()
+        browser.Cookies("examid") = "R1"
+        Dim xml As String = browser.GetPage("/secure/jxks.aspx")
+        Assert.Contains("exam.start('abcdef')", xml)
+        Dim question As String = Regex.Match(xml, "name=""a(\d+)""").Groups(1).Value
+        browser.Post("/secure/submit.aspx?op=sm", "a" & question, Encoded("b"))
+        Assert.Equal(3.0F, CSng(Db.Scalar(Db.Bravania, "SELECT cj FROM chengji WHERE examid = 'R1' AND ksid = 'stu1'")))
+    End Sub
+
+    <Fact>
+    Public Sub ARandomPracticePaperIsMadeForACourse()
+        Dim browser As Site = ExamTests.Manager()
+        Db.Execute(Db.Bravania, "INSERT t0 (kemu, timu, a, b, da, mink, maxk) VALUES (32, N'练习题', '1', '2', 'a', 1, 2)")
+        browser.GetPage("/secure/random.aspx?id=32")
+        Dim xml As String = browser.Post("/secure/random.aspx?id=32", "mode", "0", "Ddlnd0", "-1", "mink0", "1", "maxk0", "2", "total0", "1", "source0", "2", "Button1", "生成练习")
+        Assert.Contains("r4.xsl", xml)
+        Assert.Contains("练习题", xml)
+        browser.GetPage("/secure/random.aspx?id=32")
+        browser.Post("/secure/random.aspx?id=32", "Button1", "生成练习")
+        Assert.Equal("/error.aspx", browser.Url)
+        Assert.Contains("数据不完整", browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub ExamsThatAreNotOpenOrHaveNoPaperAreRefusedAndArchivesReviewed()
+        Dim manager As Site = ExamTests.Manager()
+        ExamTests.Schedule(manager, "S2")
+        Dim browser As Site = Candidate()
+        browser.Cookies("examid") = "S2"
+        Assert.Contains("考试时间未到", browser.GetPage("/secure/jxks.aspx"))
+        Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = 'S2'")
+        IO.File.Delete(ExamTests.Folder & "S2.xml")
+        Assert.Contains("试卷文件找不到", browser.GetPage("/secure/jxks.aspx"))
+        Assert.Contains("无权查看", browser.GetPage("/secure/paperpath.aspx?ei=S2"))
+        Db.Execute(Db.Bravania, "UPDATE exam SET path = '32\2026\S2_ksman20261' WHERE dh = 'S2'")
+        browser.GetPage("/secure/paperpath.aspx?ei=S2")
+        Assert.Equal("/exercise/32/2026/S2_ksman20261.xml", Uri.UnescapeDataString(browser.Url).Replace("\", "/"))
+    End Sub
+
+End Class

@@ -25,6 +25,7 @@ Public Class SignInTests
     <Fact>
     Public Sub AWrongPasswordStaysOnTheLogOnPageAndTheMenuIsAVisitors()
         AddUser("kc2", "pw1")
+        Site.EnsureSignInLeft()
         Dim browser As New Site()
         browser.SignIn("kc2", "nope")
         Assert.Equal("/secure/logon.aspx", browser.Url)

@@ -31,9 +31,14 @@ Public Class Site
         signIns = 10
     End Sub
 
+    ' Restarts the site when its ten sign-ins are used up, so that the next attempt is not refused.
+    Public Shared Sub EnsureSignInLeft()
+        If signIns >= 10 Then Restart()
+    End Sub
+
     ' Signs in through the log-on page, restarting the site first when its ten sign-ins are used up.
     Public Shared Function SignedIn(ByVal user As String, ByVal password As String) As Site
-        If signIns >= 10 Then Restart()
+        EnsureSignInLeft()
         Dim browser As New Site()
         browser.SignIn(user, password)
         If browser.Url.EndsWith("/Default.aspx") Then signIns += 1
@@ -67,7 +72,7 @@ Public Class Site
         Dim request As HttpWebRequest = CType(WebRequest.Create(Address & path), HttpWebRequest)
         request.Method = "POST"
         request.ContentType = "application/x-www-form-urlencoded"
-        Dim bytes() As Byte = Encoding.ASCII.GetBytes(body.ToString())
+        Dim bytes() As Byte = Encoding.ASCII.GetBytes(body.ToString().TrimEnd("&"c))
         request.Headers.Add("Accept-Language", "zh-CN")
         AddCookies(request)
         Using stream As Stream = request.GetRequestStream()

@@ -32,7 +32,7 @@ Public Class checkedpaper
         cp = p.LoadCheckedPaper(strExamId, strGroupNo)
         p = Nothing
 
-        strChecked = cp.Tables("CheckedPaper").Rows(intNo)("UserId")
+        If intNo < cp.Tables("CheckedPaper").Rows.Count Then strChecked = cp.Tables("CheckedPaper").Rows(intNo)("UserId")
         If strChecked Is Nothing Then
             '没有可供评阅的试卷或处于其他老师已经选择但还没有完全回答的状态。
             Response.Cookies("checkedPaper").Value = Nothing

@@ -10,9 +10,10 @@ Public Class CheckedPapers
         Return Db.ExecuteRows(checkedPaper.Tables(CheckedPaperData.CHECKEDPAPER_TABLE), "UPDATE CheckedPaper SET Finished = @Finished WHERE ExamId = @ExamId AND UserId = @UserId AND GroupNo = @GroupNo")
     End Function
 
+    ' The papers that the group has still to mark.
     Public Function LoadCheckedPaper(ByVal examId As String, ByVal groupNo As Integer) As CheckedPaperData
         Dim data As New CheckedPaperData
-        Db.Fill(data, CheckedPaperData.CHECKEDPAPER_TABLE, "SELECT ExamId, UserId, GroupNo, Finished FROM CheckedPaper WHERE ExamId = @examId AND GroupNo = @groupNo", "@examId", examId, "@groupNo", groupNo)
+        Db.Fill(data, CheckedPaperData.CHECKEDPAPER_TABLE, "SELECT ExamId, UserId, GroupNo, Finished FROM CheckedPaper WHERE ExamId = @examId AND GroupNo = @groupNo AND Finished = 0 ORDER BY UserId", "@examId", examId, "@groupNo", groupNo)
         Return data
     End Function
 

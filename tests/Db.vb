@@ -1,3 +1,4 @@
+Imports System.Collections.Generic
 Imports System.Configuration.Install
 Imports System.Data.SqlClient
 Imports System.IO
@@ -36,6 +37,15 @@ Public Module Db
         doc.LoadXml("<bravaniaConfiguration><add key=""bravania.DataAccess.ConnectionString"" value=""" & Security.SecurityElement.Escape(Bravania) & """ /></bravaniaConfiguration>")
         Call New bravania.Common.bravaniaConfiguration().Create(Nothing, Nothing, doc.DocumentElement)
     End Sub
+
+    ' An answer as exam.js sends it and the key file holds it: each character c as 65535 - c.
+    Public Function Encoded(ByVal text As String) As String
+        Dim codes As New List(Of String)
+        For Each c As Char In text
+            codes.Add(CStr(65535 - AscW(c)))
+        Next
+        Return String.Join(",", codes)
+    End Function
 
     Public Function Scalar(ByVal connection As String, ByVal sql As String) As Object
         Using cn As New SqlConnection(connection)

@@ -4,14 +4,6 @@ Imports Xunit
 ' Marking: checker groups and the subjective answers, through the site as run.sh starts it.
 Public Class MarkingTests
 
-    Private Shared Function Encoded(ByVal text As String) As String
-        Dim codes As New List(Of String)
-        For Each c As Char In text
-            codes.Add(CStr(65535 - AscW(c)))
-        Next
-        Return String.Join(",", codes)
-    End Function
-
     <Fact>
     Public Sub GroupsAreAssignedAndAPaperIsMarkedIntoTheCandidatesScore()
         Dim owner As Site = ExamTests.Manager()

@@ -6,15 +6,6 @@ Imports Xunit
 ' Sitting an exam, handing it in, and random exams, through the site as run.sh starts it.
 Public Class SittingTests
 
-    ' The answers as exam.js sends them: each character c as 65535 - c.
-    Private Shared Function Encoded(ByVal text As String) As String
-        Dim codes As New List(Of String)
-        For Each c As Char In text
-            codes.Add(CStr(65535 - AscW(c)))
-        Next
-        Return String.Join(",", codes)
-    End Function
-
     ' The points of the key file's questions answered as given.
     Private Shared Function ScoreOf(ByVal keyFile As String, ByVal answers As Dictionary(Of String, String)) As Single
         Dim key As New XmlDocument()

@@ -50,6 +50,7 @@ Public Class epaperlist
 
 
                     If Microsoft.VisualBasic.Right(fl, 4) = ".xml" Then
+                        fl = fl.Replace("/", "\")
                         Dim loc As Short = InStr(fl, "\")
                         While (loc <> 0)
                             fl = Microsoft.VisualBasic.Mid(fl, loc + 1)
@@ -81,11 +82,11 @@ Public Class epaperlist
     End Sub
 
     Private Function IsInsideFolder(ByVal basePath As String, ByVal fullPath As String) As Boolean
-        Dim root As String = System.IO.Path.GetFullPath(basePath)
+        Dim root As String = System.IO.Path.GetFullPath(basePath.Replace("\"c, System.IO.Path.DirectorySeparatorChar))
         If Not root.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()) Then
             root &= System.IO.Path.DirectorySeparatorChar.ToString()
         End If
-        Dim target As String = System.IO.Path.GetFullPath(fullPath)
+        Dim target As String = System.IO.Path.GetFullPath(fullPath.Replace("\"c, System.IO.Path.DirectorySeparatorChar))
         If target.Length < root.Length Then
             Return False
         End If

@@ -1,0 +1,7 @@
+<%@ Page Language="C#" Inherits="bravania.Web.epaperlist" %>
+<html>
+<head><title>自测试卷</title></head>
+<body>
+<asp:Label id="Lblmu" runat="server" />
+</body>
+</html>

@@ -6,18 +6,9 @@ Imports System.Configuration
 ' its value does not parse.
 Public Class ApplicationConfiguration
 
-    Private Shared fieldAppRoot As String
-
-    Public Shared ReadOnly Property AppRoot() As String
-        Get
-            Return fieldAppRoot
-        End Get
-    End Property
-
-    ' Called once when the site starts: keeps its physical path and loads the bravaniaConfiguration
-    ' section, whose handler sets the connection string and page settings.
+    ' Called once when the site starts: loads the bravaniaConfiguration section, whose handler sets the
+    ' connection string and page settings.
     Public Shared Sub OnApplicationStart(ByVal appPhysicalPath As String)
-        fieldAppRoot = appPhysicalPath
         ConfigurationManager.GetSection("bravaniaConfiguration")
     End Sub
 

@@ -714,8 +714,8 @@ public sealed class Session : IDisposable
             else if (i == 0 && x.Is("DELETE") && !t[1].Is("FROM")) o = "DELETE FROM";
             else if (x.Is("TOP"))
             {
-                if (t[i + 1].IsSym("(")) { tops.Push((depth, Literal(t[i + 2], vars, ps))); i += 3; }
-                else { tops.Push((depth, Literal(t[i + 1], vars, ps))); i += 1; }
+                if (t[i + 1].IsSym("(")) { tops.Push((depth, Literal(t[i + 2], vars))); i += 3; }
+                else { tops.Push((depth, Literal(t[i + 1], vars))); i += 1; }
                 continue;
             }
             else if (x.IsSym("("))
@@ -768,7 +768,7 @@ public sealed class Session : IDisposable
         return (sb.ToString(), ps);
     }
 
-    string Literal(Tok x, Dictionary<string, Var> vars, Dictionary<string, object> ps)
+    string Literal(Tok x, Dictionary<string, Var> vars)
     {
         if (x.Kind == K.Var) { var v = Lookup(vars, x.Text); return Convert.ToString(v.Value, CultureInfo.InvariantCulture); }
         return x.Text;

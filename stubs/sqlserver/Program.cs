@@ -6,7 +6,6 @@
 //   dotnet run --project stubs/sqlserver -- DATA_DIR                 serve the databases in DATA_DIR
 //   dotnet run --project stubs/sqlserver -- DATA_DIR --script DB F   run the GO-separated T-SQL file F in DB
 //                                                                    (a name, or a path such as c:\sql\x.mdf)
-//   dotnet run --project stubs/sqlserver -- DATA_DIR --stop-after N  serve, and stop by itself after N seconds
 //
 // Integrated security: Mono's client sends an NTLM token (SPNEGO-wrapped or bare, made by gss-ntlmssp from
 // the NTLM_USER_FILE in stubs/); the stand-in answers with a challenge and accepts the user the client
@@ -17,15 +16,13 @@ using System.Text;
 using SqlServerStandIn;
 
 Encoding.RegisterProvider(CodePagesEncodingProvider.Instance);
-if (args.Length == 0) { Console.Error.WriteLine("usage: sqlserver DATA_DIR [--script DB FILE | --stop-after SECONDS]"); return 2; }
+if (args.Length == 0) { Console.Error.WriteLine("usage: sqlserver DATA_DIR [--script DB FILE]"); return 2; }
 var server = new Server(args[0]);
 if (args.Length >= 4 && args[1] == "--script") return server.RunScript(args[2], args[3]) == 0 ? 0 : 1;
 int port = int.TryParse(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), out var p) ? p : 1433;
 var listener = new TcpListener(IPAddress.Loopback, port);
 listener.Start();
 Console.WriteLine($"SQL Server stand-in listening on 127.0.0.1:{port}, data in {server.DataDir}");
-if (args.Length >= 3 && args[1] == "--stop-after")
-    _ = Task.Delay(TimeSpan.FromSeconds(double.Parse(args[2]))).ContinueWith(_ => Environment.Exit(0));
 while (true)
 {
     var client = await listener.AcceptTcpClientAsync();

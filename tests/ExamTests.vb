@@ -95,17 +95,20 @@ Public Class ExamTests
     <Fact>
     Public Sub AnEndedExamIsArchivedItsScoresOpenedAndItsKeyAndPaperServed()
         Dim browser As Site = Manager()
-        ' A paper whose only section is empty: no question of it can be left out by the clock.
-        Db.Execute(Db.Bravania, "UPDATE exam_paper SET sjjg = '<paper><main><theme class=""0"" explation=""单选"" /></main></paper>' WHERE id = " & paper)
-        Schedule(browser, "E5")
+        ' The clock leaves a question out now and then (writefile.paperxml): schedule until it is in.
+        Do
+            Schedule(browser, "E5")
+        Loop Until IO.File.ReadAllText(Folder & "E5.kml").Contains("QuestionSerial")
+        Db.Execute(Db.Bravania, "DELETE FROM t0 WHERE kemu = 1 AND timu = N'一加一'")
         Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00', jssj = '2000-01-01 09:00' WHERE dh = 'E5'")
         Db.Execute(Db.Bravania, "UPDATE chengji SET cj = 5, jiaojuan = 1 WHERE examid = 'E5' AND ksid = 'stu1'")
-        Assert.Contains("<GradeRule", browser.GetPage("/secure/examkey.aspx?id=E5"))
+        Assert.Contains("<QuestionSerial>", browser.GetPage("/secure/examkey.aspx?id=E5"))
         Assert.Contains("<keypath>stukey", browser.GetPage("/secure/paper.aspx?id=E5"))
         browser.Post("/secure/jsks.aspx", "__EVENTTARGET", Grid(browser, "/secure/jsks.aspx", "E5", 1))
         Assert.Equal("/ckcj.aspx", browser.Url)
         Dim archive As String = CStr(Db.Scalar(Db.Bravania, "SELECT path FROM exam WHERE dh = 'E5'"))
         Assert.True(IO.File.Exists(IO.Path.Combine(Db.Root, "005_bravaniaWeb", "src", "exercise", archive.Replace("\", "/") & ".xml")))
+        Assert.Equal(1, CInt(Db.Scalar(Db.Bravania, "SELECT zrenshu FROM t0 WHERE kemu = 1 AND timu = N'一加一'")))
         browser.Post("/secure/jsks.aspx", "__EVENTTARGET", Grid(browser, "/secure/jsks.aspx", "E5", 2))
         Assert.Equal(0, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM exam WHERE dh = 'E5'")))
     End Sub

@@ -25,11 +25,7 @@ Public Class smses
     End Function
 
     Public Function setSmsRead(ByVal sms As DataSet) As Boolean
-        Dim row As DataRow
-        For Each row In sms.Tables(SmsData.SMSES_TABLE).Rows
-            Db.Execute("UPDATE sms SET ifRead = @ifRead WHERE id = @id", "@ifRead", row("ifRead"), "@id", row("id"))
-        Next
-        Return True
+        Return Db.ExecuteRows(sms.Tables(SmsData.SMSES_TABLE), "UPDATE sms SET ifRead = @ifRead WHERE id = @id")
     End Function
 
 End Class

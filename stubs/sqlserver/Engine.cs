@@ -121,10 +121,9 @@ public static class Parser
             if (t[i].IsSym(";")) { i++; continue; }
             if (t[i].Is("CREATE") && i + 1 < t.Count && (t[i + 1].Is("PROCEDURE") || t[i + 1].Is("PROC")))
             {
-                int start = i; i += 2;
-                string name = ObjectName(t, ref i);
-                list.Add(new CreateProcStmt { Name = name, Text = text });
-                _ = start; i = t.Count; continue;
+                i += 2;
+                list.Add(new CreateProcStmt { Name = ObjectName(t, ref i), Text = text });
+                i = t.Count; continue;
             }
             list.Add(ParseStmt(t, ref i));
         }

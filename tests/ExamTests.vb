@@ -7,8 +7,10 @@ Public Class ExamTests
     Public Const Folder As String = "/tmp/bravania/exam_paper/"
     Private Shared paper As String
 
-    ' An exam manager of unit 301 with two candidates, and a paper of one single-choice question.
+    ' An exam manager of unit 301 with two candidates, and a paper of one single-choice question; a
+    ' candidate can sign in after the manager without a restart.
     Public Shared Function Manager() As Site
+        Site.EnsureSignInLeft(2)
         Db.UseBravania()
         Dim pw As String = Global.bravania.Common.Security.EncryptPassword("pw", "md5")
         Db.Execute(Db.Bravania, "DELETE FROM dw WHERE id = 301")

@@ -6,6 +6,7 @@ Public Class MarkingTests
 
     <Fact>
     Public Sub GroupsAreAssignedAndAPaperIsMarkedIntoTheCandidatesScore()
+        Site.EnsureSignInLeft(3)
         Dim owner As Site = ExamTests.Manager()
         Dim paper As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM exam_paper").ToString()
         Db.Execute(Db.Bravania, "INSERT tt4 (sjid, timu, da) VALUES (" & paper & ", N'植物如何制造养分', N'光合作用')")

@@ -31,9 +31,10 @@ Public Class Site
         signIns = 10
     End Sub
 
-    ' Restarts the site when its ten sign-ins are used up, so that the next attempt is not refused.
-    Public Shared Sub EnsureSignInLeft()
-        If signIns >= 10 Then Restart()
+    ' Restarts the site when fewer than count of its ten sign-ins are left, so that none of the next
+    ' attempts is refused and no session of a test ends with a restart halfway.
+    Public Shared Sub EnsureSignInLeft(Optional ByVal count As Integer = 1)
+        If signIns + count > 10 Then Restart()
     End Sub
 
     ' Signs in through the log-on page, restarting the site first when its ten sign-ins are used up.

@@ -7,8 +7,9 @@ Public Class ExamTests
     Public Const Folder As String = "/tmp/bravania/exam_paper/"
     Private Shared paper As String
 
-    ' An exam manager of unit 301 with two candidates, and a paper of one single-choice question; a
-    ' candidate can sign in after the manager without a restart.
+    ' An exam manager of unit 301 with two candidates, and a paper of a single-choice (5 points, key a), a
+    ' multiple-choice (3 points, key ac) and a true/false question (2 points, key True); a candidate can
+    ' sign in after the manager without a restart.
     Public Shared Function Manager() As Site
         Site.EnsureSignInLeft(2)
         Db.UseBravania()
@@ -22,8 +23,13 @@ Public Class ExamTests
         Db.Execute(Db.Bravania, "INSERT exam_paper (biaoti, zz, kcid, mink, maxk, sjjg) VALUES (N'考卷" & DateTime.Now.Ticks & "', 'ksman', 1, 1, 2, '<paper><main></main></paper>')")
         paper = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM exam_paper").ToString()
         Db.Execute(Db.Bravania, "INSERT tt0 (sjid, timu, a, b, c, d, e, f, da) VALUES (" & paper & ", N'一加一', '2', '3', '', '', '', '', 'a')")
-        Dim question As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt0").ToString()
-        Db.Execute(Db.Bravania, "UPDATE exam_paper SET sjjg = '<paper><main><theme class=""0"" explation=""单选""><test id=""" & question & """ point=""5"" /></theme></main></paper>' WHERE id = " & paper)
+        Db.Execute(Db.Bravania, "INSERT tt1 (sjid, timu, a, b, c, d, e, f, da) VALUES (" & paper & ", N'偶数', '2', '3', '4', '', '', '', 'ac')")
+        Db.Execute(Db.Bravania, "INSERT tt3 (sjid, timu, da) VALUES (" & paper & ", N'水是湿的', 1)")
+        Dim sjjg As String = "<paper><main>"
+        For Each question As String() In {New String() {"0", "单选", "5"}, New String() {"1", "多选", "3"}, New String() {"3", "判断", "2"}}
+            sjjg &= "<theme class=""" & question(0) & """ explation=""" & question(1) & """><test id=""" & Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt" & question(0)).ToString() & """ point=""" & question(2) & """ /></theme>"
+        Next
+        Db.Execute(Db.Bravania, "UPDATE exam_paper SET sjjg = N'" & sjjg & "</main></paper>' WHERE id = " & paper)
         Return Site.SignedIn("ksman", "pw")
     End Function
 
@@ -56,7 +62,12 @@ Public Class ExamTests
         Assert.Contains("操作成功", browser.Page)
         Assert.Contains(">2<", browser.Page)
         Assert.True(IO.File.Exists(Folder & "E1.xml"))
-        Assert.True(IO.File.Exists(Folder & "E1.kml"))
+        Assert.Equal(3, Regex.Matches(IO.File.ReadAllText(Folder & "E1.xml"), "<describe>").Count)
+        Dim keys As String = ""
+        For Each key As Match In Regex.Matches(IO.File.ReadAllText(Folder & "E1.kml"), "<QuestionSerial>(\w)\d+</QuestionSerial><Key Point=""(\d+)""")
+            keys &= key.Groups(1).Value & key.Groups(2).Value & " "
+        Next
+        Assert.Equal("a5 b3 d2 ", keys)
         Assert.Equal(2, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM chengji WHERE examid = 'E1'")))
         Dim start As DateTime = DateTime.Today.AddDays(3).AddHours(9)
         ChangeTimes(browser, "/secure/ddzz.aspx", "E1", start, start.AddHours(2))
@@ -97,22 +108,24 @@ Public Class ExamTests
     <Fact>
     Public Sub AnEndedExamIsArchivedItsScoresOpenedAndItsKeyAndPaperServed()
         Dim browser As Site = Manager()
-        ' The clock leaves a question out now and then (writefile.paperxml): schedule until it is in.
-        Do
-            Schedule(browser, "E5")
-        Loop Until IO.File.ReadAllText(Folder & "E5.kml").Contains("QuestionSerial")
+        Schedule(browser, "E5")
         Db.Execute(Db.Bravania, "DELETE FROM t0 WHERE kemu = 1 AND timu = N'一加一'")
         Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00', jssj = '2000-01-01 09:00' WHERE dh = 'E5'")
-        Db.Execute(Db.Bravania, "UPDATE chengji SET cj = 5, jiaojuan = 1 WHERE examid = 'E5' AND ksid = 'stu1'")
+        ' stu1 never answered; stu2 saved a draft with the single-choice question right and never handed in.
+        Dim keypath As String = Folder & Regex.Match(IO.File.ReadAllText(Folder & "E5.xml"), "<keypath>([^<]*)<").Groups(1).Value.Replace("\", "/")
+        IO.Directory.CreateDirectory(keypath)
+        IO.File.WriteAllText(keypath & "/stu2.xml", "<KeyList><StuKey Point=""0"" KeyId=""a" & Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt0").ToString() & """>" & Encoded("a") & "</StuKey></KeyList>")
         Assert.Contains("<QuestionSerial>", browser.GetPage("/secure/examkey.aspx?id=E5"))
         Assert.Contains("<keypath>stukey", browser.GetPage("/secure/paper.aspx?id=E5"))
         browser.Post("/secure/jsks.aspx", "__EVENTTARGET", Grid(browser, "/secure/jsks.aspx", "E5", 1))
         Assert.Equal("/ckcj.aspx", browser.Url)
         Dim archive As String = CStr(Db.Scalar(Db.Bravania, "SELECT path FROM exam WHERE dh = 'E5'"))
         Assert.True(IO.File.Exists(IO.Path.Combine(Db.Root, "005_bravaniaWeb", "src", "exercise", archive.Replace("\", "/") & ".xml")))
+        Assert.Equal(5.0F, CSng(Db.Scalar(Db.Bravania, "SELECT cj FROM chengji WHERE examid = 'E5' AND ksid = 'stu2'")))
         Assert.Equal(1, CInt(Db.Scalar(Db.Bravania, "SELECT zrenshu FROM t0 WHERE kemu = 1 AND timu = N'一加一'")))
         browser.Post("/secure/jsks.aspx", "__EVENTTARGET", Grid(browser, "/secure/jsks.aspx", "E5", 2))
         Assert.Equal(0, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM exam WHERE dh = 'E5'")))
+        Assert.False(IO.Directory.Exists(keypath))
     End Sub
 
     <Fact>

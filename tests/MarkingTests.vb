@@ -12,10 +12,7 @@ Public Class MarkingTests
         Db.Execute(Db.Bravania, "INSERT tt4 (sjid, timu, da) VALUES (" & paper & ", N'植物如何制造养分', N'光合作用')")
         Dim essay As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt4").ToString()
         Db.Execute(Db.Bravania, "UPDATE exam_paper SET sjjg = '<paper><main><theme class=""4"" explation=""问答""><test id=""" & essay & """ point=""10"" /></theme></main></paper>' WHERE id = " & paper)
-        ' The clock leaves a question out now and then (writefile.paperxml): schedule until the essay is in.
-        Do
-            ExamTests.Schedule(owner, "M1")
-        Loop Until IO.File.ReadAllText(ExamTests.Folder & "M1.kml").Contains("e" & essay)
+        ExamTests.Schedule(owner, "M1")
         Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = 'M1'")
         Db.Execute(Db.Bravania, "DELETE FROM [user] WHERE id = 'checker1'")
         Db.Execute(Db.Bravania, "INSERT [user] (id, password, dwid, name) VALUES ('checker1', '" & Global.bravania.Common.Security.EncryptPassword("pw", "md5") & "', 301, N'阅卷人')")

@@ -46,7 +46,7 @@ Public Class ScoreTests
     Public Sub AnExportedExercisePaperIsListedByYearAndOpened()
         Dim author As Site = ExamTests.Manager()
         Dim paper As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM exam_paper").ToString()
-        Db.Execute(Db.Bravania, "UPDATE exam_paper SET kcid = 33, biaoti = 'Practice" & paper & "' WHERE id = " & paper)
+        Db.Execute(Db.Bravania, "UPDATE exam_paper SET kcid = 33, biaoti = N'练习" & paper & "' WHERE id = " & paper)
         Dim list As String = author.GetPage("/secure/yysj.aspx")
         Dim row As String = Regex.Match(list, "<td>" & paper & "</td>.*?__doPostBack\(&#39;(DataGrid1\$ctl\d+)\$", RegexOptions.Singleline).Groups(1).Value
         Assert.Contains("操作成功", author.Post("/secure/yysj.aspx", "__EVENTTARGET", row & "$ctl01"))
@@ -54,9 +54,11 @@ Public Class ScoreTests
         Dim visitor As New Site()
         Assert.Contains("exlist.aspx", visitor.GetPage("/lianxi.htm"))
         Assert.Contains("epaperlist.aspx?id=33%5c" & year & ">" & year & "年</a>", visitor.GetPage("/exlist.aspx?id=33"))
-        Dim link As String = Regex.Match(visitor.GetPage("/epaperlist.aspx?id=33%5c" & year), "<A href =(exercise/[^>]+)>Practice" & paper & "_").Groups(1).Value
+        Dim link As String = Regex.Match(visitor.GetPage("/epaperlist.aspx?id=33%5c" & year), "<A href =(exercise/[^>]+)>练习" & paper & "_").Groups(1).Value
         ' A browser reads the backslash of the link as a slash.
-        Assert.Contains("<title>Practice" & paper & "_", visitor.GetPage("/" & link.Replace("\", "/")))
+        Dim exported As String = visitor.GetPage("/" & link.Replace("\", "/"))
+        Assert.Contains("<title>练习" & paper & "_", exported)
+        Assert.Equal(3, Regex.Matches(exported, "<describe>").Count)
     End Sub
 
 End Class

@@ -6,18 +6,6 @@ Imports Xunit
 ' Sitting an exam, handing it in, and random exams, through the site as run.sh starts it.
 Public Class SittingTests
 
-    ' The points of the key file's questions answered as given.
-    Private Shared Function ScoreOf(ByVal keyFile As String, ByVal answers As Dictionary(Of String, String)) As Single
-        Dim key As New XmlDocument()
-        key.Load(keyFile)
-        Dim total As Single = 0
-        For Each question As XmlElement In key.SelectNodes("//TestQuestion")
-            Dim serial As String = question("QuestionSerial").InnerText
-            If answers.ContainsKey(serial) AndAlso answers(serial) = question("Key").InnerXml Then total += CSng(question("Key").GetAttribute("Point"))
-        Next
-        Return total
-    End Function
-
     Private Shared Function Candidate() As Site
         Dim browser As Site = Site.SignedIn("stu1", "pw")
         Return browser
@@ -25,12 +13,11 @@ Public Class SittingTests
 
     <Fact>
     Public Sub ACandidateSitsAnExamSavesADraftAndHandsIn()
+        Site.EnsureSignInLeft(3)
         Dim manager As Site = ExamTests.Manager()
-        Dim paper As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM exam_paper").ToString()
-        Db.Execute(Db.Bravania, "INSERT tt3 (sjid, timu, da) VALUES (" & paper & ", N'水是湿的', 1)")
-        Dim right As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt0 WHERE sjid = " & paper).ToString()
+        Dim one As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt0").ToString()
+        Dim many As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt1").ToString()
         Dim wrong As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt3").ToString()
-        Db.Execute(Db.Bravania, "UPDATE exam_paper SET sjjg = '<paper><main><theme class=""0"" explation=""单选""><test id=""" & right & """ point=""5"" /></theme><theme class=""3"" explation=""判断""><test id=""" & wrong & """ point=""2"" /></theme></main></paper>' WHERE id = " & paper)
         ExamTests.Schedule(manager, "S1")
         Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = 'S1'")
 
@@ -39,19 +26,25 @@ Public Class SittingTests
         Dim start As String = Regex.Match(list, "__doPostBack\(&#39;(DataGrid1\$ctl\d+\$ctl\d+)&#39;,&#39;&#39;\)"">开始考试</a></td><td>S1<").Groups(1).Value
         Dim xml As String = browser.Post("/secure/cjks.aspx", "__EVENTTARGET", start)
         Assert.Equal("/secure/jxks.aspx", browser.Url)
-        Assert.Contains("exam.start('cdef')", xml)
+        Assert.Contains("exam.start('abcdef')", xml)
         Assert.Contains("<EndTime>", browser.GetPage("/secure/countdown.aspx"))
         Dim keypath As String = Regex.Match(xml, "name=""_keyp"" value=""([^""]*)""").Groups(1).Value
 
-        browser.Post("/secure/submit.aspx?op=sv", "_keyp", keypath, "a" & right, "b")
+        browser.Post("/secure/submit.aspx?op=sv", "_keyp", keypath, "a" & one, Encoded("b"))
         Assert.Equal("/secure/jxks.aspx", browser.Url)
         Assert.True(IO.File.Exists(ExamTests.Folder & keypath.Replace("\", "/") & "/stu1.xml"))
 
-        Dim answers As New Dictionary(Of String, String) From {{"a" & right, "a"}, {"d" & wrong, Encoded("False")}}
-        browser.Post("/secure/submit.aspx?op=sm", "_keyp", keypath, "a" & right, answers("a" & right), "d" & wrong, answers("d" & wrong))
-        Dim score As Single = ScoreOf(ExamTests.Folder & "S1.kml", answers)
-        Assert.Equal(score, CSng(Db.Scalar(Db.Bravania, "SELECT cj FROM chengji WHERE examid = 'S1' AND ksid = 'stu1'")))
-        Assert.Equal("您的客观题成绩是" & score & "分", browser.Cookies("error"))
+        ' The single-choice and multiple-choice answers are right (5 + 3 points), the true/false one wrong.
+        browser.Post("/secure/submit.aspx?op=sm", "_keyp", keypath, "a" & one, Encoded("a"), "b" & many, Encoded("ac"), "d" & wrong, Encoded("False"))
+        Assert.Equal(8.0F, CSng(Db.Scalar(Db.Bravania, "SELECT cj FROM chengji WHERE examid = 'S1' AND ksid = 'stu1'")))
+        Assert.Equal("您的客观题成绩是8分", browser.Cookies("error"))
+        ' Signed in again, the browser still holds the exam's cookie; a second hand-in is refused.
+        browser = Candidate()
+        browser.Cookies("examid") = "S1"
+        browser.GetPage("/secure/jxks.aspx")
+        browser.Post("/secure/submit.aspx?op=sm", "_keyp", keypath, "a" & one, Encoded("a"), "b" & many, Encoded("ac"), "d" & wrong, Encoded("True"))
+        Assert.Contains("暂存成绩出错", browser.Cookies("error"))
+        Assert.Equal(8.0F, CSng(Db.Scalar(Db.Bravania, "SELECT cj FROM chengji WHERE examid = 'S1' AND ksid = 'stu1'")))
     End Sub
 
     <Fact>
@@ -70,7 +63,7 @@ Public Class SittingTests
         Assert.DoesNotContain("value=""c""", form)
         Assert.Contains("name=""b8"" class=""letters""", form)
         Assert.Contains("name='c9_1'", form)
-        Assert.Contains("exam.start('cdef')", form)
+        Assert.Contains("exam.start('abcdef')", form)
     End Sub
 
     <Fact>

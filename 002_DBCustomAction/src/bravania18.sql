@@ -751,7 +751,7 @@ WHERE c.ksid = @userid AND c.jiaojuan = 0 AND e.jssj > GETDATE() ORDER BY e.kksj
 GO
 CREATE PROCEDURE dbo.submit @examid nvarchar(50), @userid nvarchar(20), @jiaojuan bit OUTPUT
 AS
-UPDATE chengji SET jjsj = GETDATE() WHERE examid = @examid AND ksid = @userid
+UPDATE chengji SET jjsj = GETDATE() WHERE examid = @examid AND ksid = @userid AND jiaojuan = 0
 IF @@ROWCOUNT > 0 SET @jiaojuan = 1 ELSE SET @jiaojuan = 0
 GO
 CREATE PROCEDURE dbo.Storepoints @examid nvarchar(50), @userid nvarchar(20), @points decimal(7,2)

@@ -133,7 +133,7 @@ Public Class ExamManagePage
         Dim examid As String = DataGrid2.DataKeys(e.Item.ItemIndex).ToString()
 
         Dim er As New bravania.Web.vb.examrule
-        er.delexam(Application("paper_path").ToString(), SqlContenet, uid, examid, Server.MapPath("."))
+        er.delexam(Application("paper_path").ToString(), SqlContenet, uid, examid, Server.MapPath(".."))
         SqlDataAdapter2.SelectCommand.Parameters("@zz").Value = uid
         SqlDataAdapter2.Fill(DsExam1)
         DataGrid2.DataBind()

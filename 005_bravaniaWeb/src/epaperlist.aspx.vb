@@ -58,7 +58,7 @@ Public Class epaperlist
                         End While
                         newfl = Microsoft.VisualBasic.Left(fl, Len(fl) - 4)
                         Lblmu.Text += "<td>"
-                        Lblmu.Text &= "<A href =exercise/" & path & "/" & Server.UrlEncode(fl) & ">" & newfl & "</a>" + vbCrLf
+                        Lblmu.Text &= "<A href =exercise/" & path & "/" & HttpUtility.UrlEncode(fl, System.Text.Encoding.UTF8) & ">" & newfl & "</a>" + vbCrLf
                         Lblmu.Text += "</td>"
                         i += 1
 

@@ -172,7 +172,7 @@ Public Class ExamPaperPage
 		Dim examid As String = DataGrid2.DataKeys(e.Item.ItemIndex).ToString()
 		Dim uid As String = Customer.Tables("Users").Rows(0).Item("id").ToString()
 		Dim examrule As New vb.examrule()
-		examrule.delexam(Application("paper_path").ToString(), SqlContenet, uid, examid, Server.MapPath("."))
+		examrule.delexam(Application("paper_path").ToString(), SqlContenet, uid, examid, Server.MapPath(".."))
 		Me.SqlDataAdapter2.SelectCommand.Parameters("@zz").Value = uid
 		Me.SqlDataAdapter2.Fill(Me.DsExam1)
 		Me.DataGrid2.DataBind()

@@ -87,7 +87,7 @@ Public Class paperpath
             Dim myhu As New HttpUtility
             Response.Redirect("../exercise/" & _
                 HttpUtility.UrlEncode(exampath, _
-                                    System.Text.Encoding.GetEncoding("gb2312")).Replace("%5c", "/") & _
+                                    System.Text.Encoding.UTF8).Replace("%5c", "/") & _
                 ".xml" & _
                 "?ud=" & _
                 Customer.Tables("Users").Rows(0).Item("id").ToString)

@@ -1,7 +1,7 @@
 <%@ Page Language="C#" Inherits="bravania.Web.GroupCheckerAssignPage" %>
 <html>
 <head><title>分配阅卷</title>
-<script type="text/javascript" src="marking.js"></script>
+<script type="text/javascript" src="marking.js" charset="utf-8"></script>
 </head>
 <body onload="marking.assign()">
 <form id="AssignForm" method="post" runat="server">

@@ -1,7 +1,7 @@
 <%@ Page Language="C#" Inherits="bravania.Web.checkpaper" %>
 <html>
 <head><title>阅卷</title>
-<script type="text/javascript" src="marking.js"></script>
+<script type="text/javascript" src="marking.js" charset="utf-8"></script>
 </head>
 <body onload="marking.check()">
 <form id="CheckForm" method="post" runat="server">

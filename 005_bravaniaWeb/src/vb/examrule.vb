@@ -2114,7 +2114,7 @@ In_stem:
                 Try
                     keydoc.Load(paperPath & keypath & "\" & student & ".xml")
                 Catch ex As IOException
-                    Exit For
+                    Continue For
                 End Try
                 chekkey(paperPath, examid, student, totalpoint, sqlcnt, keydoc, keypath)
             Next

@@ -926,15 +926,6 @@ Public Class writefile
                 If Not (paperxml(total, cnt, sjid, paper, pnode.ChildNodes.Item(ni), xmlkey, testclass)) Then Exit Function
             Next
         End If
-        Dim times As Date
-        Dim tindex As String
-        times = Now
-        tindex = times.Millisecond
-        tindex = Microsoft.VisualBasic.Right(tindex, 1)
-        If tindex = "0" Or tindex = "4" Or tindex = "8" Then
-            result = True
-            Return result
-        End If
         If pnode.Name = "test" Then
             Dim testel As XmlElement = pnode
             Dim sid As Int64 = testel.GetAttribute("id")

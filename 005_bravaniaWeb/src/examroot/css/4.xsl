@@ -1,13 +1,13 @@
 <?xml version="1.0" encoding="utf-8"?>
-<!-- The exam paper as an answer form. Answers of fill-in, true/false, essay and options-only questions are sent encoded as the key file holds them (exam.js). -->
+<!-- The exam paper as an answer form. The key file holds every key encoded, so every answer is sent encoded (exam.js). -->
 <xsl:stylesheet version="1.0" xmlns:xsl="http://www.w3.org/1999/XSL/Transform">
 <xsl:output method="html" encoding="utf-8" />
 <xsl:template match="/paper">
 <html>
 <head><meta charset="utf-8" /><title><xsl:value-of select="title" /></title>
-<script type="text/javascript" src="/examroot/css/exam.js"></script>
+<script type="text/javascript" src="/examroot/css/exam.js" charset="utf-8"></script>
 </head>
-<body onload="exam.start('cdef')">
+<body onload="exam.start('abcdef')">
 <h2><xsl:value-of select="title" /></h2>
 <p>剩余时间 <span id="remaining"></span></p>
 <form id="answers" method="post" action="submit.aspx?op=sv">

@@ -5,7 +5,7 @@
 <xsl:template match="/paper">
 <html>
 <head><meta charset="utf-8" /><title><xsl:value-of select="title" /></title>
-<script type="text/javascript" src="/examroot/css/exam.js"></script>
+<script type="text/javascript" src="/examroot/css/exam.js" charset="utf-8"></script>
 </head>
 <body onload="exam.start('abcdef')">
 <h2><xsl:value-of select="title" /></h2>

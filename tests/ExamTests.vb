@@ -58,9 +58,16 @@ Public Class ExamTests
     <Fact>
     Public Sub AnExamIsScheduledWithItsFilesAndCandidatesThenRetimedAndDeleted()
         Dim browser As Site = Manager()
+        ' A candidate two units below the manager's unit is enrolled too.
+        Db.Execute(Db.Bravania, "DELETE FROM dw WHERE id IN (303, 304)")
+        Db.Execute(Db.Bravania, "INSERT dw (id, dwmc, bdwdm) VALUES (303, N'一系', 301)")
+        Db.Execute(Db.Bravania, "INSERT dw (id, dwmc, bdwdm) VALUES (304, N'一班', 303)")
+        Db.Execute(Db.Bravania, "DELETE FROM [user] WHERE id = 'stu3'")
+        Db.Execute(Db.Bravania, "INSERT [user] (id, password, dwid, name, cjks) VALUES ('stu3', 'x', 304, N'丙', 1)")
         Schedule(browser, "E1")
+        Db.Execute(Db.Bravania, "DELETE FROM [user] WHERE id = 'stu3'")
         Assert.Contains("操作成功", browser.Page)
-        Assert.Contains(">2<", browser.Page)
+        Assert.Contains(">3<", browser.Page)
         Assert.True(IO.File.Exists(Folder & "E1.xml"))
         Assert.Equal(3, Regex.Matches(IO.File.ReadAllText(Folder & "E1.xml"), "<describe>").Count)
         Dim keys As String = ""
@@ -68,7 +75,9 @@ Public Class ExamTests
             keys &= key.Groups(1).Value & key.Groups(2).Value & " "
         Next
         Assert.Equal("a5 b3 d2 ", keys)
-        Assert.Equal(2, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM chengji WHERE examid = 'E1'")))
+        Assert.Equal(3, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM chengji WHERE examid = 'E1'")))
+        ' It starts tomorrow: listed among the manager's exams, not among the running ones.
+        Assert.DoesNotContain("<td>E1</td>", browser.GetPage("/secure/zzks.aspx"))
         Dim start As DateTime = DateTime.Today.AddDays(3).AddHours(9)
         ChangeTimes(browser, "/secure/ddzz.aspx", "E1", start, start.AddHours(2))
         Assert.Equal(start, CDate(Db.Scalar(Db.Bravania, "SELECT kksj FROM exam WHERE dh = 'E1'")))

@@ -45,6 +45,23 @@ Public Class MarkingTests
     End Sub
 
     <Fact>
+    Public Sub AssigningGroupsAgainReplacesTheirRangesAndQueuedPapers()
+        Dim owner As Site = ExamTests.Manager()
+        ExamTests.Schedule(owner, "M3")
+        Db.Execute(Db.Bravania, "UPDATE chengji SET cj = 0, jiaojuan = 1 WHERE examid = 'M3'")
+        owner.GetPage("/secure/GroupCheckerAssignPage.aspx?id=M3")
+        owner.Post("/secure/GroupCheckerAssignPage.aspx?id=M3", "keyid_e1", "1", "keyid_e2", "1", "ul_1", "stu1", "__EVENTTARGET", "btnconfirm")
+        owner.GetPage("/secure/GroupCheckerAssignPage.aspx?id=M3")
+        Assert.Contains("操作成功", owner.Post("/secure/GroupCheckerAssignPage.aspx?id=M3", "keyid_e1", "2", "keyid_e2", "1", "ul_1", "stu1", "ul_2", "stu2", "__EVENTTARGET", "btnconfirm"))
+        Dim ranges As String = ""
+        For Each range As DataRow In New bravania.DataAccess.CheckPapers().LoadCheckRangByExamId("M3").Tables(0).Rows
+            ranges &= range("GroupNo").ToString() & range("KeyId").ToString() & " "
+        Next
+        Assert.Equal("1e2 2e1 ", ranges)
+        Assert.Equal(2, New bravania.DataAccess.CheckedPapers().LoadCheckedPaper("M3", 1).Tables(0).Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub OnlyTheExamsAuthorAssignsCheckers()
         Dim owner As Site = ExamTests.Manager()
         ExamTests.Schedule(owner, "M2")

@@ -676,8 +676,9 @@ BEGIN
 END
 INSERT exam (dh, zz, dwid, kksj, jssj, sc, jc, kh1, kh2, dsh, [local])
 VALUES (@ksid, @zz, @dwid, @kksj, @jssj, DATEDIFF(minute, @kksj, @jssj), @jc, @kh1, @kh2, @dsh, @local)
+;WITH units (id) AS (SELECT id FROM dw WHERE bdwdm = @dwid UNION ALL SELECT dw.id FROM dw JOIN units ON dw.bdwdm = units.id)
 INSERT chengji (examid, ksid) SELECT @ksid, id FROM [user]
-WHERE cjks = 1 AND (dwid = @dwid OR (@local = 0 AND dwid IN (SELECT id FROM dw WHERE bdwdm = @dwid)))
+WHERE cjks = 1 AND (dwid = @dwid OR (@local = 0 AND dwid IN (SELECT id FROM units)))
   AND (ISNULL(@kh1, '') = '' OR id >= @kh1) AND (ISNULL(@kh2, '') = '' OR id <= @kh2)
 SET @afect = @@ROWCOUNT
 GO
@@ -691,7 +692,7 @@ SELECT dh, kksj, jssj, sc, jc FROM exam WHERE zz = @zz AND jssj < GETDATE() ORDE
 GO
 CREATE PROCEDURE dbo.zzexam @zz nvarchar(50)
 AS
-SELECT dh, kksj, jssj, sc, jc FROM exam WHERE zz = @zz AND jssj >= GETDATE() ORDER BY kksj DESC
+SELECT dh, kksj, jssj, sc, jc FROM exam WHERE zz = @zz AND kksj <= GETDATE() AND jssj >= GETDATE() ORDER BY kksj DESC
 GO
 CREATE PROCEDURE dbo.delexam @examid nvarchar(50), @zz nvarchar(20)
 AS

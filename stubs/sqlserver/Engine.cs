@@ -280,7 +280,9 @@ public static class Parser
                             else if (cases == 0 && x.Kind == K.Word && Starts.Contains(x.U))
                             {
                                 var prev = t[i - 1];
-                                if (x.U == "SELECT" && (prev.Is("UNION") || prev.Is("ALL") || prev.Is("EXCEPT") || prev.Is("INTERSECT"))) { }
+                                // WITH name (...) AS (...) runs the statement that follows it.
+                                if (kind == "WITH" && x.U is "SELECT" or "INSERT" or "UPDATE" or "DELETE") kind = x.U;
+                                else if (x.U == "SELECT" && (prev.Is("UNION") || prev.Is("ALL") || prev.Is("EXCEPT") || prev.Is("INTERSECT"))) { }
                                 else if (x.U == "SELECT" && kind == "INSERT" && !seenSelect) seenSelect = true;
                                 else if (x.U == "SET" && kind == "UPDATE" && !seenSet) seenSet = true;
                                 else if (x.U == "DELETE" && (kind == "CREATE" || kind == "ALTER")) { }
@@ -528,6 +530,12 @@ public sealed class Session : IDisposable
     void RunSql(List<Tok> t, Dictionary<string, Var> vars, List<Output> outs)
     {
         string kind = t[0].U;
+        for (int i = 0, depth = 0; kind == "WITH"; i++)
+        {
+            if (t[i].IsSym("(")) depth++;
+            else if (t[i].IsSym(")")) depth--;
+            else if (depth == 0 && t[i].Kind == K.Word && t[i].U is "SELECT" or "INSERT" or "UPDATE" or "DELETE") kind = t[i].U;
+        }
         if (kind == "TRUNCATE")
         {
             int i = 2; string table = Parser.ObjectName(t, ref i);
@@ -709,7 +717,7 @@ public sealed class Session : IDisposable
         {
             var x = t[i];
             string o;
-            if (i == 0 && x.Is("INSERT") && !t[1].Is("INTO")) o = "INSERT INTO";
+            if ((i == 0 || t[0].Is("WITH")) && x.Is("INSERT") && !t[i + 1].Is("INTO")) o = "INSERT INTO";
             else if (i == 0 && x.Is("DELETE") && !t[1].Is("FROM")) o = "DELETE FROM";
             else if (x.Is("TOP"))
             {

@@ -1,6 +1,6 @@
 <%@ Page Language="C#" Inherits="bravania.Web.ExamManagePage" %>
 <html>
-<head><title>未开始的考试</title></head>
+<head><title>我安排的考试</title></head>
 <body>
 <form id="ExamListForm" method="post" runat="server">
 <asp:DataGrid id="DataGrid2" runat="server" DataSource='<%# DsExam1 %>' DataMember="dbo.allexam" DataKeyField="dh"

@@ -48,6 +48,8 @@ http {
     index Default.aspx;
     location ~ \.(gif|jpg|png|htm|html|xsl|css|js|swf|mp3|wav|mid|avi|wmv|xml)$ { }
     location / {
+      # The pages are written in GB2312 (web.config); ASP.NET on IIS names it in Content-Type, Mono does not.
+      charset gb2312;
       include /etc/nginx/fastcgi_params;
       fastcgi_param PATH_INFO "";
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;

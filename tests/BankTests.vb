@@ -1,4 +1,6 @@
 Imports System.Text.RegularExpressions
+Imports OpenQA.Selenium
+Imports OpenQA.Selenium.Chrome
 Imports Xunit
 
 ' The question bank: its course tree, the editors of types 0, 1, 2 and 5, search, and bank questions
@@ -31,6 +33,26 @@ Public Class BankTests
     Public Sub TheBankTreeShowsTheAdministratorsCoursesGreen()
         Dim browser As Site = Administrator()
         Assert.Matches("javascript:dplay\(1\)"" style=""color:green"" data-id=""" & course & """[^>]*>题库课<", browser.GetPage("/secure/tkgl.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub EachEditorOpensFromTheTreeAndAddsTheCoursesFirstQuestion()
+        Dim browser As Site = Administrator()
+        Using chromium As ChromeDriver = browser.Chromium()
+            For Each editor As String() In {New String() {"0", "tbnr", "一加一", "tbnra", "2", "tbnrb", "3", "key", "a", "tbmink", "1", "MaxKeyBox", "1"},
+                                             New String() {"1", "tbnr", "偶数", "tbnra", "2", "tbnrb", "4", "key", "a,b", "tbmink", "1", "MaxKeyBox", "1"},
+                                             New String() {"2", "tbnr", "(北京)是首都", "tbmink", "1", "MaxScoreBox", "1"},
+                                             New String() {"5", "tbnra", "ba", "tbnrb", "pa", "key", "b", "tbmink", "1", "MaxKeyBox", "1"}}
+                chromium.Navigate().GoToUrl(Site.Address & "/secure/tkgl.aspx")
+                chromium.ExecuteScript("document.getElementById('tx').value = arguments[0]", editor(0))
+                chromium.FindElement(By.LinkText("题库课")).Click()
+                chromium.SwitchTo().Frame("right")
+                chromium.FindElement(By.Name("tbmink"))
+                Site.Fill(chromium, editor.Skip(1).ToArray())
+                chromium.FindElement(By.CssSelector("input[type=submit][value=保存]")).Click()
+                Assert.Equal(1, Count("t" & editor(0), "1 = 1"))
+            Next
+        End Using
     End Sub
 
     <Fact>
@@ -69,7 +91,7 @@ Public Class BankTests
         Assert.StartsWith("1&1@", CStr(Db.Scalar(Db.Bravania, "SELECT gz FROM t2 WHERE id = " & id)))
         browser.Post(page, "Tbmode", "edit", "serial", id, "tbnr", "首都是(北京)", "RuleTypeList1", "0", "RuleTypeList2", "0", "RuleTypeList3", "0", "tbmink", "1", "MaxScoreBox", "2", "SaveButton", "保存")
         Assert.Equal(1, CInt(Db.Scalar(Db.Bravania, "SELECT kuohao FROM t2 WHERE id = " & id)))
-        Assert.Contains("请输入考号", browser.Post(page, "Tbmode", "insert", "tbnr", "没有空", "RuleTypeList1", "0", "RuleTypeList2", "0", "RuleTypeList3", "0", "tbmink", "1", "MaxScoreBox", "2", "SaveButton", "保存"))
+        Assert.Contains("题目中没有括号", browser.Post(page, "Tbmode", "insert", "tbnr", "没有空", "RuleTypeList1", "0", "RuleTypeList2", "0", "RuleTypeList3", "0", "tbmink", "1", "MaxScoreBox", "2", "SaveButton", "保存"))
         Assert.Equal(0, Count("t2", "timu = N'没有空'"))
         browser.Post(page, "serial", id, "Btndel", "删除")
         Assert.Equal(0, Count("t2", "id = " & id))

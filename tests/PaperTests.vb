@@ -1,4 +1,6 @@
 Imports System.Text.RegularExpressions
+Imports OpenQA.Selenium
+Imports OpenQA.Selenium.Chrome
 Imports Xunit
 
 ' Papers by hand and from the bank, through the site as run.sh starts it.
@@ -122,6 +124,30 @@ Public Class PaperTests
         WriteEditDelete("8", "nr", "春天来了", "秋天来了",
             {"Tbmode", "insert", "tbnr", "春天来了", "SubmitButton", "保存"},
             {"Tbmode", "edit", "tbnr", "秋天来了", "SubmitButton", "保存"})
+    End Sub
+
+    <Fact>
+    Public Sub AReopenedQuestionKeepsItsRuleAndKeyWhenOnlyItsScoreIsChanged()
+        Dim browser As Site = Author("重开卷")
+        AddSection(browser, "2", "填空")
+        browser.Post(browser.PathAndQuery, "Tbmode", "insert", "tbnr", "(北京)是首都", "RuleType1List", "1", "QuestionNumbers1", "1", "Keyword1", "北平", "RuleType2List", "0", "RuleType3List", "0", "TextBoxfz", "2", "SubmitButton", "保存")
+        Dim blank As String = browser.Cookies("stid")
+        Dim rule As String = CStr(Db.Scalar(Db.Bravania, "SELECT gz FROM tt2 WHERE id = " & blank))
+        AddSection(browser, "3", "判断")
+        browser.Post(browser.PathAndQuery, "Tbmode", "insert", "tbnr", "地球是方的", "Ddlselect", "False", "TextBoxfz", "1", "SubmitButton", "保存")
+        Dim truth As String = browser.Cookies("stid")
+        Using chromium As ChromeDriver = browser.Chromium()
+            For Each editor As String In {"bjsj2.aspx?t=" & blank, "bjsj3.aspx?t=" & truth}
+                chromium.Navigate().GoToUrl(Site.Address & "/secure/editpaper.htm")
+                chromium.SwitchTo().Frame("fraLeftFrame").FindElement(By.CssSelector("a[href^='" & editor & "&']")).Click()
+                chromium.SwitchTo().DefaultContent().SwitchTo().Frame("fraRightFrame").FindElement(By.Id("pointin"))
+                Site.Fill(chromium, "TextBoxfz", "3")
+                chromium.FindElement(By.Id("SubmitButton")).Click()
+            Next
+        End Using
+        Assert.Equal(2, Regex.Matches(Structure_(browser), "point=""3""").Count)
+        Assert.Equal(rule, CStr(Db.Scalar(Db.Bravania, "SELECT gz FROM tt2 WHERE id = " & blank)))
+        Assert.False(CBool(Db.Scalar(Db.Bravania, "SELECT da FROM tt3 WHERE id = " & truth)))
     End Sub
 
     <Fact>

@@ -4,6 +4,8 @@ Imports System.Net
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Web
+Imports OpenQA.Selenium
+Imports OpenQA.Selenium.Chrome
 
 ' A browser for the site that run.sh starts: cookies, GB2312 pages, and forms posted back with their
 ' view state and event validation fields. It keeps cookies as a browser does, including values with
@@ -49,6 +51,32 @@ Public Class Site
     Public Sub SignIn(ByVal user As String, ByVal password As String)
         GetPage("/secure/logon.aspx")
         Post("/secure/logon.aspx", "UserNameInput", user, "PasswordInput", password, "SubmitButton", "提交")
+    End Sub
+
+    ' Debian's headless Chromium on the site, with this browser's cookies, for what the pages' scripts do.
+    Public Function Chromium() As ChromeDriver
+        Dim options As New ChromeOptions()
+        options.BinaryLocation = "/usr/bin/chromium"
+        options.AddArguments("--headless", "--no-sandbox", "--disable-gpu", "--disable-background-networking", "--disable-component-update", "--disable-sync", "--no-first-run")
+        options.UnhandledPromptBehavior = UnhandledPromptBehavior.Accept
+        Dim service As ChromeDriverService = ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver")
+        service.SuppressInitialDiagnosticInformation = True
+        Dim driver As New ChromeDriver(service, options)
+        driver.Manage().Timeouts().ImplicitWait = TimeSpan.FromSeconds(10)
+        driver.Navigate().GoToUrl(Address & "/lianxi.htm")
+        Dim cookie As KeyValuePair(Of String, String)
+        For Each cookie In Cookies
+            driver.Manage().Cookies.AddCookie(New OpenQA.Selenium.Cookie(cookie.Key, cookie.Value, "/"))
+        Next
+        Return driver
+    End Function
+
+    ' Fills the named fields of Chromium's page (radio buttons and check boxes by their values, comma-separated).
+    Public Shared Sub Fill(ByVal driver As ChromeDriver, ByVal ParamArray fields() As String)
+        Dim i As Integer
+        For i = 0 To fields.Length - 1 Step 2
+            driver.ExecuteScript("var els = document.getElementsByName(arguments[0]); for (var i = 0; i < els.length; i++) { var e = els[i]; if (e.type == 'radio' || e.type == 'checkbox') e.checked = arguments[1].split(',').indexOf(e.value) >= 0; else e.value = arguments[1]; }", fields(i), fields(i + 1))
+        Next
     End Sub
 
     Public Function GetPage(ByVal path As String) As String

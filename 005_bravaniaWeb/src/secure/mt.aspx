@@ -19,7 +19,7 @@ window.onload = function () {
   <p><span id="Span1" runat="server"></span></p>
   <p><asp:Button id="ImageButton" runat="server" Text="图片" /> <asp:Button id="CartoonButton" runat="server" Text="动画" />
   <asp:Button id="AudioButton" runat="server" Text="声音" /> <asp:Button id="Btnmovie" runat="server" Text="影视" /></p>
-  <asp:Label id="FileListLabel" runat="server" />
+  <asp:Label id="FileListLabel" runat="server" EnableViewState="false" />
 </form>
 </body>
 </html>

@@ -12,8 +12,8 @@ function dplay(n) {
   if (n == 1) edit("");
   else seek();
 }
-function edit(question) { frames["right"].location = "stor" + chosenType() + ".aspx?kd=" + course + "&td=" + question; }
-function seek() { if (course) frames["right"].location = "autogena.aspx?kd=" + course; }
+function edit(question) { frames["right"].location = "stor" + chosenType() + ".aspx?kd=" + course + (question ? "&td=" + question : ""); }
+function seek() { if (course) { document.cookie = "tx=" + chosenType() + "; path=/"; frames["right"].location = "autogena.aspx?kd=" + course; } }
 window.onload = function () {
   var query = new URLSearchParams(location.search);
   if (query.get("kd")) { course = query.get("kd"); document.getElementById("tx").value = query.get("tx"); edit(query.get("td")); }

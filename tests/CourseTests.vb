@@ -15,7 +15,7 @@ Public Class CourseTests
     End Function
 
     ' The tree index ("0.1") of the node showing the text.
-    Private Shared Function NodeIndex(ByVal page As String, ByVal text As String) As String
+    Friend Shared Function NodeIndex(ByVal page As String, ByVal text As String) As String
         Return Regex.Match(page, "data-index=""([0-9.]+)""[^>]*>" & Regex.Escape(text) & "( adm:[^<]*)?</a>").Groups(1).Value
     End Function
 

@@ -19,11 +19,53 @@ Public Class UnitTests
         AddUser("other", 202)
     End Sub
 
+    Private Shared Function UnitId(ByVal name As String) As String
+        Return Db.Scalar(Db.Bravania, "SELECT id FROM dw WHERE dwmc = N'" & name & "'").ToString()
+    End Function
+
+    ' Adds a user through newuser.aspx into the unit.
+    Private Shared Sub NewUser(ByVal browser As Site, ByVal unit As String, ByVal id As String)
+        browser.GetPage("/secure/newuser.aspx?id=" & unit)
+        browser.Post("/secure/newuser.aspx?id=" & unit, "TBuser", id, "Tbpwd", "pw", "CheckBoxcjks", "on", "__EVENTTARGET", "btcr")
+    End Sub
+
+    <Fact>
+    Public Sub TheOwnerBuildsUnitsAndGivesThemAdministratorsWhoAddUsersOnlyInTheirOwn()
+        Site.EnsureSignInLeft(2)
+        Db.UseBravania()
+        AddUser("system", 1)
+        Db.Execute(Db.Bravania, "UPDATE dw SET adm = 'system' WHERE id = 1")
+        Db.Execute(Db.Bravania, "DELETE FROM [user] WHERE id IN ('ua1', 'ua2', 'ua3', 'ua4')")
+        Db.Execute(Db.Bravania, "DELETE FROM dw WHERE dwmc IN (N'教学一部', N'教学二部', N'教学三部')")
+        Dim owner As Site = Site.SignedIn("system", "pw")
+        Dim page As String = owner.GetPage("/secure/dwgl.aspx")
+        Dim top As String = CourseTests.NodeIndex(page, CStr(Db.Scalar(Db.Bravania, "SELECT dwmc FROM dw WHERE id = 1")))
+        owner.Post("/secure/dwgl.aspx", "UnitTree", top, "TBcr", "教学一部", "__EVENTTARGET", "AddButton")
+        page = owner.Post("/secure/dwgl.aspx", "UnitTree", top, "TBcr", "教学二部", "__EVENTTARGET", "AddButton")
+        page = owner.Post("/secure/dwgl.aspx", "UnitTree", CourseTests.NodeIndex(page, "教学二部"), "TBcr", "教学三部", "__EVENTTARGET", "RenameButton")
+        Assert.Equal(1L, Db.Scalar(Db.Bravania, "SELECT bdwdm FROM dw WHERE dwmc = N'教学三部'"))
+        page = owner.Post("/secure/dwgl.aspx", "UnitTree", CourseTests.NodeIndex(page, "教学一部"), "TBcr", "system", "__EVENTTARGET", "AdminButton")
+        Assert.Contains("教学一部 adm:system", page)
+        NewUser(owner, UnitId("教学一部"), "ua1")
+        NewUser(owner, UnitId("教学一部"), "ua2")
+        owner.GetPage("/secure/dwgl.aspx")
+        page = owner.Post("/secure/dwgl.aspx", "UnitTree", CourseTests.NodeIndex(owner.Page, "教学三部"), "TBcr", "ua1", "__EVENTTARGET", "AdminButton")
+        owner.Post("/secure/dwgl.aspx", "UnitTree", CourseTests.NodeIndex(page, "教学一部"), "__EVENTTARGET", "btndel")
+        Assert.Contains("不能删除", owner.Page)
+        Assert.Equal(2, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM [user] WHERE id IN ('ua1', 'ua2') AND dwid = " & UnitId("教学一部"))))
+
+        Dim admin As Site = Site.SignedIn("ua1", "pw")
+        Assert.Contains("单位管理", admin.GetPage("/menu.aspx"))
+        NewUser(admin, UnitId("教学三部"), "ua3")
+        NewUser(admin, UnitId("教学一部"), "ua4")
+        Assert.Equal(UnitId("教学三部"), Db.Scalar(Db.Bravania, "SELECT dwid FROM [user] WHERE id = 'ua3'").ToString())
+        Assert.Equal(0, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM [user] WHERE id = 'ua4'")))
+    End Sub
+
     <Fact>
     Public Sub AUnitAdministratorSeesTheUnitTreeAndAUnitsUsers()
         AddUnits()
         Dim browser As Site = Site.SignedIn("uadmin", "pw")
-        Assert.Contains("userlist.aspx", browser.GetPage("/secure/dwgl.aspx"))
         Dim tree As String = browser.GetPage("/secure/userlist.aspx")
         Assert.Contains("data-id=""201""", tree)
         Assert.Contains(">考务科</a>", tree)

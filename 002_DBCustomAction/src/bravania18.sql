@@ -105,7 +105,7 @@ BEGIN
   RETURN
 END
 INSERT [user] (id, password, dwid, name, sj, email, business, tkgl, ksgl, kcgl, cjks, zjgl)
-VALUES (@user, @pwd, @dwid, @name, @sj, @email, @business, @tkgl, @ksgl, @kcgl, @cjks, @zjgl)
+SELECT @user, @pwd, @dwid, @name, @sj, @email, @business, @tkgl, @ksgl, @kcgl, @cjks, @zjgl FROM dw WHERE id = @dwid AND adm = @optionUser
 SET @finish = 1
 GO
 CREATE PROCEDURE dbo.deleteuser @user nvarchar(20), @adm nvarchar(20)
@@ -125,7 +125,7 @@ CREATE PROCEDURE dbo.updateuserdata @optionUser nvarchar(20), @dwid bigint, @use
   @ksgl bit = 0, @zjgl bit = 0, @business nvarchar(10) = NULL, @cjks bit = 0, @sj varchar(20) = NULL, @email nvarchar(50) = NULL
 AS
 UPDATE [user] SET name = @name, ksgl = @ksgl, zjgl = @zjgl, cjks = @cjks, sj = @sj, email = @email, business = @business
-WHERE id = @user AND dwid = @dwid
+WHERE id = @user AND dwid = @dwid AND dwid IN (SELECT id FROM dw WHERE adm = @optionUser)
 GO
 CREATE PROCEDURE dbo.allksh @dwid bigint
 AS
@@ -133,7 +133,33 @@ SELECT id AS [用户名], name AS [姓名], business AS [职务] FROM [user] WHE
 GO
 CREATE PROCEDURE dbo.treedw
 AS
-SELECT id, dwmc, bdwdm FROM dw ORDER BY id
+SELECT id, dwmc, bdwdm, adm FROM dw ORDER BY id
+GO
+CREATE PROCEDURE dbo.NewInsertdw @dwmc nvarchar(255), @bdwdm bigint
+AS
+INSERT dw (dwmc, bdwdm) VALUES (@dwmc, @bdwdm)
+GO
+CREATE PROCEDURE dbo.deldw @id bigint
+AS
+IF EXISTS (SELECT id FROM dw WHERE bdwdm = @id) OR EXISTS (SELECT id FROM [user] WHERE dwid = @id)
+BEGIN
+  RAISERROR('The unit %d still holds units or users.', 16, 1, @id)
+  RETURN
+END
+DELETE FROM dw WHERE id = @id
+GO
+CREATE PROCEDURE dbo.rendw @dwmc nvarchar(255), @id bigint
+AS
+UPDATE dw SET dwmc = @dwmc WHERE id = @id
+GO
+CREATE PROCEDURE dbo.updwadm @adm nvarchar(20), @id bigint
+AS
+IF NOT EXISTS (SELECT id FROM [user] WHERE id = @adm)
+BEGIN
+  RAISERROR('The user %s does not exist.', 16, 1, @adm)
+  RETURN
+END
+UPDATE dw SET adm = @adm WHERE id = @id
 GO
 CREATE PROCEDURE dbo.dwlj @bdwdm bigint
 AS

@@ -49,7 +49,7 @@ Public Class BankTests
                 chromium.SwitchTo().Frame("right")
                 chromium.FindElement(By.Name("tbmink"))
                 Site.Fill(chromium, editor.Skip(1).ToArray())
-                chromium.FindElement(By.CssSelector("input[type=submit][value=保存]")).Click()
+                Site.ClickAndWait(chromium.FindElement(By.CssSelector("input[type=submit][value=保存]")))
                 Assert.Equal(1, Count("t" & editor(0), "1 = 1"))
             Next
         End Using

@@ -142,7 +142,7 @@ Public Class PaperTests
                 chromium.SwitchTo().Frame("fraLeftFrame").FindElement(By.CssSelector("a[href^='" & editor & "&']")).Click()
                 chromium.SwitchTo().DefaultContent().SwitchTo().Frame("fraRightFrame").FindElement(By.Id("pointin"))
                 Site.Fill(chromium, "TextBoxfz", "3")
-                chromium.FindElement(By.Id("SubmitButton")).Click()
+                Site.ClickAndWait(chromium.FindElement(By.Id("SubmitButton")))
             Next
         End Using
         Assert.Equal(2, Regex.Matches(Structure_(browser), "point=""3""").Count)

@@ -79,6 +79,20 @@ Public Class Site
         Next
     End Sub
 
+    ' Clicks the element and waits until its page has been replaced by the one the click loads.
+    Public Shared Sub ClickAndWait(ByVal element As IWebElement)
+        element.Click()
+        Dim until As DateTime = DateTime.Now.AddSeconds(10)
+        Do While DateTime.Now < until
+            Try
+                Dim shown As Boolean = element.Displayed
+            Catch ex As StaleElementReferenceException
+                Return
+            End Try
+            Threading.Thread.Sleep(100)
+        Loop
+    End Sub
+
     Public Function GetPage(ByVal path As String) As String
         Return Send(WebRequest.Create(Address & path))
     End Function

@@ -60,6 +60,9 @@ Public Class UnitTests
         NewUser(admin, UnitId("教学一部"), "ua4")
         Assert.Equal(UnitId("教学三部"), Db.Scalar(Db.Bravania, "SELECT dwid FROM [user] WHERE id = 'ua3'").ToString())
         Assert.Equal(0, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM [user] WHERE id = 'ua4'")))
+        ' The units' ids are the database's own: none stays behind for tests that number their units.
+        Db.Execute(Db.Bravania, "DELETE FROM [user] WHERE id IN ('ua1', 'ua2', 'ua3')")
+        Db.Execute(Db.Bravania, "DELETE FROM dw WHERE dwmc IN (N'教学一部', N'教学三部')")
     End Sub
 
     <Fact>

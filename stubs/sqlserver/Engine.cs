@@ -99,7 +99,7 @@ public sealed class SetStmt : Stmt { public string Name; public List<Tok> Expr; 
 public sealed class ReturnStmt : Stmt { public List<Tok> Expr; }
 public sealed class RaiseStmt : Stmt { public List<List<Tok>> Args; }
 public sealed class ExecStmt : Stmt { public string Name; public List<(string name, List<Tok> expr, bool output)> Args = new(); }
-public sealed class SqlStmt : Stmt { public List<Tok> Toks; }
+public sealed class SqlStmt : Stmt { public List<Tok> Toks; public string Kind; }
 public sealed class UseStmt : Stmt { public string Db; }
 public sealed class CreateProcStmt : Stmt { public string Name; public string Text; }
 public sealed class Noop : Stmt { }
@@ -291,7 +291,7 @@ public static class Parser
                         }
                         i++;
                     }
-                    return new SqlStmt { Toks = t.GetRange(start, i - start) };
+                    return new SqlStmt { Toks = t.GetRange(start, i - start), Kind = kind };
                 }
         }
     }
@@ -518,7 +518,7 @@ public sealed class Session : IDisposable
                 Server.StoreProc(conn, Database, cp.Name, cp.Text);
                 break;
             case SqlStmt q:
-                RunSql(q.Toks, vars, outs);
+                RunSql(q.Toks, q.Kind, vars, outs);
                 break;
         }
     }
@@ -527,15 +527,9 @@ public sealed class Session : IDisposable
         vars.TryGetValue(name, out var v) ? v : throw new SqlError(137, $"Must declare the scalar variable \"{name}\".");
 
     // ---------------------------------------------------------------- statements
-    void RunSql(List<Tok> t, Dictionary<string, Var> vars, List<Output> outs)
+    /// <summary>kind: the statement's first word, or for WITH ... the statement that follows the WITH.</summary>
+    void RunSql(List<Tok> t, string kind, Dictionary<string, Var> vars, List<Output> outs)
     {
-        string kind = t[0].U;
-        for (int i = 0, depth = 0; kind == "WITH"; i++)
-        {
-            if (t[i].IsSym("(")) depth++;
-            else if (t[i].IsSym(")")) depth--;
-            else if (depth == 0 && t[i].Kind == K.Word && t[i].U is "SELECT" or "INSERT" or "UPDATE" or "DELETE") kind = t[i].U;
-        }
         if (kind == "TRUNCATE")
         {
             int i = 2; string table = Parser.ObjectName(t, ref i);

@@ -41,7 +41,7 @@ Public Class BankTests
         Using chromium As ChromeDriver = browser.Chromium()
             For Each editor As String() In {New String() {"0", "tbnr", "一加一", "tbnra", "2", "tbnrb", "3", "key", "a", "tbmink", "1", "MaxKeyBox", "1"},
                                              New String() {"1", "tbnr", "偶数", "tbnra", "2", "tbnrb", "4", "key", "a,b", "tbmink", "1", "MaxKeyBox", "1"},
-                                             New String() {"2", "tbnr", "(北京)是首都", "tbmink", "1", "MaxScoreBox", "1"},
+                                             New String() {"2", "tbnr", "(北京)是首都", "RuleTypeList1", "1", "NumberBox1", "1", "KeywordBox1", "北平", "tbmink", "1", "MaxScoreBox", "1"},
                                              New String() {"5", "tbnra", "ba", "tbnrb", "pa", "key", "b", "tbmink", "1", "MaxKeyBox", "1"}}
                 chromium.Navigate().GoToUrl(Site.Address & "/secure/tkgl.aspx")
                 chromium.ExecuteScript("document.getElementById('tx').value = arguments[0]", editor(0))
@@ -52,7 +52,44 @@ Public Class BankTests
                 Site.ClickAndWait(chromium.FindElement(By.CssSelector("input[type=submit][value=保存]")))
                 Assert.Equal(1, Count("t" & editor(0), "1 = 1"))
             Next
+            ' Reopened as the search's edit link opens it, the fill-in question keeps its rule when only its text changes.
+            Dim blank As String = Db.Scalar(Db.Bravania, "SELECT id FROM t2 WHERE kemu = " & course).ToString()
+            Dim rule As String = CStr(Db.Scalar(Db.Bravania, "SELECT gz FROM t2 WHERE id = " & blank))
+            Assert.StartsWith("1&1@", rule)
+            chromium.Navigate().GoToUrl(Site.Address & "/secure/tkgl.aspx?kd=" & course & "&td=" & blank & "&tx=2")
+            chromium.SwitchTo().Frame("right")
+            chromium.FindElement(By.Name("serial"))
+            Site.Fill(chromium, "tbnr", "(上海)不是首都")
+            Site.ClickAndWait(chromium.FindElement(By.CssSelector("input[type=submit][value=保存]")))
+            Assert.Equal(1, Count("t2", "id = " & blank & " AND timu = N'(上海)不是首都'"))
+            Assert.Equal(rule, CStr(Db.Scalar(Db.Bravania, "SELECT gz FROM t2 WHERE id = " & blank)))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrueFalseQuestionsAreSoughtFromTheTreeAndAddedToThePapersSection()
+        Dim browser As Site = Administrator()
+        Db.Execute(Db.Bravania, "INSERT t3 (kemu, timu, da, mink, maxk) VALUES (" & course & ", N'水是湿的', 1, 1, 2)")
+        Db.Execute(Db.Bravania, "INSERT t3 (kemu, timu, da, mink, maxk) VALUES (" & course & ", N'地球是方的', 0, 1, 2)")
+        Db.Execute(Db.Bravania, "INSERT exam_paper (biaoti, zz, kcid, mink, maxk, sjjg) VALUES (N'判断卷', 'tkman', " & course & ", 1, 2, '<paper><main><theme class=""3"" explation=""判断""/></main></paper>')")
+        Dim paper As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM exam_paper").ToString()
+        browser.Cookies("paperid") = paper
+        browser.Cookies("adr") = "0"
+        Using chromium As ChromeDriver = browser.Chromium()
+            chromium.Navigate().GoToUrl(Site.Address & "/secure/tkgl.aspx")
+            chromium.FindElement(By.CssSelector("#tx option[value='3']")).Click()
+            chromium.FindElement(By.LinkText("题库课")).Click()
+            chromium.SwitchTo().Frame("right")
+            Site.ClickAndWait(chromium.FindElement(By.Id("Btnseek")))
+            Assert.Equal("判断题", chromium.FindElement(By.Id("TypeLabel")).Text)
+            For Each box As IWebElement In chromium.FindElements(By.CssSelector("input[type=checkbox]"))
+                box.Click()
+            Next
+            Site.Fill(chromium, "ScoreTextBox", "2")
+            Site.ClickAndWait(chromium.FindElement(By.Id("Button1")))
+        End Using
+        Assert.Equal(2, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM tt3 WHERE sjid = " & paper)))
+        Assert.Equal(2, Regex.Matches(CStr(Db.Scalar(Db.Bravania, "SELECT sjjg FROM exam_paper WHERE id = " & paper)), "point=""2""").Count)
     End Sub
 
     <Fact>

@@ -1,6 +1,8 @@
 Imports System.Text.RegularExpressions
 Imports System.Xml
 Imports System.Xml.Xsl
+Imports OpenQA.Selenium
+Imports OpenQA.Selenium.Chrome
 Imports Xunit
 
 ' Sitting an exam, handing it in, and random exams, through the site as run.sh starts it.
@@ -99,6 +101,35 @@ Public Class SittingTests
         browser.Post("/secure/random.aspx?id=32", "Button1", "生成练习")
         Assert.Equal("/error.aspx", browser.Url)
         Assert.Contains("数据不完整", browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub OnlyASittingRunsTheExamClockAndHandsIn()
+        Site.EnsureSignInLeft(2)
+        Dim manager As Site = ExamTests.Manager()
+        ExamTests.Schedule(manager, "S3")
+        Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = 'S3'")
+        Db.Execute(Db.Bravania, "INSERT t0 (kemu, timu, a, b, da, mink, maxk) VALUES (32, N'练习题', '1', '2', 'a', 1, 2)")
+        Dim browser As Site = Candidate()
+        browser.Cookies("examid") = "S3"
+        Dim countdowns As String = "return performance.getEntriesByType('resource').filter(function (e) { return e.name.indexOf('countdown.aspx') >= 0; }).length"
+        Using chromium As ChromeDriver = browser.Chromium()
+            ' A random practice, opened while the browser still holds the exam's cookie.
+            chromium.Navigate().GoToUrl(Site.Address & "/secure/random.aspx?id=32")
+            Site.Fill(chromium, "kind", "0", "mink0", "1", "maxk0", "2", "total0", "1", "source0", "2")
+            Site.ClickAndWait(chromium.FindElement(By.Id("Button1")))
+            Assert.Contains("练习题", chromium.FindElement(By.TagName("body")).Text)
+            Assert.Equal(0L, chromium.ExecuteScript("return document.querySelectorAll('#remaining, input[type=button]').length"))
+            Assert.Equal(0L, chromium.ExecuteScript(countdowns))
+            ' The exam's own sitting keeps its clock and its buttons.
+            chromium.Navigate().GoToUrl(Site.Address & "/secure/jxks.aspx")
+            chromium.FindElement(By.CssSelector("input[value=交卷]"))
+            Dim until As DateTime = DateTime.Now.AddSeconds(10)
+            Do While chromium.FindElement(By.Id("remaining")).Text = "" AndAlso DateTime.Now < until
+                Threading.Thread.Sleep(100)
+            Loop
+            Assert.Contains("分", chromium.FindElement(By.Id("remaining")).Text)
+        End Using
     End Sub
 
     <Fact>

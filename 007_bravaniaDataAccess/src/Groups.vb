@@ -2,9 +2,8 @@ Imports bravania.Common.Data
 
 Public Class Groups
 
-    ' The exam's groups go with their ranges and the papers still queued for them.
     Public Sub DelGroupByExamId(ByVal examId As String)
-        Db.Execute("DELETE FROM [group] WHERE examid = @examId; DELETE FROM CheckPaper WHERE ExamId = @examId; DELETE FROM CheckedPaper WHERE ExamId = @examId AND Finished = 0", "@examId", examId)
+        Db.Execute("DELETE FROM [group] WHERE examid = @examId", "@examId", examId)
     End Sub
 
     Public Function InsertGroup(ByVal group As GroupData) As Boolean

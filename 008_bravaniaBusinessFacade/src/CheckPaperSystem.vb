@@ -9,11 +9,13 @@ Public Class CheckPaperSystem
         Public KeyId As String
     End Structure
 
-    ' Hands the questions of the queue to their groups, only for the exam's author, and puts the paper
-    ' of every candidate who handed in before each of those groups to mark.
+    ' Hands the questions of the queue to their groups, only for the exam's author, in place of the
+    ' exam's earlier ranges and unmarked papers, and puts the paper of every candidate who handed in
+    ' before each of those groups to mark.
     Public Function InsertCheckPaperUser(ByVal uid As String, ByVal examId As String, ByVal checkers As Queue) As Boolean
         Dim exam As DataTable = New DataAccess.Exams().LoadExamById(examId).Tables(ExamData.EXAMS_TABLE)
         If exam.Rows.Count = 0 OrElse CStr(exam.Rows(0)("zz")) <> uid Then Return False
+        Call New DataAccess.CheckPapers().DelCheckPaperByExamId(examId)
         Dim data As New CheckPaperData
         Dim papers As New CheckedPaperData
         Dim candidates As DataTable = New DataAccess.Scores().loadScore(examId).Tables(ScoreData.CHENGJI_TABLE)

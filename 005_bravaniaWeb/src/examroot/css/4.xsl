@@ -9,11 +9,11 @@
 </head>
 <body onload="exam.start('abcdef')">
 <h2><xsl:value-of select="title" /></h2>
-<p>剩余时间 <span id="remaining"></span></p>
+<p class="sitting">剩余时间 <span id="remaining"></span></p>
 <form id="answers" method="post" action="submit.aspx?op=sv">
 <input type="hidden" name="_keyp" value="{keypath}" />
 <xsl:apply-templates select="main/theme" />
-<p><input type="button" value="保存" onclick="exam.send('sv')" /> <input type="button" value="交卷" onclick="exam.send('sm')" /></p>
+<p class="sitting"><input type="button" value="保存" onclick="exam.send('sv')" /> <input type="button" value="交卷" onclick="exam.send('sm')" /></p>
 </form>
 </body>
 </html>

@@ -1,14 +1,17 @@
 // The exam form of 4.xsl and r4.xsl: question text is shown as the HTML it holds (fill-in blanks are
 // inputs), multiple-choice letters are joined ("ac"), answers of the encoded kinds are sent as the
-// key file holds them (each character c as 65535 - c, comma-separated), and the exam is handed in
-// when its time runs out (countdown.aspx).
+// key file holds them (each character c as 65535 - c, comma-separated). Only a sitting (jxks.aspx)
+// keeps its clock and buttons and is handed in when its time runs out (countdown.aspx); self-test and
+// practice papers are answered on screen.
 var exam = {
   encoded: "",
   start: function (encoded) {
     exam.encoded = encoded;
     var html = document.querySelectorAll("span.html");
     for (var i = 0; i < html.length; i++) html[i].innerHTML = html[i].textContent;
-    exam.tick();
+    if (/\/jxks\.aspx$/i.test(location.pathname)) { exam.tick(); return; }
+    var sitting = document.querySelectorAll(".sitting");
+    for (var j = 0; j < sitting.length; j++) sitting[j].parentNode.removeChild(sitting[j]);
   },
   tick: function () {
     var request = new XMLHttpRequest();

@@ -20,7 +20,9 @@ Public Class MarkingTests
 
         Dim candidate As Site = Site.SignedIn("stu1", "pw")
         candidate.Cookies("examid") = "M1"
-        Dim keypath As String = Regex.Match(candidate.GetPage("/secure/jxks.aspx"), "name=""_keyp"" value=""([^""]*)""").Groups(1).Value
+        Dim sitting As String = candidate.GetPage("/secure/jxks.aspx")
+        Assert.Contains("<textarea name=""e" & essay & """ rows=""4"" cols=""60""></textarea>", sitting)
+        Dim keypath As String = Regex.Match(sitting, "name=""_keyp"" value=""([^""]*)""").Groups(1).Value
         candidate.Post("/secure/submit.aspx?op=sm", "_keyp", keypath, "e" & essay, Encoded("用阳光"))
         Db.Execute(Db.Bravania, "UPDATE exam SET jssj = '2000-01-01 09:00' WHERE dh = 'M1'")
 

@@ -1,7 +1,7 @@
 <?xml version="1.0" encoding="utf-8"?>
 <!-- A random exam paper as an answer form. Its key file holds every key encoded, so every answer is sent encoded (exam.js). -->
 <xsl:stylesheet version="1.0" xmlns:xsl="http://www.w3.org/1999/XSL/Transform">
-<xsl:output method="html" encoding="utf-8" />
+<xsl:output method="html" encoding="utf-8" indent="no" />
 <xsl:template match="/paper">
 <html>
 <head><meta charset="utf-8" /><title><xsl:value-of select="title" /></title>

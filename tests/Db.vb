@@ -1,4 +1,3 @@
-Imports System.Collections.Generic
 Imports System.Configuration.Install
 Imports System.Data.SqlClient
 Imports System.IO
@@ -38,13 +37,9 @@ Public Module Db
         Call New bravania.Common.bravaniaConfiguration().Create(Nothing, Nothing, doc.DocumentElement)
     End Sub
 
-    ' An answer as exam.js sends it and the key file holds it: each character c as 65535 - c.
+    ' An answer as exam.js sends it and the key file holds it (writefile.encodUtf).
     Public Function Encoded(ByVal text As String) As String
-        Dim codes As New List(Of String)
-        For Each c As Char In text
-            codes.Add(CStr(65535 - AscW(c)))
-        Next
-        Return String.Join(",", codes)
+        Return New Global.bravania.Web.vb.writefile().encodUtf(text)
     End Function
 
     Public Function Scalar(ByVal connection As String, ByVal sql As String) As Object

@@ -15,6 +15,8 @@ Public Class Site
     Public Const Address As String = "http://127.0.0.1:8080"
     Private Shared ReadOnly Gb2312 As Encoding = Encoding.GetEncoding("gb2312")
     Private Shared signIns As Integer
+    ' The hidden fields (view state, event validation) that a post back returns.
+    Private Const HiddenField As String = "<input type=""hidden"" name=""(__[A-Z]+)"" id=""__[A-Z]+"" value=""([^""]*)"""
 
     Public ReadOnly Cookies As New Dictionary(Of String, String)()
     Public Page As String
@@ -106,7 +108,7 @@ Public Class Site
             given.Add(fields(i))
         Next
         Dim hidden As Match
-        For Each hidden In Regex.Matches(Page, "<input type=""hidden"" name=""(__[A-Z]+)"" id=""__[A-Z]+"" value=""([^""]*)""")
+        For Each hidden In Regex.Matches(Page, HiddenField)
             If Not given.Contains(hidden.Groups(1).Value) Then body.Append(hidden.Groups(1).Value).Append("=").Append(HttpUtility.UrlEncode(HttpUtility.HtmlDecode(hidden.Groups(2).Value))).Append("&")
         Next
         For i = 0 To fields.Length - 1 Step 2
@@ -134,7 +136,7 @@ Public Class Site
                        body.Write(bytes, 0, bytes.Length)
                    End Sub
         Dim hidden As Match
-        For Each hidden In Regex.Matches(Page, "<input type=""hidden"" name=""(__[A-Z]+)"" id=""__[A-Z]+"" value=""([^""]*)""")
+        For Each hidden In Regex.Matches(Page, HiddenField)
             part(hidden.Groups(1).Value, HttpUtility.HtmlDecode(hidden.Groups(2).Value))
         Next
         Dim i As Integer

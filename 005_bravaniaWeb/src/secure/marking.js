@@ -15,13 +15,13 @@ var marking = {
     return text.split(",").map(function (n) { return String.fromCharCode(65535 - Number(n)); }).join("");
   },
   values: function (xml, tag) {
-    var found = {}, rows = xml ? xml.getElementsByTagName(tag) : [];
+    var found = [], rows = xml ? xml.getElementsByTagName(tag) : [];
     for (var i = 0; i < rows.length; i++) {
       var row = {};
       for (var c = rows[i].firstElementChild; c; c = c.nextElementSibling) row[c.nodeName] = c.textContent;
-      found[i] = row;
+      found.push(row);
     }
-    return Object.keys(found).map(function (k) { return found[k]; });
+    return found;
   },
   assign: function () {
     marking.load("examkey.aspx?id=" + marking.exam, function (key) {

@@ -74,9 +74,15 @@ Public Class SittingTests
         Db.Execute(Db.Bravania, "INSERT t0 (kemu, timu, a, b, da, mink, maxk) VALUES (31, N'随机题', '1', '2', 'b', 1, 2)")
         Db.Execute(Db.Bravania, "DELETE FROM exam WHERE dh = 'R1'")
         Db.Execute(Db.Bravania, "DELETE FROM chengji WHERE examid = 'R1'")
-        manager.GetPage("/secure/ranks.aspx")
-        manager.Post("/secure/ranks.aspx", "examid", "R1", "ranxml", "<random subject='31'><item mode='0' mink='1' maxk='2' total='1' difficulty='-1' source='3' /></random>",
-                     "StartTimeBox", DateTime.Now.AddDays(1).ToString("yyyy-MM-dd HH:mm"), "TextBoxkssj", "30", "btnsave", "安排考试")
+        If IO.File.Exists(ExamTests.Folder & ".R1/R1.ran") Then IO.File.Delete(ExamTests.Folder & ".R1/R1.ran")
+        ' Planned in the browser: the page's script turns the chosen kinds into the plan.
+        Using chromium As ChromeDriver = manager.Chromium()
+            chromium.Navigate().GoToUrl(Site.Address & "/secure/ranks.aspx")
+            chromium.FindElement(By.Name("use")).Click()
+            chromium.FindElement(By.Id("subject")).SendKeys("31")
+            Site.Fill(chromium, "examid", "R1", "mink", "1", "maxk", "2", "total", "1", "source", "3", "TextBoxkssj", "30")
+            Site.ClickAndWait(chromium.FindElement(By.Id("btnsave")))
+        End Using
         Assert.True(IO.File.Exists(ExamTests.Folder & ".R1/R1.ran"))
         Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = 'R1'")
 
@@ -107,11 +113,11 @@ Public Class SittingTests
     Public Sub OnlyASittingRunsTheExamClockAndHandsIn()
         Site.EnsureSignInLeft(2)
         Dim manager As Site = ExamTests.Manager()
-        ExamTests.Schedule(manager, "S3")
-        Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = 'S3'")
+        ExamTests.Schedule(manager, "期中3")
+        Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = N'期中3'")
         Db.Execute(Db.Bravania, "INSERT t0 (kemu, timu, a, b, da, mink, maxk) VALUES (32, N'练习题', '1', '2', 'a', 1, 2)")
         Dim browser As Site = Candidate()
-        browser.Cookies("examid") = "S3"
+        browser.Cookies("examid") = "期中3"
         Dim countdowns As String = "return performance.getEntriesByType('resource').filter(function (e) { return e.name.indexOf('countdown.aspx') >= 0; }).length"
         Using chromium As ChromeDriver = browser.Chromium()
             ' A random practice, opened while the browser still holds the exam's cookie.
@@ -129,6 +135,20 @@ Public Class SittingTests
                 Threading.Thread.Sleep(100)
             Loop
             Assert.Contains("分", chromium.FindElement(By.Id("remaining")).Text)
+            ' 保存 keeps the page and its answers, and writes the draft into the exam's own folder.
+            Dim draft As String = ExamTests.Folder & chromium.FindElement(By.Name("_keyp")).GetAttribute("value").Replace("\", "/") & "/stu1.xml"
+            IO.File.Delete(draft)
+            Dim answer As IWebElement = chromium.FindElement(By.CssSelector("input[type=radio][value=a]"))
+            answer.Click()
+            chromium.FindElement(By.CssSelector("input[value=保存]")).Click()
+            until = DateTime.Now.AddSeconds(10)
+            Dim saved As String = ""
+            Do While Not saved.EndsWith("</KeyList>") AndAlso DateTime.Now < until
+                Threading.Thread.Sleep(100)
+                If IO.File.Exists(draft) Then saved = IO.File.ReadAllText(draft)
+            Loop
+            Assert.True(answer.Selected)
+            Assert.Contains(">" & Encoded("a") & "</StuKey>", saved)
         End Using
     End Sub
 

@@ -16,7 +16,7 @@ function plan() {
 </script>
 </head>
 <body>
-<form id="RandomExamForm" method="post" runat="server" onsubmit="plan()">
+<form id="RandomExamForm" method="post" runat="server">
 <p>单位 <asp:Label id="PathLabel" runat="server" /></p>
 <p>考试代号 <input type="text" name="examid" /> 课程编号 <input type="text" id="subject" /></p>
 <input type="hidden" name="ranxml" id="ranxml" />
@@ -36,5 +36,9 @@ function plan() {
 <input type="checkbox" name="local" />只限本单位 <asp:CheckBox id="CheckBoxxs" runat="server" Text="交卷后显示成绩" /></p>
 <p><input id="btnsave" type="submit" value="安排考试" runat="server" /> 考生人数 <asp:Label id="Lblyx" runat="server" /></p>
 </form>
+<script type="text/javascript">
+// The validators' onsubmit takes the form's own place, so the plan is made by a listener.
+document.getElementById("RandomExamForm").addEventListener("submit", plan);
+</script>
 </body>
 </html>

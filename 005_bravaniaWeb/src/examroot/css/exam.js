@@ -54,6 +54,12 @@ var exam = {
       copy.value = value;
       sent.appendChild(copy);
     }
+    // A save stays on the page: the redirect to jxks.aspx is not followed, so a random paper is not drawn again.
+    // The charset is named as the site reads it ("; charset="), else the form is read as GB2312.
+    if (op == "sv") {
+      fetch(sent.action, { method: "post", headers: { "Content-Type": "application/x-www-form-urlencoded; charset=UTF-8" }, body: new URLSearchParams(new FormData(sent)), redirect: "manual" });
+      return;
+    }
     document.body.appendChild(sent);
     sent.submit();
   }

@@ -111,13 +111,15 @@ Public Class SittingTests
 
     <Fact>
     Public Sub OnlyASittingRunsTheExamClockAndHandsIn()
-        Site.EnsureSignInLeft(2)
+        Site.EnsureSignInLeft(3)
         Dim manager As Site = ExamTests.Manager()
         ExamTests.Schedule(manager, "期中3")
         Db.Execute(Db.Bravania, "UPDATE exam SET kksj = '2000-01-01 08:00' WHERE dh = N'期中3'")
         Db.Execute(Db.Bravania, "INSERT t0 (kemu, timu, a, b, da, mink, maxk) VALUES (32, N'练习题', '1', '2', 'a', 1, 2)")
         Dim browser As Site = Candidate()
         browser.Cookies("examid") = "期中3"
+        ' The score of an exam handed in earlier, which a save must not take for a refusal.
+        browser.Cookies("error") = "8"
         Dim countdowns As String = "return performance.getEntriesByType('resource').filter(function (e) { return e.name.indexOf('countdown.aspx') >= 0; }).length"
         Using chromium As ChromeDriver = browser.Chromium()
             ' A random practice, opened while the browser still holds the exam's cookie.
@@ -149,6 +151,15 @@ Public Class SittingTests
             Loop
             Assert.True(answer.Selected)
             Assert.Contains(">" & Encoded("a") & "</StuKey>", saved)
+            Site.ClickAndWait(chromium.FindElement(By.CssSelector("input[value=交卷]")))
+        End Using
+        ' Signed in again after the hand-in, 保存 is refused and error.aspx says why.
+        browser = Candidate()
+        browser.Cookies("examid") = "期中3"
+        Using chromium As ChromeDriver = browser.Chromium()
+            chromium.Navigate().GoToUrl(Site.Address & "/secure/jxks.aspx")
+            Site.ClickAndWait(chromium.FindElement(By.CssSelector("input[value=保存]")))
+            Assert.Contains("暂存成绩出错", chromium.FindElement(By.TagName("body")).Text)
         End Using
     End Sub
 

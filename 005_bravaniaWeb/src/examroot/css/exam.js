@@ -56,8 +56,12 @@ var exam = {
     }
     // A save stays on the page: the redirect to jxks.aspx is not followed, so a random paper is not drawn again.
     // The charset is named as the site reads it ("; charset="), else the form is read as GB2312.
+    // A refused save sets the error cookie (an earlier score's is expired first) and goes to error.aspx.
     if (op == "sv") {
-      fetch(sent.action, { method: "post", headers: { "Content-Type": "application/x-www-form-urlencoded; charset=UTF-8" }, body: new URLSearchParams(new FormData(sent)), redirect: "manual" });
+      document.cookie = "error=; path=/; expires=Thu, 01 Jan 1970 00:00:00 GMT";
+      fetch(sent.action, { method: "post", headers: { "Content-Type": "application/x-www-form-urlencoded; charset=UTF-8" }, body: new URLSearchParams(new FormData(sent)), redirect: "manual" }).then(function () {
+        if (/(^|;\s*)error=/.test(document.cookie)) location.href = "../error.aspx";
+      });
       return;
     }
     document.body.appendChild(sent);

@@ -64,6 +64,13 @@ Public Class BankTests
             Assert.Equal(1, Count("t2", "id = " & blank & " AND timu = N'(上海)不是首都'"))
             Assert.Equal(rule, CStr(Db.Scalar(Db.Bravania, "SELECT gz FROM t2 WHERE id = " & blank)))
         End Using
+        ' A range that is no number is refused with a message.
+        For Each editor As String() In {New String() {"stor0", "MaxKeyBox", "SubmitButton"}, New String() {"stor1", "MaxKeyBox", "SubmitButton"},
+                                         New String() {"stor2", "MaxScoreBox", "SaveButton"}, New String() {"stor5", "MaxKeyBox", "SubmitButton"}}
+            Dim page As String = "/secure/" & editor(0) & ".aspx?kd=" & course
+            browser.GetPage(page)
+            Assert.Contains("单科不合法", browser.Post(page, "Tbmode", "insert", "tbmink", "", editor(1), "一", editor(2), "保存"))
+        Next
     End Sub
 
     <Fact>
@@ -170,6 +177,9 @@ Public Class BankTests
         Next
         Db.Execute(Db.Bravania, "INSERT exam_paper (biaoti, zz, kcid, mink, maxk, sjjg) VALUES (N'搜索卷', 'tkman', " & course & ", 1, 2, '<paper><main><theme class=""0"" explation=""单选""/></main></paper>')")
         Dim paper As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM exam_paper").ToString()
+        browser.GetPage("/secure/autogena.aspx?kd=" & course)
+        browser.Post("/secure/autogena.aspx?kd=" & course, "kcid", course.ToString(), "Tbgjc", "搜索题", "Ddlnd", "-1", "Btnseek", "查找")
+        Assert.Equal("/error.aspx", browser.Url)
         browser.GetPage("/secure/stor0.aspx?kd=" & course)
         browser.GetPage("/secure/autogena.aspx?kd=" & course)
         Dim found As String = browser.Post("/secure/autogena.aspx?kd=" & course, "kcid", course.ToString(), "Tbgjc", "搜索题", "Ddlnd", "-1", "Btnseek", "查找")
@@ -185,6 +195,8 @@ Public Class BankTests
         Assert.Equal("/error.aspx", browser.Url)
         browser.GetPage("/secure/result.aspx?s=")
         chosen = Regex.Match(browser.Page, "name=""Cblseek\$0"" value=""(\d+)""").Groups(1).Value
+        ' Paper questions numbered past 32767, as in a database long in use.
+        Db.Execute(Db.Bravania, "SET IDENTITY_INSERT tt0 ON; INSERT tt0 (id, sjid, timu) VALUES (40000, 0, N'占位'); DELETE FROM tt0 WHERE id = 40000")
         browser.Post("/secure/result.aspx?s=", "Cblseek$0", chosen, "ScoreTextBox", "3", "Button1", "加入试卷")
         Dim added As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt0 WHERE sjid = " & paper & " AND timu = N'搜索题1'").ToString()
         Assert.Contains("<test id=""" & added & """ point=""3"" />", CStr(Db.Scalar(Db.Bravania, "SELECT sjjg FROM exam_paper WHERE id = " & paper)))

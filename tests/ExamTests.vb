@@ -105,6 +105,30 @@ Public Class ExamTests
     End Sub
 
     <Fact>
+    Public Sub TheManagersPapersPastTheFirstPageAreListedToo()
+        Dim browser As Site = Manager()
+        Dim i As Integer
+        For i = CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM exam_paper WHERE zz = 'ksman'")) To 20
+            Db.Execute(Db.Bravania, "INSERT exam_paper (biaoti, zz, kcid, mink, maxk, sjjg) VALUES (N'翻页卷" & i & "', 'ksman', 1, 1, 2, '<paper><main></main></paper>')")
+        Next
+        Dim nextPage As String = Regex.Match(browser.GetPage("/secure/apks.aspx"), "__doPostBack\(&#39;(DataGrid1\$ctl\d+\$ctl\d+)&#39;,&#39;&#39;\)"">&gt;<").Groups(1).Value
+        Dim second As String = browser.Post("/secure/apks.aspx", "__EVENTTARGET", nextPage)
+        Db.Execute(Db.Bravania, "DELETE FROM exam_paper WHERE biaoti LIKE N'翻页卷%'")
+        Assert.Contains(">翻页卷20<", second)
+    End Sub
+
+    <Fact>
+    Public Sub TwoBlanksWithOneAnswerAreTwoInputsEachWithItsKey()
+        Dim browser As Site = Manager()
+        Db.Execute(Db.Bravania, "INSERT tt2 (sjid, timu, kuohao) VALUES (" & paper & ", N'(水)是液体，冰化成(水)', 2)")
+        Dim blank As String = Db.Scalar(Db.Bravania, "SELECT MAX(id) FROM tt2").ToString()
+        Db.Execute(Db.Bravania, "UPDATE exam_paper SET sjjg = N'<paper><main><theme class=""2"" explation=""填空""><test id=""" & blank & """ point=""2,3"" /></theme></main></paper>' WHERE id = " & paper)
+        Schedule(browser, "E8")
+        Assert.Contains("name='c" & blank & "_2'", IO.File.ReadAllText(Folder & "E8.xml"))
+        Assert.Contains("<QuestionSerial>c" & blank & "_2</QuestionSerial><Key Point=""3"">", IO.File.ReadAllText(Folder & "E8.kml"))
+    End Sub
+
+    <Fact>
     Public Sub ARunningExamIsRetimed()
         Dim browser As Site = Manager()
         Schedule(browser, "E4")

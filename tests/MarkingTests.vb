@@ -74,9 +74,10 @@ Public Class MarkingTests
         Assert.True(queued > 0)
         Db.Execute(Db.Bravania, "UPDATE exam SET zz = 'someone' WHERE dh = 'M2'")
         owner.GetPage("/secure/GroupCheckerAssignPage.aspx?id=M2")
-        Assert.Contains("分配阅卷组失败", owner.Post("/secure/GroupCheckerAssignPage.aspx?id=M2", "keyid_e1", "2", "ul_1", "stu2", "__EVENTTARGET", "btnconfirm"))
+        Assert.Contains("分配阅卷组失败", owner.Post("/secure/GroupCheckerAssignPage.aspx?id=M2", "keyid_e1", "2", "ul_2", "stu2", "__EVENTTARGET", "btnconfirm"))
         Assert.Equal(1, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM CheckPaper WHERE ExamId = 'M2' AND GroupNo = 1 AND KeyId = 'e1'")))
         Assert.Equal(0, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM CheckPaper WHERE ExamId = 'M2' AND GroupNo = 2")))
+        Assert.Equal("1", Db.Scalar(Db.Bravania, "SELECT groupNo FROM [group] WHERE examid = 'M2' AND userid = 'stu2'").ToString())
         Assert.Equal(queued, New bravania.DataAccess.CheckedPapers().LoadCheckedPaper("M2", 1).Tables(0).Rows.Count)
     End Sub
 

@@ -32,8 +32,9 @@ Public Class PaperTests
         browser.Post("/secure/xjyq.aspx?adr=-1", "dtmode", type, "tmyq", requirement, "__EVENTTARGET", "Submit1")
     End Sub
 
-    ' A question written, edited and deleted in a new section of the type.
-    Private Shared Sub WriteEditDelete(ByVal type As String, ByVal check As String, ByVal written As String, ByVal edited As String, ByVal insert() As String, ByVal edit() As String)
+    ' A question written, edited and deleted in a new section of the type; an empty box of the
+    ' section's common score (its box and button given in update) changes nothing.
+    Private Shared Sub WriteEditDelete(ByVal type As String, ByVal check As String, ByVal written As String, ByVal edited As String, ByVal insert() As String, ByVal edit() As String, Optional ByVal update() As String = Nothing)
         Dim browser As Site = Author("题型" & type)
         AddSection(browser, type, "第" & type & "类")
         Assert.Equal("/secure/bjsj" & If(type = "0", "", type) & ".aspx", browser.Url)
@@ -44,6 +45,11 @@ Public Class PaperTests
         Assert.Equal(written, Db.Scalar(Db.Bravania, "SELECT " & check & " FROM tt" & type & " WHERE id = " & id).ToString())
         browser.Post(editor, edit)
         Assert.Equal(edited, Db.Scalar(Db.Bravania, "SELECT " & check & " FROM tt" & type & " WHERE id = " & id).ToString())
+        If update IsNot Nothing Then
+            Dim points As String = Structure_(browser)
+            Assert.Contains("统一分值", browser.Post(editor, update(0), "", update(1), "统一分值"))
+            Assert.Equal(points, Structure_(browser))
+        End If
         browser.Post(editor, "Btndel", "删除试题")
         Assert.Equal(0, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM tt" & type & " WHERE id = " & id)))
         Assert.DoesNotContain("<test id=""" & id & """", Structure_(browser))
@@ -64,11 +70,21 @@ Public Class PaperTests
         browser.GetPage("/secure/yysj.aspx")
         browser.Post("/secure/yysj.aspx", "__EVENTTARGET", row & "$ctl02")
         Assert.Equal(0, CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM exam_paper WHERE id = " & paper)))
+        browser.Cookies.Remove("paperid")
+        browser.GetPage("/secure/sbjsj.aspx?adr=0")
+        Assert.Equal("/secure/yysj.aspx", browser.Url)
     End Sub
 
     <Fact>
     Public Sub ANewPaperNeedsATitleACourseAndATitleOfItsOwn()
         Dim browser As Site = Author("重复卷")
+        If CInt(Db.Scalar(Db.Bravania, "SELECT COUNT(*) FROM kcxx WHERE dwmc = N'O''Neil'")) = 0 Then Db.Execute(Db.Bravania, "INSERT kcxx (dwmc, bdwdm) VALUES (N'O''Neil', 1)")
+        Using chromium As ChromeDriver = browser.Chromium()
+            chromium.Navigate().GoToUrl(Site.Address & "/secure/xjsj.aspx")
+            chromium.FindElement(By.LinkText("O'Neil")).Click()
+            Assert.Equal("O'Neil", chromium.FindElement(By.Id("kcname")).Text)
+            Assert.Equal(Db.Scalar(Db.Bravania, "SELECT id FROM kcxx WHERE dwmc = N'O''Neil'").ToString(), chromium.FindElement(By.Id("tbkc")).GetAttribute("value"))
+        End Using
         browser.GetPage("/secure/xjsj.aspx")
         Assert.Contains("请输入试卷标题", browser.Post("/secure/xjsj.aspx", "sjbt", "", "tbkc", course.ToString(), "mink", "1", "maxk", "3", "tj", "提交"))
         browser.GetPage("/secure/xjsj.aspx")
@@ -81,42 +97,48 @@ Public Class PaperTests
     Public Sub SingleChoiceQuestionsAreWrittenEditedAndDeleted()
         WriteEditDelete("0", "da", "a", "b",
             {"Tbmode", "insert", "tbnr", "一加一", "tbnra", "2", "tbnrb", "3", "key", "a", "TextBoxfz", "2", "SubmitButton", "保存"},
-            {"Tbmode", "edit", "tbnr", "一加一", "tbnra", "3", "tbnrb", "2", "key", "b", "TextBoxfz", "2", "SubmitButton", "保存"})
+            {"Tbmode", "edit", "tbnr", "一加一", "tbnra", "3", "tbnrb", "2", "key", "b", "TextBoxfz", "2", "SubmitButton", "保存"},
+            {"PointsTextBox", "UpdatePointsButton"})
     End Sub
 
     <Fact>
     Public Sub MultipleChoiceQuestionsAreWrittenEditedAndDeleted()
         WriteEditDelete("1", "da", "ab", "abc",
             {"Tbmode", "insert", "tbnr", "偶数", "tbnra", "2", "tbnrb", "4", "tbnrc", "6", "key", "a,b", "TextBoxfz", "2", "SubmitButton", "保存"},
-            {"Tbmode", "edit", "tbnr", "偶数", "tbnra", "2", "tbnrb", "4", "tbnrc", "6", "key", "a,b,c", "TextBoxfz", "2", "SubmitButton", "保存"})
+            {"Tbmode", "edit", "tbnr", "偶数", "tbnra", "2", "tbnrb", "4", "tbnrc", "6", "key", "a,b,c", "TextBoxfz", "2", "SubmitButton", "保存"},
+            {"UpdateScoreBox", "UpdateScoreButton"})
     End Sub
 
     <Fact>
     Public Sub FillInQuestionsAreWrittenEditedAndDeleted()
         WriteEditDelete("2", "kuohao", "1", "2",
             {"Tbmode", "insert", "tbnr", "(北京)是首都", "RuleType1List", "0", "RuleType2List", "0", "RuleType3List", "0", "TextBoxfz", "2", "SubmitButton", "保存"},
-            {"Tbmode", "edit", "tbnr", "(北京)是(首都)", "RuleType1List", "0", "RuleType2List", "0", "RuleType3List", "0", "TextBoxfz", "2,2", "SubmitButton", "保存"})
+            {"Tbmode", "edit", "tbnr", "(北京)是(首都)", "RuleType1List", "0", "RuleType2List", "0", "RuleType3List", "0", "TextBoxfz", "2,2", "SubmitButton", "保存"},
+            {"PointsBox", "UpdatePointsButton"})
     End Sub
 
     <Fact>
     Public Sub TrueFalseQuestionsAreWrittenEditedAndDeleted()
         WriteEditDelete("3", "da", "True", "False",
             {"Tbmode", "insert", "tbnr", "地球是圆的", "Ddlselect", "True", "TextBoxfz", "1", "SubmitButton", "保存"},
-            {"Tbmode", "edit", "tbnr", "地球是方的", "Ddlselect", "False", "TextBoxfz", "1", "SubmitButton", "保存"})
+            {"Tbmode", "edit", "tbnr", "地球是方的", "Ddlselect", "False", "TextBoxfz", "1", "SubmitButton", "保存"},
+            {"UpdatePointsBox", "UpdatePointsButton"})
     End Sub
 
     <Fact>
     Public Sub QuestionAndAnswerQuestionsAreWrittenEditedAndDeleted()
         WriteEditDelete("4", "da", "光合作用", "呼吸作用",
             {"Tbmode", "insert", "tbnr", "植物如何制造养分", "tbnra", "光合作用", "TextBoxfz", "5", "SubmitButton", "保存"},
-            {"Tbmode", "edit", "tbnr", "植物如何制造养分", "tbnra", "呼吸作用", "TextBoxfz", "5", "SubmitButton", "保存"})
+            {"Tbmode", "edit", "tbnr", "植物如何制造养分", "tbnra", "呼吸作用", "TextBoxfz", "5", "SubmitButton", "保存"},
+            {"UpdateScoreTextBox", "UpdateScoreButton"})
     End Sub
 
     <Fact>
     Public Sub OptionsOnlyQuestionsAreWrittenEditedAndDeleted()
         WriteEditDelete("5", "da", "c", "d",
             {"Tbmode", "insert", "tbnra", "ba", "tbnrb", "pa", "tbnrc", "ma", "tbnrd", "fa", "key", "c", "TextBoxfz", "1", "Bttj", "保存"},
-            {"Tbmode", "edit", "tbnra", "ba", "tbnrb", "pa", "tbnrc", "ma", "tbnrd", "fa", "key", "d", "TextBoxfz", "1", "Bttj", "保存"})
+            {"Tbmode", "edit", "tbnra", "ba", "tbnrb", "pa", "tbnrc", "ma", "tbnrd", "fa", "key", "d", "TextBoxfz", "1", "Bttj", "保存"},
+            {"Tbfz", "Btnupp"})
     End Sub
 
     <Fact>
@@ -171,6 +193,11 @@ Public Class PaperTests
         browser.GetPage(editor)
         browser.Post(editor, "Btndeltheme", "删除本节")
         Assert.Equal("<paper><main></main></paper>", Structure_(browser))
+        ' The bank holds no essay and no reading passage of the course.
+        AddSection(browser, "4", "问答")
+        Assert.Contains("成功抽取了0道试题", browser.Post(browser.PathAndQuery, "CountTextBox", "2", "TextBoxfz", "5", "Btncreat", "抽题"))
+        AddSection(browser, "8", "阅读")
+        Assert.Contains("成功抽取了0道试题", browser.Post(browser.PathAndQuery, "QuestionCountBox", "2", "Btncreat", "抽题"))
     End Sub
 
     <Fact>
@@ -182,6 +209,8 @@ Public Class PaperTests
         browser.GetPage(editor)
         Assert.Contains("分值不能为0", browser.Post(editor, "Tbmode", "insert", "tbnr", "题", "tbnra", "1", "tbnrb", "2", "key", "a", "TextBoxfz", "0", "SubmitButton", "保存"))
         Assert.Equal("<paper><main><theme class=""0"" explation=""单选"" /></main></paper>", Structure_(browser))
+        AddSection(browser, "2", "填空")
+        Assert.Contains("分值不能为0", browser.Post(browser.PathAndQuery, "Tbmode", "insert", "tbnr", "(北京)是(首都)", "RuleType1List", "0", "RuleType2List", "0", "RuleType3List", "0", "TextBoxfz", "2,,2", "SubmitButton", "保存"))
     End Sub
 
 End Class

@@ -23,6 +23,18 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub PagesServeABrowserThatNamesNoLanguageOrOneWithItsQualityOrOneUnknown()
+        AddUser("lang", "pw1")
+        Dim browser As Site = Site.SignedIn("lang", "pw1")
+        For Each language As String In {Nothing, "zh-CN;q=0.9", "xx-unknown"}
+            browser.Language = language
+            Assert.Contains("UserNameInput", browser.GetPage("/secure/logon.aspx"))
+            Assert.Contains("menu.aspx", browser.GetPage("/Default.aspx"))
+            Assert.Contains("CourseTree", browser.GetPage("/secure/kcgl.aspx"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub AWrongPasswordStaysOnTheLogOnPageAndTheMenuIsAVisitors()
         AddUser("kc2", "pw1")
         Site.EnsureSignInLeft()

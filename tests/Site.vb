@@ -22,6 +22,8 @@ Public Class Site
     Public Page As String
     Public Url As String
     Public PathAndQuery As String
+    ' The Accept-Language header of the pages this browser gets; Nothing sends none.
+    Public Language As String = "zh-CN"
 
     ' The site counts sign-ins since it started and refuses the eleventh while unregistered.
     Public Shared Sub Restart()
@@ -89,6 +91,9 @@ Public Class Site
             Try
                 Dim shown As Boolean = element.Displayed
             Catch ex As StaleElementReferenceException
+                Return
+            Catch ex As UnhandledAlertException
+                ' The page the click loaded greets with an alert.
                 Return
             End Try
             Threading.Thread.Sleep(100)
@@ -202,7 +207,7 @@ Public Class Site
         Dim hops As Integer
         For hops = 0 To 10
             request.AllowAutoRedirect = False
-            If request.Headers("Accept-Language") Is Nothing Then request.Headers.Add("Accept-Language", "zh-CN")
+            If request.Headers("Accept-Language") Is Nothing AndAlso Language IsNot Nothing Then request.Headers.Add("Accept-Language", Language)
             If request.Headers("Cookie") Is Nothing Then AddCookies(request)
             request.Timeout = 120000
             Dim response As HttpWebResponse

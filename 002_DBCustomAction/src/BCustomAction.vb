@@ -71,10 +71,10 @@ Imports System.Reflection
 
         Dim Cmd As New System.Data.SqlClient.SqlCommand(Sql, SqlConnection1)
         Cmd.Connection.Open()
-        Cmd.Connection.ChangeDatabase(DatabaseName)
 
 
         Try
+            Cmd.Connection.ChangeDatabase(DatabaseName)
             Cmd.ExecuteNonQuery()
         Finally
             ' Closing in Finally lets the next call reopen the shared SqlConnection1, even when

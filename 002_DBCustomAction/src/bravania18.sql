@@ -117,9 +117,9 @@ AS
 SELECT u.id, u.password, u.name, u.sj, u.email, u.business, u.dwid, dw.dwmc, u.tkgl, u.ksgl, u.kcgl, u.cjks, u.zjgl, u.yhgl, 0 AS dwgl
 FROM [user] u JOIN dw ON dw.id = u.dwid WHERE u.dwid = @dwid ORDER BY u.id
 GO
-CREATE PROCEDURE dbo.updateuser @user nvarchar(20), @pwd varchar(50)
+CREATE PROCEDURE dbo.updateuser @user nvarchar(20), @pwd varchar(50), @adm nvarchar(20)
 AS
-UPDATE [user] SET password = @pwd WHERE id = @user
+UPDATE [user] SET password = @pwd WHERE id = @user AND dwid IN (SELECT id FROM dw WHERE adm = @adm)
 GO
 CREATE PROCEDURE dbo.updateuserdata @optionUser nvarchar(20), @dwid bigint, @user nvarchar(20), @name nvarchar(12) = NULL,
   @ksgl bit = 0, @zjgl bit = 0, @business nvarchar(10) = NULL, @cjks bit = 0, @sj varchar(20) = NULL, @email nvarchar(50) = NULL

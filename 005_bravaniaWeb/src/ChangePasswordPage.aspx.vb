@@ -49,8 +49,8 @@ Public Class ChangePasswordPage
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(Request.UserLanguages(0))
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New Resources.ResourceManager("strings", GetType(ChangePasswordPage).Assembly)
     End Sub
 

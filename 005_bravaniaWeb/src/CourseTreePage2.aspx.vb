@@ -33,8 +33,8 @@ Public Class CourseTreePage2
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(Request.UserLanguages(0))
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New Resources.ResourceManager("strings", GetType(CourseTreePage2).Assembly)
         SqlConnection1.ConnectionString = Application("cntstr")
         If Not Me.Page.IsPostBack Then

@@ -68,8 +68,8 @@ Public Class EditPaperPage
         Response.CacheControl = "no-cache"
         Response.AddHeader("Pragma", "No-Cache")
 
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
 
         LocRM = New System.Resources.ResourceManager("strings", GetType(EditPaperPage).Assembly)
 
@@ -127,7 +127,7 @@ Public Class EditPaperPage
 
                 Dim kh As Long = CType(Request.QueryString("t"), Long)
                 Dim theme As String = Request.QueryString("e")
-                Lbltimu.Text = theme
+                Lbltimu.Text = HttpUtility.HtmlEncode(theme)
 
                 'Clear the SQL command parameters and set the text and it's type.
                 SqlCommand1.Parameters.Clear()
@@ -261,7 +261,7 @@ Public Class EditPaperPage
                     k = Len(strfz) + 1
                     rrd = True
                 End If
-                fz = CSng(Mid(strfz, p, k - p))
+                fz = CSng(Val(Mid(strfz, p, k - p)))
                 p = k + 1
                 If Val(fz) = 0 Then
                     Dim cok As New HttpCookie("error")
@@ -630,15 +630,15 @@ Public Class EditPaperPage
 
         Dim exru As New examrule
 
-        Dim wcx As Byte = Len(com)
+        Dim wcx As Integer = Len(com)
         exru.delTest(SqlConnection1, Customer.Tables("Users").Rows(0)("id").ToString, com, imac, idofst, 2)
-        Dim dqwc As Byte = Len(com)
+        Dim dqwc As Integer = Len(com)
         If dqwc < wcx Then
             Response.Redirect("editpaper.htm")
             Exit Sub
         End If
-        Response.Redirect("sbjsj.aspx?adr=" + com)
         Response.Cookies("adr").Value = com
+        Response.Redirect("sbjsj.aspx?adr=" + com)
 
     End Sub
 
@@ -646,7 +646,7 @@ Public Class EditPaperPage
         Dim imac As Long = CType(Request.Cookies("paperid").Value, Long)
         Dim com As String = Request.Cookies("adr").Value
 
-        Dim idofth As Single = CType(PointsBox.Text, Single)
+        Dim idofth As Single = CType(Val(PointsBox.Text), Single)
         If idofth = 0 Or imac = 0 Then Exit Sub
 
         Dim exru As New examrule

@@ -69,8 +69,8 @@ Public Class ExamPaperListPage
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New System.Resources.ResourceManager("strings", GetType(ExamPaperListPage).Assembly)
 
         SqlContenet.ConnectionString = Application("cntstr")
@@ -110,6 +110,8 @@ Public Class ExamPaperListPage
         If (DataGrid1.CurrentPageIndex >= 0 And DataGrid1.CurrentPageIndex < DataGrid1.PageCount) = True Then
             DataGrid1.CurrentPageIndex = e.NewPageIndex
             '数据绑定
+            Me.SqlDataAdapter1.SelectCommand.Parameters("@zz").Value = Customer.Tables("Users").Rows(0)("id").ToString
+            Me.SqlDataAdapter1.Fill(Me.DsPaper1)
             DataGrid1.DataBind()
         End If
     End Sub

@@ -24,7 +24,7 @@ Public Class ExamPaperRedirectPage
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         SqlConnection1.ConnectionString = Application("cntstr")
-        Dim paperId As Long = Val(Request.Cookies("paperid").Value)
+        Dim paperId As Long = Val(Request.Cookies("paperid")?.Value)
         If paperId = 0 Then
             Response.Redirect("yysj.aspx", True)
             Exit Sub
@@ -42,7 +42,7 @@ Public Class ExamPaperRedirectPage
         Dim exam As String
         Dim ht As String, icount As Byte
         Call trule.themetest(SqlConnection1, adr, paperId, icount, ht, t, exam)
-        Dim sbjstr As New System.Text.StringBuilder(bravania.Web.vb.PageBase.UrlBase)
+        Dim sbjstr As New System.Text.StringBuilder(bravania.Web.vb.PageBase.UrlBase & "/secure/")
         With sbjstr
             Select Case icount
                 Case 0

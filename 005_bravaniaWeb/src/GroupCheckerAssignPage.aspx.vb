@@ -79,7 +79,7 @@ Public Class GroupCheckerAssignPage
                         gd.Tables("group").Rows.Add(dr)
                         Dim msg1 As bravania.BusinessFacade.SmsSystem.smsMsg
                         msg1.fromUid = uid
-                        msg1.msg = "<a href=" & PageBase.UrlBase & "/secure/checkpaper.aspx?id=" & eid & ">" & LocRM.GetString("checker1") & eid & LocRM.GetString("checker2") & "</a>"
+                        msg1.msg = "<a href=" & PageBase.UrlBase & "/secure/checkpaper.aspx?id=" & Server.UrlEncode(eid) & ">" & LocRM.GetString("checker1") & Server.HtmlEncode(eid) & LocRM.GetString("checker2") & "</a>"
                         msg1.toUid = uarr(ii)
                         smsq.Enqueue(msg1)
                     End If
@@ -87,6 +87,10 @@ Public Class GroupCheckerAssignPage
             End If
         Next
         If st Then
+            If Not New bravania.BusinessFacade.CheckPaperSystem().IsExamAuthor(uid, eid) Then
+                Response.Write("<script language='javascript'>alert('" & LocRM.GetString("assignCheckerError").ToString & "')</script>")
+                Exit Sub
+            End If
             Dim g As New bravania.DataAccess.Groups
             g.DelGroupByExamId(eid)
             Dim gs As New bravania.BusinessFacade.GroupSystem

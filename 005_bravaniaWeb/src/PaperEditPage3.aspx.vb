@@ -34,8 +34,8 @@ Public Class PaperEditPage3
         Response.CacheControl = "no-cache"
         Response.AddHeader("Pragma", "No-Cache")
         '지역화 처리
-        Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocalResources = New System.Resources.ResourceManager("strings", GetType(PaperEditPage3).Assembly)
 
         SqlConnection1.ConnectionString = Application("cntstr")
@@ -50,7 +50,6 @@ Public Class PaperEditPage3
             Response.Redirect("logon.aspx")
         End Try
         If b Then
-            If Not IsPostBack Then
                 Dim dr As SqlDataReader
                 Dim paperid As Long = Request.Cookies("paperid").Value
                 If paperid = 0 Then Exit Sub
@@ -73,6 +72,7 @@ Public Class PaperEditPage3
                     Response.Cookies.Add(ck)
                     Response.Redirect("../error.aspx", True)
                 End If
+            If Not IsPostBack Then
                 SqlCommand1.Parameters.Clear()
                 SqlCommand1.CommandText = "dbo.sjtitle"
                 SqlCommand1.CommandType = CommandType.StoredProcedure
@@ -256,15 +256,15 @@ Public Class PaperEditPage3
         End If
 
         Dim db As New bravania.Web.vb.examrule()
-        Dim a, b As Byte
+        Dim a, b As Integer
         a = Len(adr)
         db.delTest(SqlConnection1, Customer.Tables("Users").Rows(0).Item("id").ToString, adr, pxh, pb, 4)
         b = Len(adr)
         If b < a Then
             Response.Redirect("editpaper.htm")
         Else
-            Response.Redirect("sbjsj.aspx?adr=" & adr)
             Response.Cookies("adr").Value = adr
+            Response.Redirect("sbjsj.aspx?adr=" & adr)
         End If
     End Sub
 
@@ -272,7 +272,7 @@ Public Class PaperEditPage3
         Dim pxh As Long = Request.Cookies("paperid").Value
         Dim adr As String = Request.Cookies("adr").Value
         Dim fz As Single
-        fz = UpdateScoreTextBox.Text
+        fz = Val(UpdateScoreTextBox.Text)
         If fz = 0 Or pxh = 0 Then
             Exit Sub
         End If

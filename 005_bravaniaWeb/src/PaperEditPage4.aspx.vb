@@ -31,8 +31,8 @@ Public Class PaperEditPage4
         Response.Expires = 0
         Response.CacheControl = "no-cache"
         Response.AddHeader("Pragma", "No-Cache")
-        Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(Request.UserLanguages(0))
+        Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(PageBase.UserLanguage())
         LocalResources = New System.Resources.ResourceManager("strings", GetType(PaperEditPage4).Assembly)
         SqlConnection1.ConnectionString = Application.Item("cntstr")
         Dim strSQL As String
@@ -46,7 +46,6 @@ Public Class PaperEditPage4
             Response.Redirect("logon.aspx")
         End Try
         If flag Then
-            If Not IsPostBack Then
 
 
                 Dim sjid As Long = CLng(Request.Cookies("paperid").Value)
@@ -73,6 +72,7 @@ Public Class PaperEditPage4
                     Response.Cookies.Add(co)
                     Response.Redirect("../error.aspx", True)
                 End If
+            If Not IsPostBack Then
 
                 SqlCommand1.Parameters.Clear()
                 SqlCommand1.CommandText = "dbo.sjtitle"
@@ -92,7 +92,7 @@ Public Class PaperEditPage4
                 Dim questionId As Long
                 questionId = CLng(Request.QueryString("t"))
                 strSQL = Request.QueryString("e")
-                Lbltimu.Text = strSQL
+                Lbltimu.Text = HttpUtility.HtmlEncode(strSQL)
 
 
 
@@ -373,7 +373,7 @@ Public Class PaperEditPage4
     Private Sub Btndel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Btndel.Click
 
 
-        Dim tj As String, tjb, tja As Byte
+        Dim tj As String, tjb, tja As Integer
         Dim sjid As Long
 
         tj = Request.Cookies("adr").Value
@@ -402,8 +402,8 @@ Public Class PaperEditPage4
             Exit Sub
         End If
 
-        Response.Redirect("sbjsj.aspx?adr=" + tj)
         Response.Cookies("adr").Value = tj
+        Response.Redirect("sbjsj.aspx?adr=" + tj)
 
 
     End Sub
@@ -413,7 +413,7 @@ Public Class PaperEditPage4
         Dim tj As String, point As Single
         sjid = CLng(Request.Cookies("paperid").Value)
         tj = Request.Cookies("adr").Value
-        point = CSng(Tbfz.Text)
+        point = CSng(Val(Tbfz.Text))
         If point = 0 Or sjid = 0 Then
             Exit Sub
         End If

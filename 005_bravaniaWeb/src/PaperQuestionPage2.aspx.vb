@@ -24,9 +24,9 @@ Public Class PaperQuestionPage2
         Response.CacheControl = "no-cache"
         Response.AddHeader("Pragma", "No-Cache")
         Threading.Thread.CurrentThread.CurrentCulture = _
-        System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+        System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
         Threading.Thread.CurrentThread.CurrentUICulture = _
-             New System.Globalization.CultureInfo(Request.UserLanguages(0))
+             New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocalResources = New System.Resources.ResourceManager("strings", _
                              GetType(PaperQuestionPage2).Assembly)
         SqlConnection1.ConnectionString = Application("cntstr")
@@ -77,7 +77,7 @@ Public Class PaperQuestionPage2
                 Dim stid As Long
                 stid = CLng(Request.QueryString.Get("t"))
                 tm = Request.QueryString.Get("e")
-                Lbltimu.Text = tm
+                Lbltimu.Text = HttpUtility.HtmlEncode(tm)
                 SqlCommand1.Parameters.Clear()
                 SqlCommand1.CommandText = "dbo.[selectst8]"
                 SqlCommand1.CommandType = CommandType.StoredProcedure
@@ -226,12 +226,12 @@ Public Class PaperQuestionPage2
         Dim stid As Long
         stid = CLng(Request.Cookies("stid").Value)
         If stid = 0 Then Exit Sub
-        Dim intMax As Byte
+        Dim intMax As Integer
         Dim exr As New vb.examrule()
         intMax = Len(adr)
         exr.delTest(SqlConnection1, Customer.Tables("Users").Rows(0).Item("id").ToString, _
         adr, paperid, stid, 8)
-        Dim intAlert As Byte
+        Dim intAlert As Integer
         intAlert = Len(adr)
         If (intAlert < intMax) Then
             Dim str As String = "editpaper.htm"

@@ -43,9 +43,9 @@ Public Class PaperThemeAddPage
 
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
         System.Threading.Thread.CurrentThread.CurrentUICulture = New  _
-            System.Globalization.CultureInfo(Request.UserLanguages(0))
+            System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New Resources.ResourceManager("strings", GetType(PaperThemeAddPage).Assembly)
         '在此处放置用户代码以初始化页面
         SqlConnection1.ConnectionString = CStr(Application("cntstr"))
@@ -113,7 +113,7 @@ Public Class PaperThemeAddPage
             mainNode.AppendChild(itemEl)
             myrule.upPaperStru(SqlConnection1, vpaperid, XmlDoc.OuterXml)
 
-            Dim str As New System.Text.StringBuilder(UrlBase)
+            Dim str As New System.Text.StringBuilder(UrlBase & "/secure/")
             With str
                 Select Case dtmode
                     Case 0

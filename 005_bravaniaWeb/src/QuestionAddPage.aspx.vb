@@ -51,9 +51,9 @@ Public Class QuestionAddPage
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         SqlConnection1.ConnectionString = CStr(Application("cntstr"))
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
         System.Threading.Thread.CurrentThread.CurrentUICulture = New  _
-            System.Globalization.CultureInfo(Request.UserLanguages(0))
+            System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New Resources.ResourceManager("strings", GetType(QuestionAddPage).Assembly)
         Dim top10 As Boolean
         Try
@@ -167,7 +167,7 @@ Public Class QuestionAddPage
             lxv.RowFilter = "PARENTID='" & CStr(idid) & "'"
             lx = CByte(lxv.Count)
             If lxv.Count = 0 Then
-                nd.NavigateUrl = "javascript:selectkc('" & nd.Text & "','" & idid & "')"
+                nd.NavigateUrl = "javascript:selectkc('" & HttpUtility.JavaScriptStringEncode(nd.Text) & "','" & idid & "')"
             End If
 
             Nds.Add(nd)

@@ -80,6 +80,7 @@ Public Class UserManagePage
         Me.SqlUpdateCommand1.Parameters.Add(New System.Data.SqlClient.SqlParameter("@RETURN_VALUE", System.Data.SqlDbType.Int, 4, System.Data.ParameterDirection.ReturnValue, False, CType(10, Byte), CType(0, Byte), "", System.Data.DataRowVersion.Current, Nothing))
         Me.SqlUpdateCommand1.Parameters.Add(New System.Data.SqlClient.SqlParameter("@user", System.Data.SqlDbType.NVarChar, 20))
         Me.SqlUpdateCommand1.Parameters.Add(New System.Data.SqlClient.SqlParameter("@pwd", System.Data.SqlDbType.VarChar, 50))
+        Me.SqlUpdateCommand1.Parameters.Add(New System.Data.SqlClient.SqlParameter("@adm", System.Data.SqlDbType.NVarChar, 20))
         '
         'DsUser1
         '
@@ -102,8 +103,8 @@ Public Class UserManagePage
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
         '这一段代码一定要放在所有代码的最上部
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New System.Resources.ResourceManager("strings", GetType(UserManagePage).Assembly)
         SqlConnection1.ConnectionString = Application("cntstr")
         Dim bool As Boolean
@@ -192,6 +193,7 @@ Public Class UserManagePage
         End If
         newpw = bravania.Web.vb.Security.EncryptPassword(newpw, "md5")
         SqlDataAdapteruser.UpdateCommand.Parameters("@pwd").Value = newpw
+        SqlDataAdapteruser.UpdateCommand.Parameters("@adm").Value = Customer.Tables("Users").Rows(0)("id").ToString
         SqlConnection1.Open()
         For i = 1 To arr.Length
             seleuser = arr(i - 1)

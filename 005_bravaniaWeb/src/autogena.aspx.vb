@@ -28,8 +28,8 @@ Public Class autogena
 #End Region
     Protected ResourceStrings As ResourceManager
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
 
         ResourceStrings = New ResourceManager("strings", GetType(autogena).Assembly)
     End Sub
@@ -54,7 +54,7 @@ Public Class autogena
 
         Try
             klx = Request.Cookies("tx").Value
-        Catch ex As InvalidCastException
+        Catch ex As NullReferenceException
             Response.Cookies("error").Value = ResourceStrings.GetString("sjbwz")
             Response.Redirect("../error.aspx", True)
             Exit Sub
@@ -88,7 +88,7 @@ Public Class autogena
         If nd <> "-1" And klx <> "8" And Regex.IsMatch(nd, "^\d+$") Then
             strsql.Append(" and (difficulty=" & nd & ")")
         End If
-        Response.Cookies("sql").Value = strsql.ToString
+        Session("sql") = strsql.ToString
         Response.Redirect("result.aspx?s=" & Request.QueryString("s"), True)
     End Sub
 End Class

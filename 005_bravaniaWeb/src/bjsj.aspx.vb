@@ -53,8 +53,8 @@ Public Class PaperEditPage
         Response.Expires = 0
         Response.CacheControl = "no-cache"
         Response.AddHeader("Pragma", "No-Cache")
-        Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        Thread.CurrentThread.CurrentUICulture = New CultureInfo(Request.UserLanguages(0))
+        Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        Thread.CurrentThread.CurrentUICulture = New CultureInfo(PageBase.UserLanguage())
         _localResources = New ResourceManager("strings", GetType(PaperEditPage).Assembly)
         ''Put user code to initialize the page here
         SqlConnection1.ConnectionString = Application("cntstr")
@@ -94,7 +94,7 @@ Public Class PaperEditPage
                 Dim theme As String             '试题所属的章节
                 cs = CLng(Request.QueryString("t"))
                 theme = Request.QueryString("e")
-                Me.Lbltimu.Text = theme
+                Me.Lbltimu.Text = HttpUtility.HtmlEncode(theme)
 
 
                 SqlCommand1.Parameters.Clear()
@@ -402,8 +402,8 @@ Public Class PaperEditPage
 
         Dim er As New examrule
 
-        Dim length1 As Byte
-        Dim length2 As Byte
+        Dim length1 As Integer
+        Dim length2 As Integer
         length1 = Len(adr)
         er.delTest(SqlConnection1, Customer.Tables("Users").Rows(0).Item("id").ToString, adr, paperid, stid, 0)
         length2 = Len(adr)
@@ -411,8 +411,8 @@ Public Class PaperEditPage
         If length2 < length1 Then
             Response.Redirect("editpaper.htm")
         Else
-            Response.Redirect("sbjsj.aspx?adr=" & adr)
             Response.Cookies("adr").Value = adr
+            Response.Redirect("sbjsj.aspx?adr=" & adr)
         End If
     End Sub
 
@@ -425,7 +425,7 @@ Public Class PaperEditPage
         paperid = CLng(Request.Cookies("paperid").Value)
         adr = Request.Cookies("adr").Value
 
-        fz = CSng(PointsTextBox.Text)
+        fz = CSng(Val(PointsTextBox.Text))
         If fz = 0 Or paperid = 0 Then
             Exit Sub
         End If

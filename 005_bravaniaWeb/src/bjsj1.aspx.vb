@@ -55,8 +55,8 @@ Public Class PaperEditPage2
         Response.AddHeader("Pragma", "No-Cache")
 
         '设置本页区域语言
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         _resources = New System.Resources.ResourceManager("strings", GetType(PaperEditPage2).Assembly)
 
         SqlConnection1.ConnectionString = CType(Application("cntstr"), String)
@@ -114,7 +114,7 @@ Public Class PaperEditPage2
 
                 stid = CLng(Request.QueryString("t"))
                 theme = Request.QueryString("e")
-                Lbltimu.Text = theme
+                Lbltimu.Text = HttpUtility.HtmlEncode(theme)
 
                 SqlCommand1.Parameters.Clear()
                 SqlCommand1.CommandText = "dbo.[selectst1]"
@@ -403,7 +403,7 @@ Public Class PaperEditPage2
 
         Dim rule As New vb.examrule
 
-        Dim len1, len2 As Byte
+        Dim len1, len2 As Integer
         len1 = Len(adr)
 
         rule.delTest(SqlConnection1, Customer.Tables("Users").Rows(0).Item("id").ToString, adr, paperid, stid, 1)
@@ -412,8 +412,8 @@ Public Class PaperEditPage2
         If len2 < len1 Then
             Response.Redirect("editpaper.htm")
         Else
-            Response.Redirect("sbjsj.aspx?adr=" & adr)
             Response.Cookies("adr").Value = adr
+            Response.Redirect("sbjsj.aspx?adr=" & adr)
         End If
     End Sub
 
@@ -421,7 +421,7 @@ Public Class PaperEditPage2
     Private Sub UpdateScoreButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles UpdateScoreButton.Click
         Dim paperid As Long = CLng(Request.Cookies("paperid").Value)
         Dim adr As String = Request.Cookies("adr").Value
-        Dim point As Single = CSng(UpdateScoreBox.Text)
+        Dim point As Single = CSng(Val(UpdateScoreBox.Text))
         If point = 0 Or paperid = 0 Then
             Exit Sub
         End If

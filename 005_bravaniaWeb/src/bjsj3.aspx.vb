@@ -39,8 +39,8 @@ Public Class PaperQuestionPage
         Response.AddHeader("Pragma", "No-Cache")
         '''''''''''''''''''set the language''''''''''''''''''
 
-        System.Threading.Thread.CurrentThread.CurrentCulture = CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New CultureInfo(PageBase.UserLanguage())
         _localResources = New ResourceManager("strings", GetType(PaperQuestionPage).Assembly)
         SqlConnection1.ConnectionString = Application("cntstr")
         
@@ -53,7 +53,6 @@ Public Class PaperQuestionPage
 
 
         If isValidated Then
-            If Not IsPostBack Then
                 Dim id As Long = CType(Request.Cookies("paperid").Value(), Long)
                 If id = 0 Then Exit Sub
                 Dim theme, adr As String
@@ -78,6 +77,7 @@ Public Class PaperQuestionPage
                     Response.Cookies.Add(myerrorcookie)
                     Response.Redirect("../error.aspx", True)
                 End If
+            If Not IsPostBack Then
                 '由id获得paper的turetitle
                 SqlCommand1.Parameters.Clear()
                 SqlCommand1.CommandText = "dbo.sjtitle"
@@ -264,16 +264,16 @@ Public Class PaperQuestionPage
         stid = Request.Cookies("stid").Value()
         If stid = 0 Then Exit Sub
         Dim mytest As New vb.examrule
-        Dim l1 As Byte
+        Dim l1 As Integer
         l1 = Len(adr)
         mytest.delTest(SqlConnection1, Customer.Tables("Users").Rows(0).Item("id").ToString, adr, id, stid, 3)
-        Dim l2 As Byte
+        Dim l2 As Integer
         l2 = Len(adr)
         If l2 < l1 Then
             Response.Redirect("editpaper.htm")
         Else
-            Response.Redirect("sbjsj.aspx?adr=" & adr)
             Response.Cookies("adr").Value = adr
+            Response.Redirect("sbjsj.aspx?adr=" & adr)
         End If
     End Sub
 
@@ -283,7 +283,7 @@ Public Class PaperQuestionPage
         Dim point As Single
         sjid = CType(Request.Cookies("paperid").Value(), Long)
         adr = Request.Cookies("adr").Value
-        point = CType(UpdatePointsBox.Text, Single)
+        point = CType(Val(UpdatePointsBox.Text), Single)
         If point = Nothing Or sjid = Nothing Then Exit Sub
         Dim mytest As New vb.examrule
         mytest.updatepoint(SqlConnection1, adr, sjid, point, 1)

@@ -23,8 +23,8 @@ Public Class checkpaper
 #End Region
     Protected LocRM As System.Resources.ResourceManager
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
 
         LocRM = New System.Resources.ResourceManager("strings", GetType(checkpaper).Assembly)
 
@@ -32,7 +32,7 @@ Public Class checkpaper
         If Customer Is Nothing Then
             System.Web.Security.FormsAuthentication.SignOut()
 
-            Response.Redirect("logon.aspx", False)
+            Response.Redirect("logon.aspx", True)
         Else
 
             Dim strExamId As String

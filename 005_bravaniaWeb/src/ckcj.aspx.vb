@@ -37,8 +37,8 @@ Public Class ScoreList
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        Thread.CurrentThread.CurrentUICulture = New CultureInfo(Request.UserLanguages(0)) ' this is to set the culture name
+        Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        Thread.CurrentThread.CurrentUICulture = New CultureInfo(PageBase.UserLanguage()) ' this is to set the culture name
         Resources = New ResourceManager("strings", GetType(ScoreList).Assembly)
 
         '在此处放置初始化页面的用户代码
@@ -78,6 +78,8 @@ Public Class ScoreList
             dr = SqlCommand1.ExecuteReader()
             DataGrid1.DataSource = dr
             DataGrid1.DataBind()
+            dr.Close()
+            SqlConnection1.Close()
 
         End If
     End Sub

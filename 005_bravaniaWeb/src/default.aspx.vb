@@ -52,8 +52,8 @@ Public Class _Default
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' The first Accept-Language entry sets the culture, so the resource strings such as
         ' sql and top10 follow the browser's preferred language.
-        Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        Thread.CurrentThread.CurrentUICulture = New CultureInfo(Request.UserLanguages(0)) ' this is to set the culture name
+        Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        Thread.CurrentThread.CurrentUICulture = New CultureInfo(PageBase.UserLanguage()) ' this is to set the culture name
         Resources = New ResourceManager("strings", GetType(_Default).Assembly)
 
         SqlContenet.ConnectionString = CStr(Application("cntstr"))

@@ -39,8 +39,8 @@ Public Class UnitNamePage
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' CurrentCulture needs a specific culture, so a neutral tag is mapped to one. The UI
         ' culture uses the tag as given and picks the LocRM strings.
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New System.Resources.ResourceManager("strings", GetType(UnitNamePage).Assembly)
         ' This is set on every request before any command uses the connection.
         SqlConnection1.ConnectionString = Application("cntstr")

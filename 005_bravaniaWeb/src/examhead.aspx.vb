@@ -28,8 +28,8 @@ Public Class CommentPage
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         '在此处放置用户代码以初始化页面
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocalResources = New System.Resources.ResourceManager("strings", GetType(CommentPage).Assembly)
         Dim bl As Boolean
 
@@ -90,7 +90,7 @@ Public Class CommentPage
             End If
             root.SetAttribute("explation", mtnr)
             exrul.upPaperStru(SqlConnection1, pid, xmldoc.OuterXml)
-            Dim str As New System.Text.StringBuilder(PageBase.UrlBase)
+            Dim str As New System.Text.StringBuilder(PageBase.UrlBase & "/secure/")
             Select Case tx
                 Case 0
                     str.Append("bjsj.aspx")
@@ -106,7 +106,7 @@ Public Class CommentPage
 
     Private Sub Btncan_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Btncan.Click
         Dim tx As Byte = CByte(Request.Cookies.Get("tx").Value)
-        Dim str As New System.Text.StringBuilder(PageBase.UrlBase)
+        Dim str As New System.Text.StringBuilder(PageBase.UrlBase & "/secure/")
         Select Case tx
             Case 0
                 str.Append("bjsj.aspx")

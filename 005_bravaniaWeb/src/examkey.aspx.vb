@@ -50,6 +50,7 @@ Public Class examkey
             Dim KmlExam As New bravania.DataAccess.Exams
             Dim KmlData As DataTable = KmlExam.LoadExamById(examid).Tables("Exams")
             KmlExam = Nothing
+            If KmlData.Rows.Count = 0 Then Exit Sub
 
             Dim jssj As Date = KmlData.Rows(0)("jssj")
             ' The key is only served once the exam's end time (jssj) has passed.

@@ -47,8 +47,8 @@ Public Class examuserlist
 	Protected _localResources As System.Resources.ResourceManager
 
 	Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-		Thread.CurrentThread.CurrentCulture = CreateSpecificCulture(Request.UserLanguages(0))
-		Thread.CurrentThread.CurrentUICulture = New CultureInfo(Request.UserLanguages(0))
+		Thread.CurrentThread.CurrentCulture = CreateSpecificCulture(PageBase.UserLanguage())
+		Thread.CurrentThread.CurrentUICulture = New CultureInfo(PageBase.UserLanguage())
 
 		_localResources = New System.Resources.ResourceManager("strings", GetType(examuserlist).Assembly)
 

@@ -91,8 +91,8 @@ Public Class ExamPaperPage
 
 	Protected _localResources As System.Resources.ResourceManager
 	Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-		Thread.CurrentThread.CurrentCulture = CreateSpecificCulture(Request.UserLanguages(0))
-		Thread.CurrentThread.CurrentUICulture = New CultureInfo(Request.UserLanguages(0))
+		Thread.CurrentThread.CurrentCulture = CreateSpecificCulture(PageBase.UserLanguage())
+		Thread.CurrentThread.CurrentUICulture = New CultureInfo(PageBase.UserLanguage())
 		_localResources = New System.Resources.ResourceManager("strings", GetType(ExamPaperPage).Assembly)
 		SqlContenet.ConnectionString = CStr(Application("cntstr"))
 		Dim ok As Boolean
@@ -160,7 +160,7 @@ Public Class ExamPaperPage
 			End If
 
 			With sb
-				.Append("../ckcj.aspx?id=")
+				.Append("/ckcj.aspx?id=")
 				.Append(Server.UrlEncode(examid))
 			End With
 			Response.Redirect(sb.ToString, True)

@@ -42,8 +42,8 @@ Public Class ExamListPage2
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         Localizer = New System.Resources.ResourceManager("strings", GetType(ExamListPage2).Assembly)
         SqlContenet.ConnectionString = Application("cntstr")
         If Not IsPostBack Then
@@ -80,7 +80,7 @@ Public Class ExamListPage2
             Dim id As String = DataGrid2.DataKeys(e.Item.ItemIndex).ToString()
             Dim url As New System.Text.StringBuilder(UrlBase)
             With url
-                .Append("ckcj.aspx?id=")
+                .Append("/ckcj.aspx?id=")
                 .Append(Server.UrlEncode(id))
             End With
             ' True ends the current response after the redirect header is written.

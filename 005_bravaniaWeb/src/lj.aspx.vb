@@ -40,10 +40,9 @@ Public Class CourseTreePage
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        ' The culture comes from the first language the browser sends, so Request.UserLanguages
-        ' must have at least one entry.
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        ' The culture comes from the first language the browser sends.
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         Localizer = New System.Resources.ResourceManager("strings", GetType(CourseTreePage).Assembly)
         SqlConnection1.ConnectionString = Application("cntstr")
         If Not Page.IsPostBack Then

@@ -42,14 +42,14 @@ Public Class MediaUploadPage
 
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         Resources = New System.Resources.ResourceManager("strings", GetType(exlist).Assembly)
     End Sub
 
     Private Sub ImageButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ImageButton.Click
         Dim strpath As String = Request.QueryString("id")
-        If strpath = "" Then
+        If Not IsNumeric(strpath) Then
 
         Else
 
@@ -92,7 +92,7 @@ Public Class MediaUploadPage
     End Sub
     Private Sub AudioButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AudioButton.Click
         Dim strpath As String = Request.QueryString("id")
-        If strpath = "" Then
+        If Not IsNumeric(strpath) Then
 
         Else
 
@@ -135,7 +135,7 @@ Public Class MediaUploadPage
     End Sub
     Private Sub CartoonButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CartoonButton.Click
         Dim strpath As String = Request.QueryString("id")
-        If strpath = "" Then
+        If Not IsNumeric(strpath) Then
 
         Else
 
@@ -199,6 +199,7 @@ Public Class MediaUploadPage
             Dim objFileInfo As System.IO.FileInfo
             Dim LastExtCNTime As String
             Dim strpath As String = Request.QueryString("id")
+            If Not IsNumeric(strpath) Then Return
             Dim myPath As String
 
             myPath = Server.MapPath("/")
@@ -280,7 +281,7 @@ Public Class MediaUploadPage
 
     Private Sub Btnmovie_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Btnmovie.Click
         Dim strpath As String = Request.QueryString("id")
-        If strpath = "" Then
+        If Not IsNumeric(strpath) Then
 
         Else
 

@@ -33,8 +33,11 @@ Public Class mykey
         Response.ContentEncoding = Encoding.GetEncoding("GB2312")
         If Not IsPostBack Then
             Dim doc As New System.Xml.XmlDocument
+            Dim file As String = System.IO.Path.GetFullPath((Application("paper_path").ToString & kp & "\" & ud & ".xml").Replace("\", "/"))
+            ' Only the answer sheets under paper_path are served.
+            If Not file.StartsWith(System.IO.Path.GetFullPath(Application("paper_path").ToString.Replace("\", "/"))) Then Exit Sub
             Try
-                doc.Load(Application("paper_path").ToString & kp & "\" & ud & ".xml")
+                doc.Load(file)
             Catch onf As System.IO.IOException
                 Exit Sub
             End Try

@@ -30,9 +30,9 @@ Public Class mysms
     Protected LocRM As System.Resources.ResourceManager
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         System.Threading.Thread.CurrentThread.CurrentCulture = _
-            System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+            System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
         System.Threading.Thread.CurrentThread.CurrentUICulture = _
-            New System.Globalization.CultureInfo(Request.UserLanguages(0))
+            New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New System.Resources.ResourceManager("strings", GetType(mysms).Assembly)
 
         '在此处放置初始化页的用户代码

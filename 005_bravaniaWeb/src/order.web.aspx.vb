@@ -32,9 +32,9 @@ Public Class logon
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         System.Threading.Thread.CurrentThread.CurrentCulture = _
-System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
         System.Threading.Thread.CurrentThread.CurrentUICulture = New _
-            System.Globalization.CultureInfo(Request.UserLanguages(0))
+            System.Globalization.CultureInfo(PageBase.UserLanguage())
         _localResources = New System.Resources.ResourceManager("strings", _
             System.Reflection.Assembly.GetAssembly(GetType(logon)))
         If Not IsPostBack Then
@@ -109,9 +109,9 @@ Public Class UserListPage
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         System.Threading.Thread.CurrentThread.CurrentCulture = _
-System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
         System.Threading.Thread.CurrentThread.CurrentUICulture = New _
-            System.Globalization.CultureInfo(Request.UserLanguages(0))
+            System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocalResources = New System.Resources.ResourceManager("strings", _
             System.Reflection.Assembly.GetAssembly(GetType(UserListPage)))
         Me.SqlConnection1.ConnectionString = Application("cntstr")
@@ -171,9 +171,9 @@ Public Class kslist
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         System.Threading.Thread.CurrentThread.CurrentCulture = _
-System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
         System.Threading.Thread.CurrentThread.CurrentUICulture = New _
-            System.Globalization.CultureInfo(Request.UserLanguages(0))
+            System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocalResources = New System.Resources.ResourceManager("strings", _
             System.Reflection.Assembly.GetAssembly(GetType(UnitManagePage)))
         Me.SqlConnection1.ConnectionString = Application("cntstr")

@@ -29,7 +29,7 @@ Public Class paperkey
             Dim paperid As Long
             paperid = Request.Cookies("paperid").Value
             If paperid = 0 Then Exit Sub
-            Dim author As String = Request.Cookies("user").Value
+            Dim author As String = Customer.Tables("Users").Rows(0)("id").ToString
             Dim sqlcnt As New System.Data.SqlClient.SqlConnection()
             sqlcnt.ConnectionString = Application("cntstr")
             Dim cmd As New System.Data.SqlClient.SqlCommand
@@ -45,8 +45,8 @@ Public Class paperkey
             sqlcnt.Open()
             Dim result As System.Data.SqlClient.SqlDataReader = _
                 cmd.ExecuteReader(CommandBehavior.SequentialAccess)
-            result.Read()
-            Dim resxml As String = result.GetSqlString(0).Value
+            Dim resxml As String
+            If result.Read() Then resxml = result.GetSqlString(0).Value
             result.Close()
             sqlcnt.Close()
             result = Nothing

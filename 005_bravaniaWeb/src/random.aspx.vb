@@ -14,15 +14,14 @@ Inherits PageBase
 
         ' Culture follows the browser's first language, so the CSng score parsing below uses its
         ' decimal separator.
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(CType(Request.UserLanguages(0), String))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(CType(Request.UserLanguages(0), String))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(CType(PageBase.UserLanguage(), String))
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(CType(PageBase.UserLanguage(), String))
         LocalStrings = New System.Resources.ResourceManager("strings", GetType(random).Assembly)
         SqlCnt.ConnectionString = Application("cntstr")
 
         If Customer Is Nothing Then
             System.Web.Security.FormsAuthentication.SignOut()
-            ' False does not end the response, so later events of this request still run.
-            Response.Redirect("logon.aspx", False)
+            Response.Redirect("logon.aspx", True)
         End If
 
 

@@ -73,8 +73,8 @@ Public Class result
 	Protected Resources As System.Resources.ResourceManager
 
 	Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-		System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-		System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+		System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+		System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
 
 		'实例化资源文件,一会儿要用
 		Resources = New System.Resources.ResourceManager("strings", GetType(CourseManagePage).Assembly)
@@ -85,7 +85,7 @@ Public Class result
 		If Me.Page.IsPostBack = False Then
 			Dim sql As String = ""
 			Try
-				sql = Request.Cookies("sql").Value
+				sql = Session("sql")
 			Catch
 			End Try
 
@@ -121,7 +121,7 @@ Public Class result
 	Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
 		'定义函数返回量st位返回试题ID
 
-		Dim st As Short
+		Dim st As Long
 		Dim test As String
 		Dim answer As String
 
@@ -136,7 +136,7 @@ Public Class result
 		Dim sjid As Long
 		Dim adr As String
 
-		Dim tx As String = Request.Cookies("sql").Value
+		Dim tx As String = Session("sql")
 		Dim dqbl As String = Mid(tx, InStr(tx.ToLower, "from t") + 6, 1)
 
 
@@ -399,7 +399,7 @@ continue1:
 
 			text2 = ds.Tables(0).Rows(i).Item(0).ToString
 
-			Dim f As String = "<a href='tkgl.aspx?kd=" & jmsg & "&td=" & text2 & "&tx=" & tx & "'><font color=red>" & Resources.GetString("edit") & "[" & text2 & "]</font></a> "
+			Dim f As String = "<a href='tkgl.aspx?kd=" & jmsg & "&td=" & text2 & "&tx=" & Server.UrlEncode(tx) & "'><font color=red>" & Resources.GetString("edit") & "[" & text2 & "]</font></a> "
 
 			If tx <> 8 Then
 				text = f & ds.Tables(0).Rows(i).Item(1).ToString
@@ -424,7 +424,7 @@ continue1:
 	Private Sub Lbtnnex_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles NextPageButton.Click
 		Dim sql As String = ""
 
-		sql = Request.Cookies("sql").Value
+		sql = Session("sql")
 
 		If sql = "" Then
 			Exit Sub
@@ -445,7 +445,7 @@ continue1:
 			PrevPageButton.Enabled = False
 			Exit Sub
 		End If
-		sql = Request.Cookies("sql").Value
+		sql = Session("sql")
 		If sql = "" Then Exit Sub
 		NextPageButton.Enabled = True
 		Me.ViewState("PageIndex") = PageIndex - 1

@@ -30,8 +30,8 @@ Partial Public Class stor0
         Response.CacheControl = "no-cache"
         Response.AddHeader("Pragma", "No-Cache")
 
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         _localResources = New System.Resources.ResourceManager("strings", GetType(stor0).Assembly)
         SqlCnt.ConnectionString = Application("cntstr")
         Dim pz_tkgl As Boolean
@@ -136,6 +136,12 @@ Partial Public Class stor0
             Exit Sub
         End If
 
+        If Not IsNumeric(tbmink.Text) Or Not IsNumeric(MaxKeyBox.Text) Then
+            Response.Write("<script language=javascript>")
+            Response.Write("alert('" + _localResources.GetString("dkbhf") + "')")
+            Response.Write("</script>")
+            Exit Sub
+        End If
         Dim maxk As Short = MaxKeyBox.Text
         Dim mink As Short = tbmink.Text
         If maxk < mink Then

@@ -50,10 +50,10 @@ Public Class stor1
 
         'Put user code to initialize the page here
         '本地化代码
-        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
         ' The culture comes from the browser's first preferred language. If the request sends no
         ' language, this line throws.
-        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(Request.UserLanguages(0))
+        Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(PageBase.UserLanguage())
         ' Messages are looked up by key in the "strings" resources using the UI culture set above.
         LocalResources = New System.Resources.ResourceManager("strings", GetType(stor1).Assembly)
 
@@ -172,7 +172,13 @@ Public Class stor1
             End If
 
 
-            ' The boxes are converted to Short, so non-numeric or out-of-range text throws here.
+            If Not IsNumeric(tbmink.Text) Or Not IsNumeric(MaxKeyBox.Text) Then
+                Response.Write("<script language=javascript>")
+                Response.Write("alert('" + LocalResources.GetString("dkbhf") + "')")
+                Response.Write("</script>")
+                Exit Sub
+            End If
+            ' The boxes are converted to Short, so out-of-range text throws here.
             zqcs = tbmink.Text
             zdcs = MaxKeyBox.Text
             ' A maximum below the minimum aborts without any message to the user.

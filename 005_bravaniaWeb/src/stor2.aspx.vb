@@ -60,8 +60,8 @@ Public Class stor2
 
         ' Number formats and the resource strings used in alerts follow the browser's first
         ' preferred language.
-        Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        Thread.CurrentThread.CurrentUICulture = New CultureInfo(Request.UserLanguages(0))
+        Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        Thread.CurrentThread.CurrentUICulture = New CultureInfo(PageBase.UserLanguage())
         _localResources = New ResourceManager("strings", GetType(stor2).Assembly)
 
         SqlCnt.ConnectionString = Application("cntstr")
@@ -163,10 +163,15 @@ Public Class stor2
             Response.Write("</script>")
             Exit Sub
         Else
+            If Not IsNumeric(tbmink.Text) Or Not IsNumeric(MaxScoreBox.Text) Then
+                Response.Write("<script language=javascript>")
+                Response.Write("alert('" & _localResources.GetString("dkbhf") & "')")
+                Response.Write("</script>")
+                Exit Sub
+            End If
             mink = CShort(tbmink.Text)
             maxk = CShort(MaxScoreBox.Text)
-            ' A maximum below the minimum returns with no message. Non-numeric or empty scores
-            ' make CShort raise an exception before this check.
+            ' A maximum below the minimum returns with no message.
             If maxk < mink Then
                 Exit Sub
             End If

@@ -40,8 +40,8 @@ Public Class stor5
         Response.AddHeader("Pragma", "No-Cache")
         ' The culture follows the browser's first accepted language, which also selects the
         ' resource strings.
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         Strings = New System.Resources.ResourceManager("strings", GetType(stor5).Assembly)
 
         '在此处放置用户代码以初始化页面
@@ -131,6 +131,12 @@ Public Class stor5
         End If
         ' The range may have equal ends, for example 3 to 3. A maximum below the minimum returns
         ' silently.
+        If Not IsNumeric(tbmink.Text) Or Not IsNumeric(MaxKeyBox.Text) Then
+            Response.Write("<script language=javascript>")
+            Response.Write("alert('" + Strings.GetString("dkbhf") + "')")
+            Response.Write("</script>")
+            Return
+        End If
         Dim minkey As Int16 = CType(tbmink.Text, Int16)
         Dim maxkey As Int16 = CType(MaxKeyBox.Text, Int16)
         If maxkey < minkey Then

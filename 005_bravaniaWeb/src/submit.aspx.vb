@@ -38,8 +38,8 @@ Public Class submit
             Response.Expires = 0
             Response.CacheControl = "no-cache"
             Response.AddHeader("Pragma", "No-Cache")
-            System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
-            System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(Request.UserLanguages(0))
+            System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+            System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
             LocalResources = New System.Resources.ResourceManager("strings", GetType(submit).Assembly)
 
             SqlConnection1.ConnectionString = Application.Item("cntstr")

@@ -33,9 +33,9 @@ Public Class userlist
     Protected WithEvents Treedw As Microsoft.Web.UI.WebControls.TreeView
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(Request.UserLanguages(0))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
         System.Threading.Thread.CurrentThread.CurrentUICulture = New  _
-            System.Globalization.CultureInfo(Request.UserLanguages(0))
+            System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New Resources.ResourceManager("strings", GetType(userlist).Assembly)
         SqlConnection1.ConnectionString = CStr(Application("cntstr"))
         '在此处放置用户代码以初始化页面

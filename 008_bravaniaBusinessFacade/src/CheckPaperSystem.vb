@@ -13,8 +13,7 @@ Public Class CheckPaperSystem
     ' exam's earlier ranges and unmarked papers, and puts the paper of every candidate who handed in
     ' before each of those groups to mark.
     Public Function InsertCheckPaperUser(ByVal uid As String, ByVal examId As String, ByVal checkers As Queue) As Boolean
-        Dim exam As DataTable = New DataAccess.Exams().LoadExamById(examId).Tables(ExamData.EXAMS_TABLE)
-        If exam.Rows.Count = 0 OrElse CStr(exam.Rows(0)("zz")) <> uid Then Return False
+        If Not IsExamAuthor(uid, examId) Then Return False
         Call New DataAccess.CheckPapers().DelCheckPaperByExamId(examId)
         Dim data As New CheckPaperData
         Dim papers As New CheckedPaperData
@@ -34,6 +33,12 @@ Public Class CheckPaperSystem
         If Not New BusinessRules.CheckPaper().Insert(data) Then Return False
         If papers.Tables(CheckedPaperData.CHECKEDPAPER_TABLE).Rows.Count = 0 Then Return True
         Return New BusinessRules.CheckedPaper().Insert(papers)
+    End Function
+
+    ' Only the exam's author gives its questions to checker groups.
+    Public Function IsExamAuthor(ByVal uid As String, ByVal examId As String) As Boolean
+        Dim exam As DataTable = New DataAccess.Exams().LoadExamById(examId).Tables(ExamData.EXAMS_TABLE)
+        Return exam.Rows.Count > 0 AndAlso CStr(exam.Rows(0)("zz")) = uid
     End Function
 
 End Class

@@ -17,6 +17,21 @@ Namespace vb
             End Get
         End Property
 
+        ' The first language the browser asks for, without its quality value; the thread's own
+        ' culture when the browser names none, or none that the runtime knows.
+        Public Shared Function UserLanguage() As String
+            Dim languages() As String = System.Web.HttpContext.Current.Request.UserLanguages
+            If Not languages Is Nothing AndAlso languages.Length > 0 Then
+                Dim language As String = languages(0).Split(";"c)(0).Trim()
+                Try
+                    System.Globalization.CultureInfo.CreateSpecificCulture(language)
+                    Return language
+                Catch ex As ArgumentException
+                End Try
+            End If
+            Return System.Threading.Thread.CurrentThread.CurrentCulture.Name
+        End Function
+
         ' The signed-in user, kept in the session as ModuleBase keeps it; Nothing when nobody is.
         Public Property Customer() As DataSet
             Get

@@ -922,7 +922,7 @@ In_stem:
                     mykey.appendtest(cnt, serial, sjid, CLng(cmd.Parameters("@stid").Value), defaultPoint, tx)
                 Next
         End Select
-        laststid = CStr(cmd.Parameters("@stid").Value)
+        If k > 0 Then laststid = CStr(cmd.Parameters("@stid").Value)
         Return k
     End Function
     Function autoGenerate8(ByVal cnt As SqlConnection, ByRef serial As String, ByVal sjid As Long, ByVal shuliang As Byte, ByRef laststid As String) As Integer
@@ -1043,7 +1043,7 @@ In_stem:
 
             k += 1
         Next
-        laststid = CStr(cmd.Parameters("@stid").Value)
+        If k > 0 Then laststid = CStr(cmd.Parameters("@stid").Value)
         Return k
     End Function
 
@@ -1641,7 +1641,7 @@ In_stem:
             paperdoc = Nothing
 
             Dim keydirs As New DirectoryInfo(paper_path & keysingle)
-            If keydirs.Exists Then keydirs.Delete(True)
+            If keysingle <> "" And keydirs.Exists Then keydirs.Delete(True)
         Catch
         End Try
 
@@ -2475,10 +2475,10 @@ In_stem:
                         Do While jilin <> 0
 
                             zbiao = InStr(jilin + 1, gal, ")")
-                            If zbiao = 0 Then Exit Function
+                            If zbiao = 0 Then dat.Close() : sqlcnt.Close() : Exit Function
 
                             timugal = Mid(gal, jilin + 1, zbiao - jilin - 1)
-                            If timugal = "" Then Exit Function
+                            If timugal = "" Then dat.Close() : sqlcnt.Close() : Exit Function
 
                             kongjsbz += 1
 
@@ -2496,10 +2496,10 @@ In_stem:
                                 Dim suki, notsuki As String
                                 suki = gal
                                 notsuki = "(" & timugal & ")"
-                                gal = Replace(suki, notsuki, "<input readonly name='c" & daanpan & "' class='sjtk' type='text' value=" & timugal & " />")
+                                gal = Replace(suki, notsuki, "<input readonly name='c" & daanpan & "' class='sjtk' type='text' value=" & timugal & " />", 1, 1)
                                 The_test_points.SetAttribute("Point", 0)
                             Else
-                                gal = Replace(gal, "(" & timugal & ")", "<input name='c" & daanpan & "' class='sjtk' type='text' />")
+                                gal = Replace(gal, "(" & timugal & ")", "<input name='c" & daanpan & "' class='sjtk' type='text' />", 1, 1)
                                 The_test_points.SetAttribute("Point", source(Arrcnt))
                                 sourcetotal = sourcetotal + source(Arrcnt)
                             End If
@@ -3117,10 +3117,10 @@ In_stem:
                         Do While jilin <> 0
 
                             zbiao = InStr(jilin + 1, gal, ")")
-                            If zbiao = 0 Then Exit Function
+                            If zbiao = 0 Then dat.Close() : sqlcnt.Close() : Exit Function
 
                             timugal = Mid(gal, jilin + 1, zbiao - jilin - 1)
-                            If timugal = "" Then Exit Function
+                            If timugal = "" Then dat.Close() : sqlcnt.Close() : Exit Function
 
                             kongjsbz += 1
 
@@ -3139,11 +3139,11 @@ In_stem:
                                 suki = gal
                                 notsuki = "(" & timugal & ")"
 
-                                gal = Replace(suki, notsuki, "<input readonly name='c" & daanpan & "' class='sjtk' type='text' value=" & timugal & " />")
+                                gal = Replace(suki, notsuki, "<input readonly name='c" & daanpan & "' class='sjtk' type='text' value=" & timugal & " />", 1, 1)
                                 The_test_points.SetAttribute("Point", 0)
                             Else
 
-                                gal = Replace(gal, "(" & timugal & ")", "<input name='c" & daanpan & "' class='sjtk' type='text' />")
+                                gal = Replace(gal, "(" & timugal & ")", "<input name='c" & daanpan & "' class='sjtk' type='text' />", 1, 1)
                                 The_test_points.SetAttribute("Point", myk.GetAttribute("source"))
                                 sourcetotal = CSng(sourcetotal + Val(myk.GetAttribute("source")))
                             End If

@@ -1199,7 +1199,7 @@ Public Class writefile
                             ' text "a (x) b (y)" and point "2,3" give inputs c7_1 and c7_2, keys x
                             ' and y with Point 2 and 3, and add 5 to total. The next search starts
                             ' at the same position because the replaced "(" is gone.
-                            c = Replace(c, "(" & ans & ")", "<input name='c" & mul & "' class='sjtk' type='text' />")
+                            c = Replace(c, "(" & ans & ")", "<input name='c" & mul & "' class='sjtk' type='text' />", 1, 1)
                             keyfirstposition = InStr(keyfirstposition, c, "(")
                         End While
 

@@ -9,9 +9,13 @@ rm -rf .data/test
 export DATA=.data/test
 trap 'bash run.sh stop' EXIT
 bash run.sh start || exit 1
-out=$(xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/bravania.Tests.dll 2>&1)
+# The run's output goes to a file and is shown as it comes; a run that hangs is stopped after 40 minutes.
+log=$DATA/xunit.log
+: > "$log"
+timeout -k 10 2400 xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/bravania.Tests.dll -verbose >> "$log" 2>&1 &
+tail -n +1 -f --pid=$! "$log"
+wait $!
 rc=$?
-echo "$out"
-set -- $(echo "$out" | sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' | tail -1)
+set -- $(sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$log" | tail -1)
 echo "$(( ${1:-0} - ${2:-0} - ${3:-0} - ${4:-0} )) passed, $(( ${2:-0} + ${3:-0} )) failed"
 exit $rc

@@ -61,7 +61,7 @@ Public Class Site
     Public Function Chromium() As ChromeDriver
         Dim options As New ChromeOptions()
         options.BinaryLocation = "/usr/bin/chromium"
-        options.AddArguments("--headless", "--no-sandbox", "--disable-gpu", "--disable-background-networking", "--disable-component-update", "--disable-sync", "--no-first-run")
+        options.AddArguments("--headless", "--no-sandbox", "--disable-gpu", "--disable-dev-shm-usage", "--disable-background-networking", "--disable-component-update", "--disable-sync", "--no-first-run")
         options.UnhandledPromptBehavior = UnhandledPromptBehavior.Accept
         Dim service As ChromeDriverService = ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver")
         service.SuppressInitialDiagnosticInformation = True
@@ -91,6 +91,9 @@ Public Class Site
             Try
                 Dim shown As Boolean = element.Displayed
             Catch ex As StaleElementReferenceException
+                Return
+            Catch ex As UnknownErrorException When ex.Message.Contains("does not belong to the document")
+                ' The element left the document while the page was being replaced.
                 Return
             Catch ex As UnhandledAlertException
                 ' The page the click loaded greets with an alert.

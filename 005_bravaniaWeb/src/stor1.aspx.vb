@@ -51,8 +51,7 @@ Public Class stor1
         'Put user code to initialize the page here
         '本地化代码
         Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
-        ' The culture comes from the browser's first preferred language. If the request sends no
-        ' language, this line throws.
+        ' The culture comes from the browser's first preferred language.
         Threading.Thread.CurrentThread.CurrentUICulture = New Globalization.CultureInfo(PageBase.UserLanguage())
         ' Messages are looked up by key in the "strings" resources using the UI culture set above.
         LocalResources = New System.Resources.ResourceManager("strings", GetType(stor1).Assembly)

@@ -49,7 +49,6 @@ Public Class Form1
 
         Dim sourcesql As String = "select * from " + source
         SqlCmd.CommandText = sourcesql
-        Dim o(100) As Object
         SqlCnt1.Open()
         Dim reader As SqlDataReader = SqlCmd.ExecuteReader()
         Dim x As Int16
@@ -81,7 +80,6 @@ Public Class Form1
 
         Dim sourcesql As String = "select * from " + source
         SqlCmd.CommandText = sourcesql
-        Dim o(100) As Object
         SqlCnt1.Open()
         Dim reader As SqlDataReader = SqlCmd.ExecuteReader()
         Dim x As Int16
@@ -145,7 +143,7 @@ Public Class Form1
         da.Fill(ds.Tables.Item("[user]"))
         cnt.Close()
         Dim rows As Long
-        Dim i, c As Long
+        Dim c As Long
         Dim userid As String
         Dim dwid As Long
         rows = ds.Tables.Item("[user]").Rows.Count() - 1

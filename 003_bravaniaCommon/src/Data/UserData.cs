@@ -44,31 +44,31 @@ namespace bravania.Common.Data
         {
             DataTable table;
             DataColumn column;
-            DataColumnCollection colections;
+            DataColumnCollection columns;
 
             table = new DataTable(USERS_TABLE);
-            colections = table.Columns;
-            column = colections.Add(ID_FIELD, typeof(String));
+            columns = table.Columns;
+            column = columns.Add(ID_FIELD, typeof(String));
             column.AllowDBNull = false;
             column = null;
-            column = colections.Add(EMAIL_FIELD, typeof(String));
+            column = columns.Add(EMAIL_FIELD, typeof(String));
             column.AllowDBNull = true;
             column = null;
-            colections.Add(PASSWORD_FIELD, typeof(String));
-            column = colections.Add(NAME_FIELD, typeof(String));
+            columns.Add(PASSWORD_FIELD, typeof(String));
+            column = columns.Add(NAME_FIELD, typeof(String));
             column.AllowDBNull = true;
             column = null;
-            colections.Add(ADDRESS_FIELD, typeof(String)).AllowDBNull = true;
-            colections.Add(COUNTRY_FIELD, typeof(String)).AllowDBNull = true;
-            colections.Add(PHONE_FIELD, typeof(String)).AllowDBNull = true;
-            colections.Add(FAX_FIELD, typeof(String)).AllowDBNull = true;
-            colections.Add(DWID_FIELD, typeof(Int64));
-            colections.Add(TKGL_FIELD, typeof(Boolean));
-            colections.Add(KSGL_FIELD, typeof(Boolean));
-            colections.Add(KCGL_FIELD, typeof(Boolean));
-            colections.Add(CJKS_FIELD, typeof(Boolean));
-            colections.Add(ZJGL_FIELD, typeof(Boolean));
-            colections = null;
+            columns.Add(ADDRESS_FIELD, typeof(String)).AllowDBNull = true;
+            columns.Add(COUNTRY_FIELD, typeof(String)).AllowDBNull = true;
+            columns.Add(PHONE_FIELD, typeof(String)).AllowDBNull = true;
+            columns.Add(FAX_FIELD, typeof(String)).AllowDBNull = true;
+            columns.Add(DWID_FIELD, typeof(Int64));
+            columns.Add(TKGL_FIELD, typeof(Boolean));
+            columns.Add(KSGL_FIELD, typeof(Boolean));
+            columns.Add(KCGL_FIELD, typeof(Boolean));
+            columns.Add(CJKS_FIELD, typeof(Boolean));
+            columns.Add(ZJGL_FIELD, typeof(Boolean));
+            columns = null;
             Tables.Add(table);
         }
     }
@@ -96,12 +96,12 @@ namespace bravania.Common.Data
         private void BuildDataTables()
         {
             DataTable table;
-            DataColumnCollection colections;
+            DataColumnCollection columns;
 
             table = new DataTable(UNITS_TABLE);
-            colections = table.Columns;
-            colections.Add(NAME_FIELD, typeof(String)).AllowDBNull = false;
-            colections = null;
+            columns = table.Columns;
+            columns.Add(NAME_FIELD, typeof(String)).AllowDBNull = false;
+            columns = null;
             Tables.Add(table);
         }
     }
@@ -133,17 +133,17 @@ namespace bravania.Common.Data
         private void BuildDataTables()
         {
             DataTable table;
-            DataColumnCollection colections;
+            DataColumnCollection columns;
 
             table = new DataTable(SMSES_TABLE);
-            colections = table.Columns;
-            colections.Add(ID_FIELD, typeof(Int64));
-            colections.Add(UID_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(IFREAD_FIELD, typeof(Boolean)).DefaultValue = false;
-            colections.Add(FROMUID_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(MSG_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(SENDTIME_FIELD, typeof(DateTime));
-            colections = null;
+            columns = table.Columns;
+            columns.Add(ID_FIELD, typeof(Int64));
+            columns.Add(UID_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(IFREAD_FIELD, typeof(Boolean)).DefaultValue = false;
+            columns.Add(FROMUID_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(MSG_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(SENDTIME_FIELD, typeof(DateTime));
+            columns = null;
             Tables.Add(table);
         }
     }
@@ -173,14 +173,14 @@ namespace bravania.Common.Data
         private void BuildDataTables()
         {
             DataTable table;
-            DataColumnCollection colections;
+            DataColumnCollection columns;
 
             table = new DataTable(CHENGJI_TABLE);
-            colections = table.Columns;
-            colections.Add(EXAMID_FIELD, typeof(String));
-            colections.Add(UID_FIELD, typeof(String));
-            colections.Add(SCORE_FIELD, typeof(float));
-            colections = null;
+            columns = table.Columns;
+            columns.Add(EXAMID_FIELD, typeof(String));
+            columns.Add(UID_FIELD, typeof(String));
+            columns.Add(SCORE_FIELD, typeof(float));
+            columns = null;
             Tables.Add(table);
         }
     }
@@ -210,14 +210,14 @@ namespace bravania.Common.Data
         private void BuildDataTables()
         {
             DataTable table;
-            DataColumnCollection colections;
+            DataColumnCollection columns;
 
             table = new DataTable(GROUP_TABLE);
-            colections = table.Columns;
-            colections.Add(EXAMID_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(USERID_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(GROUPNO_FIELD, typeof(Int32)).AllowDBNull = false;
-            colections = null;
+            columns = table.Columns;
+            columns.Add(EXAMID_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(USERID_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(GROUPNO_FIELD, typeof(Int32)).AllowDBNull = false;
+            columns = null;
             Tables.Add(table);
         }
     }
@@ -247,14 +247,14 @@ namespace bravania.Common.Data
         private void BuildDataTables()
         {
             DataTable table;
-            DataColumnCollection colections;
+            DataColumnCollection columns;
 
             table = new DataTable(EXAMS_TABLE);
-            colections = table.Columns;
-            colections.Add(EXAMID_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(EXAMADM_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(ENDTIME_FIELD, typeof(DateTime)).AllowDBNull = false;
-            colections = null;
+            columns = table.Columns;
+            columns.Add(EXAMID_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(EXAMADM_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(ENDTIME_FIELD, typeof(DateTime)).AllowDBNull = false;
+            columns = null;
             Tables.Add(table);
         }
     }
@@ -284,14 +284,14 @@ namespace bravania.Common.Data
         private void BuildDataTables()
         {
             DataTable table;
-            DataColumnCollection colections;
+            DataColumnCollection columns;
 
             table = new DataTable(CHECKPAPER_TABLE);
-            colections = table.Columns;
-            colections.Add(EXAMID_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(GROUPNO_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(KEYID_FIELD, typeof(String)).AllowDBNull = false;
-            colections = null;
+            columns = table.Columns;
+            columns.Add(EXAMID_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(GROUPNO_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(KEYID_FIELD, typeof(String)).AllowDBNull = false;
+            columns = null;
             Tables.Add(table);
         }
     }
@@ -322,15 +322,15 @@ namespace bravania.Common.Data
         private void BuildDataTables()
         {
             DataTable table;
-            DataColumnCollection colections;
+            DataColumnCollection columns;
 
             table = new DataTable(CHECKEDPAPER_TABLE);
-            colections = table.Columns;
-            colections.Add(EXAMID_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(USERID_FIELD, typeof(String)).AllowDBNull = false;
-            colections.Add(GROUPNO_FIELD, typeof(Int32)).AllowDBNull = false;
-            colections.Add(FINISHED_FIELD, typeof(Boolean)).DefaultValue = false;
-            colections = null;
+            columns = table.Columns;
+            columns.Add(EXAMID_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(USERID_FIELD, typeof(String)).AllowDBNull = false;
+            columns.Add(GROUPNO_FIELD, typeof(Int32)).AllowDBNull = false;
+            columns.Add(FINISHED_FIELD, typeof(Boolean)).DefaultValue = false;
+            columns = null;
             Tables.Add(table);
         }
     }
@@ -358,12 +358,12 @@ namespace bravania.Common.Data
         private void BuildDataTables()
         {
             DataTable table;
-            DataColumnCollection colections;
+            DataColumnCollection columns;
 
             table = new DataTable(ADMUNIT_TABLE);
-            colections = table.Columns;
-            colections.Add(ID_FIELD, typeof(Int64));
-            colections = null;
+            columns = table.Columns;
+            columns.Add(ID_FIELD, typeof(Int64));
+            columns = null;
             Tables.Add(table);
         }
     }

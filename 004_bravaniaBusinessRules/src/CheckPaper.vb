@@ -49,23 +49,21 @@ Public Class CheckPaper
 
         Dim i As Integer
         For i = 0 To (CheckPaper.Tables("CheckPaper").Rows.Count - 1)
-            Dim dr As DataRow = CheckPaper.Tables("CheckPaper").Rows(i)
             ' The first failing row ends the loop; later rows keep whatever errors they
             ' already had.
             Insert = Validate(CheckPaper.Tables("CheckPaper").Rows(i))
             If Not Insert Then Exit For
-            dr = Nothing
         Next
 
         ' Only a set whose rows all passed reaches the data layer, which receives the whole
         ' data set at once.
         If (Insert = True) Then
 
-            Dim CustomerDB As New CheckPapers
+            Dim CheckPapersDB As New CheckPapers
 
-            Insert = CustomerDB.InsertCheckPaperGroup(CheckPaper)
+            Insert = CheckPapersDB.InsertCheckPaperGroup(CheckPaper)
 
-            CustomerDB = Nothing
+            CheckPapersDB = Nothing
 
         End If
     End Function

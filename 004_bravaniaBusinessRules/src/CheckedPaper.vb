@@ -53,22 +53,20 @@ Public Class CheckedPaper
 
         Dim i As Integer
         For i = 0 To (CheckedPaper.Tables("CheckedPaper").Rows.Count - 1)
-            Dim dr As DataRow = CheckedPaper.Tables("CheckedPaper").Rows(i)
             ' The first failing row ends the loop; rows after it are neither checked nor
             ' cleared of old errors.
             Insert = Validate(CheckedPaper.Tables("CheckedPaper").Rows(i))
             If Not Insert Then Exit For
-            dr = Nothing
         Next
 
         ' The data layer is called only when every row has passed.
         If (Insert = True) Then
 
-            Dim CustomerDB As New CheckedPapers
+            Dim CheckedPapersDB As New CheckedPapers
 
-            Insert = CustomerDB.InsertCheckedPaper(CheckedPaper)
+            Insert = CheckedPapersDB.InsertCheckedPaper(CheckedPaper)
 
-            CustomerDB = Nothing
+            CheckedPapersDB = Nothing
 
         End If
     End Function
@@ -81,21 +79,19 @@ Public Class CheckedPaper
 
         Dim i As Integer
         For i = 0 To (CheckedPaper.Tables("CheckedPaper").Rows.Count - 1)
-            Dim dr As DataRow = CheckedPaper.Tables("CheckedPaper").Rows(i)
             ' As in Insert, checking stops at the first failing row and later rows keep their
             ' earlier errors.
             update = Validate(CheckedPaper.Tables("CheckedPaper").Rows(i))
             If Not update Then Exit For
-            dr = Nothing
         Next
 
         If (update = True) Then
 
-            Dim CustomerDB As New CheckedPapers
+            Dim CheckedPapersDB As New CheckedPapers
 
-            update = CustomerDB.updateCheckedPaper(CheckedPaper)
+            update = CheckedPapersDB.updateCheckedPaper(CheckedPaper)
 
-            CustomerDB = Nothing
+            CheckedPapersDB = Nothing
 
         End If
     End Function

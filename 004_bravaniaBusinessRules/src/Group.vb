@@ -52,22 +52,20 @@ Public Class Group
 
         Dim i As Integer
         For i = 0 To (Group.Tables("group").Rows.Count - 1)
-            Dim dr As DataRow = Group.Tables("group").Rows(i)
             ' Checking stops at the first failing row, so rows after it are not validated or
             ' cleared.
             Insert = Validate(Group.Tables("group").Rows(i))
             If Not Insert Then Exit For
-            dr = Nothing
         Next
 
         ' The insert is attempted only when every row has passed.
         If (Insert = True) Then
 
-            Dim CustomerDB As New Groups
+            Dim GroupsDB As New Groups
 
-            Insert = CustomerDB.InsertGroup(Group)
+            Insert = GroupsDB.InsertGroup(Group)
 
-            CustomerDB = Nothing
+            GroupsDB = Nothing
 
         End If
     End Function

@@ -46,22 +46,20 @@ Public Class score
 
         Dim i As Integer
         For i = 0 To (scoreTable.Tables("chengji").Rows.Count - 1)
-            Dim dr As DataRow = scoreTable.Tables("chengji").Rows(i)
             ' The first failing row ends the loop; later rows keep any errors they already
             ' had.
             update = Validate(scoreTable.Tables("chengji").Rows(i))
             If Not update Then Exit For
-            dr = Nothing
         Next
 
         ' The update reaches the data layer only when every row has passed.
         If (update = True) Then
 
-            Dim CustomerDB As New Scores
+            Dim ScoresDB As New Scores
 
-            update = CustomerDB.updateScore(scoreTable)
+            update = ScoresDB.updateScore(scoreTable)
 
-            CustomerDB = Nothing
+            ScoresDB = Nothing
 
         End If
     End Function

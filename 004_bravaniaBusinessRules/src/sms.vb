@@ -26,10 +26,10 @@ Public Class sms
         End If
 
     End Function
-    Private Function IsValidEmail(ByVal customerRow As System.Data.DataRow) As Boolean
+    Private Function IsValidEmail(ByVal smsRow As System.Data.DataRow) As Boolean
 
         ' Check length
-        IsValidEmail = IsValidField(customerRow, "Email", 50)
+        IsValidEmail = IsValidField(smsRow, "Email", 50)
 
         ' If field valid then validate email format
         If IsValidEmail Then
@@ -37,10 +37,10 @@ Public Class sms
             ' Email format validate using a regular expression object
             Dim exp As New Regex(REGEXP_ISVALIDEMAIL)
 
-            IsValidEmail = exp.IsMatch(CType(customerRow("Email"), String))
+            IsValidEmail = exp.IsMatch(CType(smsRow("Email"), String))
 
             ' If email format invalid then set column error
-            If Not IsValidEmail Then customerRow.SetColumnError("Email", "Email Invalid Format")
+            If Not IsValidEmail Then smsRow.SetColumnError("Email", "Email Invalid Format")
 
         End If
 
@@ -72,12 +72,10 @@ Public Class sms
 
         Dim i As Integer
         For i = 0 To (sms.Tables("Smses").Rows.Count - 1)
-            Dim dr As DataRow = sms.Tables("Smses").Rows(i)
             ' Checking stops at the first failing row, so later rows are not checked or
             ' cleared.
             SendSms = Validate(sms.Tables("Smses").Rows(i))
             If Not SendSms Then Exit For
-            dr = Nothing
         Next
 
         ' The set is handed to the send service only when every row passed, and the result is

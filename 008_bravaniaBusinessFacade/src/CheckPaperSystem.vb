@@ -38,7 +38,7 @@ Public Class CheckPaperSystem
     ' Only the exam's author gives its questions to checker groups.
     Public Function IsExamAuthor(ByVal uid As String, ByVal examId As String) As Boolean
         Dim exam As DataTable = New DataAccess.Exams().LoadExamById(examId).Tables(ExamData.EXAMS_TABLE)
-        Return exam.Rows.Count > 0 AndAlso CStr(exam.Rows(0)("zz")) = uid
+        Return exam.Rows.Count > 0 AndAlso CStr(exam.Rows(0)(ExamData.EXAMADM_FIELD)) = uid
     End Function
 
 End Class

@@ -88,7 +88,7 @@ Public Class GroupCheckerAssignPage
         Next
         If st Then
             If Not New bravania.BusinessFacade.CheckPaperSystem().IsExamAuthor(uid, eid) Then
-                Response.Write("<script language='javascript'>alert('" & LocRM.GetString("assignCheckerError").ToString & "')</script>")
+                Response.Write("<script language='javascript'>alert('" & LocRM.GetString("assignCheckerError") & "')</script>")
                 Exit Sub
             End If
             Dim g As New bravania.DataAccess.Groups
@@ -99,7 +99,7 @@ Public Class GroupCheckerAssignPage
             g = Nothing
             Dim cc As New bravania.BusinessFacade.CheckPaperSystem
             If Not cc.InsertCheckPaperUser(uid, eid, cpq) Then
-                Response.Write("<script language='javascript'>alert('" & LocRM.GetString("assignCheckerError").ToString & "')</script>")
+                Response.Write("<script language='javascript'>alert('" & LocRM.GetString("assignCheckerError") & "')</script>")
                 Exit Sub
             End If
 

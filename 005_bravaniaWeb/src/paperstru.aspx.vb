@@ -28,8 +28,8 @@ Inherits PageBase
     Protected WithEvents pTree As Microsoft.Web.UI.WebControls.TreeView
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(CType(PageBase.UserLanguage(), String))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(CType(PageBase.UserLanguage(), String))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocalStrings = New System.Resources.ResourceManager("strings", GetType(paperstru).Assembly)
 
 

@@ -14,8 +14,8 @@ Inherits PageBase
 
         ' Culture follows the browser's first language, so the CSng score parsing below uses its
         ' decimal separator.
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(CType(PageBase.UserLanguage(), String))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(CType(PageBase.UserLanguage(), String))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocalStrings = New System.Resources.ResourceManager("strings", GetType(random).Assembly)
         SqlCnt.ConnectionString = Application("cntstr")
 

@@ -47,8 +47,8 @@ Inherits PageBase
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Culture comes from the browser's first language, so the default start time below and the
         ' CDate in btnsave_ServerClick use the same date format.
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(CType(PageBase.UserLanguage(), String))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(CType(PageBase.UserLanguage(), String))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocalStrings = New System.Resources.ResourceManager("strings", GetType(ranks).Assembly)
         SqlContenet.ConnectionString = Application("cntstr")
 

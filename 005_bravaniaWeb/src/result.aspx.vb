@@ -129,8 +129,6 @@ Public Class result
 
 		Dim timu As String
 		Dim anwser1 As String
-		Dim fz As String
-		Dim analysis As String
 
 		'建立试卷的对象
 		Dim sjid As Long
@@ -149,7 +147,7 @@ Public Class result
 		Dim fzz As Single = Val(ScoreTextBox.Text)
 		fzs = fzz
 		If fzs = 0 Then
-			Response.Cookies("error").Value = Resources.GetString("fzw0").ToString
+			Response.Cookies("error").Value = Resources.GetString("fzw0")
 			Response.Redirect("../error.aspx", True)
 		ElseIf (Request.Cookies("adr") Is Nothing) Or (Request.Cookies("paperid") Is Nothing) Then
 			Response.Write("<script language=javascript>")
@@ -167,7 +165,7 @@ Public Class result
 			Select Case dqbl
 				Case "4"
 
-					Dim i, j As Short
+					Dim i As Short
 					For i = 0 To Cblseek.Items.Count - 1
 						If Cblseek.Items(i).Selected = True Then
 							Dim k As Long = Cblseek.Items(i).Value
@@ -243,7 +241,6 @@ Public Class result
 							'--
 
 							Dim crule4 As New bravania.Web.vb.examrule
-							Dim clas As Integer
 
 							crule4.appendtest(SqlCnt, adr, sjid, st, fzs, CByte(dqbl))
 						End If

@@ -72,8 +72,8 @@ Public Class PaperListPage
         ' The connection string is read from application state on every request.
         Me.SqlConnection1.ConnectionString = Application.Item("cntstr")
         '在此处放置使用代码以初始化页
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture((PageBase.UserLanguage()))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo((PageBase.UserLanguage()))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New System.Resources.ResourceManager("strings", GetType(PaperListPage).Assembly)
         Dim auth As Boolean
         Try

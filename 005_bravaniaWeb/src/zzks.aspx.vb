@@ -58,8 +58,8 @@ Public Class ExamEditPage
         ' The culture comes from the browser's first preferred language, and the start and end
         ' dates typed in UpdateCommand are parsed with it, so day and month order follows the
         ' browser.
-        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture((PageBase.UserLanguage()))
-        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo((PageBase.UserLanguage()))
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.CreateSpecificCulture(PageBase.UserLanguage())
+        System.Threading.Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo(PageBase.UserLanguage())
         LocRM = New System.Resources.ResourceManager("strings", GetType(ExamPaperListPage).Assembly)
 
         Me.SqlContenet.ConnectionString = Application.Item("cntstr")

@@ -182,17 +182,17 @@ Public Class PaperEditPage4
         key = Request.Form("key")
 
         If key = "" Then
-            Dim cocco As New HttpCookie("error")
-            cocco.Value = LocalResources.GetString("srkey")
-            Response.Cookies.Add(cocco)
+            Dim cookie As New HttpCookie("error")
+            cookie.Value = LocalResources.GetString("srkey")
+            Response.Cookies.Add(cookie)
             Response.Redirect("../error.aspx", True)
         End If
 
         point = Val(TextBoxfz.Text)
         If point = 0 Then
-            Dim cocco As New HttpCookie("error")
-            cocco.Value = LocalResources.GetString("fzw0")
-            Response.Cookies.Add(cocco)
+            Dim cookie As New HttpCookie("error")
+            cookie.Value = LocalResources.GetString("fzw0")
+            Response.Cookies.Add(cookie)
             Response.Redirect("../error.aspx", True)
 
         End If
@@ -446,9 +446,9 @@ Public Class PaperEditPage4
         Dim point As Single
         point = Val(TextBoxfz.Text)
         If point = 0 Then
-            Dim cocco As New HttpCookie("error")
-            cocco.Value = LocalResources.GetString("fzw0")
-            Response.Cookies.Add(cocco)
+            Dim cookie As New HttpCookie("error")
+            cookie.Value = LocalResources.GetString("fzw0")
+            Response.Cookies.Add(cookie)
             Response.Redirect("../error.aspx", True)
         End If
 

@@ -42,7 +42,7 @@ Public Class examrule
         Dim skey As String
         Dim mutiAnswer As XmlNodeList
         Dim mutiAnswerRule As XmlNode
-        Dim murawobject As XmlNodeList
+        Dim ruleObjects As XmlNodeList
         Dim ruleskey(,) As String
         Dim metrol As Byte
         Dim gzobject As Byte
@@ -112,10 +112,10 @@ Public Class examrule
                             Next
                         End If
 
-                        murawobject = mutiAnswerRule.SelectNodes("Apply/Object")
-                        metrol = murawobject.Count - 1
+                        ruleObjects = mutiAnswerRule.SelectNodes("Apply/Object")
+                        metrol = ruleObjects.Count - 1
                         For k = 0 To metrol
-                            xiugai = murawobject(CInt(k)).InnerXml
+                            xiugai = ruleObjects(CInt(k)).InnerXml
                             Select Case gzobject
                                 Case 1 '设置答案可并列
                                     For l = 0 To testcount
@@ -150,7 +150,7 @@ Public Class examrule
                                     Next
                                 Case 3 '连环式答案 执行应用之后判断 之前的一个
                                     If k >= metrol Then Continue For
-                                    xiugai2 = murawobject(CInt(k + 1)).InnerXml
+                                    xiugai2 = ruleObjects(CInt(k + 1)).InnerXml
                                     For m = 0 To testcount
                                         If c(CInt(m)).stid = xiugai Then
                                             Ifcontain = c(CInt(m)).IfRight
@@ -1108,7 +1108,7 @@ In_stem:
                     Dim gcode As Single
                     Dim mykey As examrule
                     Dim mytem As XmlElement
-                    Dim tmpnodition As XmlElement
+                    Dim tmpnode As XmlElement
                     For Each itemEle In theme
                         myst0 = itemEle.SelectSingleNode("describe/content").InnerText
                         cmd.Parameters("@timu").Value = myst0
@@ -1133,8 +1133,8 @@ In_stem:
                             End If
                         Next
                         itemKey = mytem.SelectSingleNode("TestQuestion/Key").InnerText
-                        tmpnodition = mytem.SelectSingleNode("TestQuestion/Key")
-                        gcode = CSng(tmpnodition.GetAttribute("Point"))
+                        tmpnode = mytem.SelectSingleNode("TestQuestion/Key")
+                        gcode = CSng(tmpnode.GetAttribute("Point"))
                         cmd.Parameters("@key").Value = decod.decodUtf(itemKey)
 
                         cnt.Open()
@@ -1188,7 +1188,7 @@ In_stem:
                     Dim gcode As Single
                     Dim mykey As examrule
                     Dim mytem As XmlElement
-                    Dim tmpnodition As XmlElement
+                    Dim tmpnode As XmlElement
                     For Each itemEle In theme
 
                         myst0 = itemEle.SelectSingleNode("describe/content").InnerText
@@ -1216,8 +1216,8 @@ In_stem:
                             End If
                         Next
                         itemKey = mytem.SelectSingleNode("TestQuestion/Key").InnerText
-                        tmpnodition = mytem.SelectSingleNode("TestQuestion/Key")
-                        gcode = CSng(tmpnodition.GetAttribute("Point"))
+                        tmpnode = mytem.SelectSingleNode("TestQuestion/Key")
+                        gcode = CSng(tmpnode.GetAttribute("Point"))
                         cmd.Parameters("@key").Value = decod.decodUtf(itemKey)
 
                         cnt.Open()
@@ -1361,7 +1361,7 @@ In_stem:
                     Dim stid As Long
                     Dim mykey As examrule
                     Dim keyinside As Single
-                    Dim tmpnodition As XmlElement
+                    Dim tmpnode As XmlElement
 
                     For Each itemEle In theme
                         myst0 = itemEle.SelectSingleNode("describe/content").InnerText
@@ -1378,8 +1378,8 @@ In_stem:
                         Next
 
                         pointsk = keyelement.SelectSingleNode("TestQuestion/Key").InnerText
-                        tmpnodition = keyelement.SelectSingleNode("TestQuestion/Key")
-                        keyinside = CSng(tmpnodition.GetAttribute("Point"))
+                        tmpnode = keyelement.SelectSingleNode("TestQuestion/Key")
+                        keyinside = CSng(tmpnode.GetAttribute("Point"))
 
                         cmd.Parameters("@key").Value = decod.decodUtf(pointsk)
 
@@ -1410,7 +1410,7 @@ In_stem:
                     Dim stid As Long
                     Dim mykey As examrule
                     Dim keyinside As Single
-                    Dim tmpnodition As XmlElement
+                    Dim tmpnode As XmlElement
                     Dim mytem As XmlElement
                     For Each itemEle In theme
                         myst0 = itemEle.SelectSingleNode("describe/content").InnerText
@@ -1424,8 +1424,8 @@ In_stem:
                             End If
                         Next
                         pointsk = mytem.SelectSingleNode("TestQuestion/Key").InnerText
-                        tmpnodition = mytem.SelectSingleNode("TestQuestion/Key")
-                        keyinside = CSng(tmpnodition.GetAttribute("Point"))
+                        tmpnode = mytem.SelectSingleNode("TestQuestion/Key")
+                        keyinside = CSng(tmpnode.GetAttribute("Point"))
                         cmd.Parameters("@key").Value = decod.decodUtf(pointsk)
                         cnt.Open()
                         cmd.ExecuteNonQuery()
@@ -1470,7 +1470,7 @@ In_stem:
                     Dim stid As Long
                     Dim gcode As Single
                     Dim mykey As examrule
-                    Dim tmpnodition As XmlElement
+                    Dim tmpnode As XmlElement
                     Dim mytem As XmlElement
                     For Each itemEle In theme
                         myst0 = itemEle.SelectSingleNode("describe/contenta").InnerText
@@ -1493,8 +1493,8 @@ In_stem:
                             End If
                         Next
                         itemKey = mytem.SelectSingleNode("TestQuestion/Key").InnerText
-                        tmpnodition = mytem.SelectSingleNode("TestQuestion/Key")
-                        gcode = CSng(tmpnodition.GetAttribute("Point"))
+                        tmpnode = mytem.SelectSingleNode("TestQuestion/Key")
+                        gcode = CSng(tmpnode.GetAttribute("Point"))
 
                         cmd.Parameters("@key").Value = decod.decodUtf(itemKey)
 
@@ -1733,7 +1733,7 @@ In_stem:
         ElseIf papertree.InnerXml = "" Then
         Else
 
-            Dim tmpnodition As XmlNode
+            Dim tmpnode As XmlNode
             Dim tmpint As Int16
             Dim tmporder As Int16
             Dim tmpstr As String
@@ -1746,17 +1746,17 @@ In_stem:
             End If
             tmporder = CShort(Mid(serial, i + 1, tmpint - i - 1))
 
-            tmpnodition = papertree.ChildNodes(tmporder)
-            tmpstr = tmpnodition.Name
+            tmpnode = papertree.ChildNodes(tmporder)
+            tmpstr = tmpnode.Name
             If tmpstr = "theme" Then
-                themeE = CStr(tmporder + 1) & "." & CType(tmpnodition, XmlElement).GetAttribute("explation")
-                tx = CByte(CType(tmpnodition, XmlElement).GetAttribute("class"))
+                themeE = CStr(tmporder + 1) & "." & CType(tmpnode, XmlElement).GetAttribute("explation")
+                tx = CByte(CType(tmpnode, XmlElement).GetAttribute("class"))
             ElseIf tmpstr = "test" Then
-                testid = CLng(CType(tmpnodition, XmlElement).GetAttribute("id"))
-                point = CType(tmpnodition, XmlElement).GetAttribute("point")
+                testid = CLng(CType(tmpnode, XmlElement).GetAttribute("id"))
+                point = CType(tmpnode, XmlElement).GetAttribute("point")
             End If
             If judge = False Then
-                selecttest(tmpnodition, serial, tmpint, tx, themeE, testid, point)
+                selecttest(tmpnode, serial, tmpint, tx, themeE, testid, point)
             End If
         End If
     End Sub
@@ -1979,7 +1979,7 @@ In_stem:
         ElseIf papertree.InnerXml = "" Then
 
         Else
-            Dim tmpnodition As XmlNode
+            Dim tmpnode As XmlNode
             Dim tmpele As XmlElement
 
             If papertree.Name = "theme" Then
@@ -1992,9 +1992,9 @@ In_stem:
                 Dim jj As Int16
                 ii = CByte(papertree.ChildNodes.Count)
                 jj = 0
-                tmpnodition = papertree.ChildNodes.Item(ii - 1)
-                If tmpnodition.InnerXml <> "" Then
-                    tmpstr = "/" & CStr(ii - 1) & lasttest(tmpnodition, tx)
+                tmpnode = papertree.ChildNodes.Item(ii - 1)
+                If tmpnode.InnerXml <> "" Then
+                    tmpstr = "/" & CStr(ii - 1) & lasttest(tmpnode, tx)
                     jj += 1
                 End If
 

@@ -154,7 +154,7 @@ Inherits PageBase
             Dim pdc As Short = 1
 
             For Each xn As XmlNode In xnode.ChildNodes
-                initTree(tree(CInt(tree.Count) - 1).Nodes, point, explation, txclass, xn, pdc, addr & "/" & CStr(pdc - 1), ljfs, ljzs, total)
+                initTree(tree(tree.Count - 1).Nodes, point, explation, txclass, xn, pdc, addr & "/" & CStr(pdc - 1), ljfs, ljzs, total)
                 pdc = pdc + 1
                 hasChildren = True
 

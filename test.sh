@@ -12,7 +12,9 @@ bash run.sh start || exit 1
 # The run's output goes to a file and is shown as it comes; a run that hangs is stopped after 40 minutes.
 log=$DATA/xunit.log
 : > "$log"
-timeout -k 10 2400 xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/bravania.Tests.dll -verbose >> "$log" 2>&1 &
+# The tests begin when the X server answers; its own messages go to $DATA/xvfb.log.
+timeout -k 10 2400 xvfb-run -a -e "$DATA/xvfb.log" sh -c 'for i in $(seq 50); do xdpyinfo >/dev/null 2>&1 && break; sleep 0.2; done; exec "$@"' sh \
+  mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Debug/net48/bravania.Tests.dll -verbose >> "$log" 2>&1 &
 tail -n +1 -f --pid=$! "$log"
 wait $!
 rc=$?

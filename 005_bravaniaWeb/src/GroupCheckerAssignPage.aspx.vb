@@ -87,7 +87,8 @@ Public Class GroupCheckerAssignPage
             End If
         Next
         If st Then
-            If Not New bravania.BusinessFacade.CheckPaperSystem().IsExamAuthor(uid, eid) Then
+            Dim cc As New bravania.BusinessFacade.CheckPaperSystem
+            If Not cc.IsExamAuthor(uid, eid) Then
                 Response.Write("<script language='javascript'>alert('" & LocRM.GetString("assignCheckerError") & "')</script>")
                 Exit Sub
             End If
@@ -97,7 +98,6 @@ Public Class GroupCheckerAssignPage
             gs.InsertGroup(gd)
             gs = Nothing
             g = Nothing
-            Dim cc As New bravania.BusinessFacade.CheckPaperSystem
             If Not cc.InsertCheckPaperUser(uid, eid, cpq) Then
                 Response.Write("<script language='javascript'>alert('" & LocRM.GetString("assignCheckerError") & "')</script>")
                 Exit Sub
